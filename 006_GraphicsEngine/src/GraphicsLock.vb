@@ -1,0 +1,3 @@
+Public Class GraphicsLock
+
+End Class

@@ -1,0 +1,14 @@
+namespace InstallCheck.My {
+    
+    /// <summary>
+    /// My.Application class
+    /// </summary>
+    [global::System.ComponentModel.EditorBrowsableAttribute(global::System.ComponentModel.EditorBrowsableState.Never)]
+    [global::System.CodeDom.Compiler.GeneratedCodeAttribute("MyTemplate", "10.0.0.0")]
+    internal class MyApplication : global::Microsoft.VisualBasic.ApplicationServices.ConsoleApplicationBase {
+        
+        public MyApplication() : 
+                base() {
+        }
+    }
+}

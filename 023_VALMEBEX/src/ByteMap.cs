@@ -1,0 +1,11 @@
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+
+namespace VALMEBEX
+{
+#if !Xamarin
+	[ComVisible(true)]
+#endif	
+	public class ByteMap : Dictionary<string, byte>
+	{}
+}

@@ -1,0 +1,25 @@
+namespace VALMEBEX.IceLink.Rtp
+{
+	internal class HeaderSdesRtpStreamId : HeaderShortSourceDescription
+	{
+		internal const string FormalName = "urn:ietf:params:rtp-hdrext:sdes:rtp-stream-id";
+
+		public HeaderSdesRtpStreamId(string text)
+			: base(HeaderExtensionType.SdesRtpStreamId, HeaderExtensionForm.OneByte, text)
+		{
+		}
+
+		public HeaderSdesRtpStreamId(int id, byte[] textUtf8)
+			: base(HeaderExtensionType.SdesRtpStreamId, HeaderExtensionForm.OneByte, id, textUtf8)
+		{
+		}
+
+		public static HeaderSdesRtpStreamId ParseBytes(DataBuffer buf, int offset, out int bytesRead)
+		{
+			int id;
+			byte[] textUtf8;
+			ParseBytes(buf, offset, out bytesRead, out id, out textUtf8);
+			return new HeaderSdesRtpStreamId(id, textUtf8);
+		}
+	}
+}

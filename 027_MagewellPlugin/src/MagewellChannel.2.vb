@@ -1,0 +1,54 @@
+Partial Public Class MagewellChannel
+	Inherits AVSDK.AVChannel
+
+	Public Overrides ReadOnly Property Name As String
+		Get
+			Return m_Device.Name
+		End Get
+	End Property
+
+	''' <summary>
+	''' Also refreshes the audio sample rate. The rate is taken only for LPCM audio with a positive
+	''' rate; otherwise the previous value stays.
+	''' </summary>
+	Public Overrides Sub SetVideoFormat(fmt As AVSDK.AVVideoFormat)
+		m_Format = fmt
+		Dim lvv As Integer
+		Dim aiStatus As New LibMWCapture.MWCAP_AUDIO_SIGNAL_STATUS
+		lvv = LibMWCapture.MWGetAudioSignalStatus(GetChannel.Channel, aiStatus)
+		If lvv = LibMWCapture.MWCAP_RETURN_SUCCESS AndAlso aiStatus.bLPCM = 1 AndAlso aiStatus.dwSampleRate > 0 Then
+			m_SampleRate = aiStatus.dwSampleRate
+		End If
+	End Sub
+
+	Public Overrides Function HasFormatChanged(ByRef newFormat As AVSDK.AVVideoFormat) As Boolean
+		Dim fmt As New AVSDK.AVVideoFormat
+		If GetVideoFormatInternal(fmt) Then
+			' Only size, frame rate and field format count as a change. The new format is stored,
+			' so the next call compares against it.
+			If fmt.Dimensions <> m_Format.Dimensions Or Not (fmt.FrameRate = m_Format.FrameRate) Or Not (fmt.FieldFormat = m_Format.FieldFormat) Then
+				newFormat = fmt
+				m_Format = fmt
+				Return True
+			End If
+		End If
+		Return False
+	End Function
+
+	Public Overrides ReadOnly Property ChangeDetection As Boolean
+		Get
+			Return True
+		End Get
+	End Property
+
+	Public Overrides ReadOnly Property SignalDetect As Boolean
+		Get
+			Return True
+		End Get
+	End Property
+
+	Public Sub New(dev As MagewellDevice)
+		MyBase.New(dev)
+	End Sub
+
+End Class

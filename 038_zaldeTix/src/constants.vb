@@ -1,0 +1,119 @@
+''' <summary>
+''' Only the members in use are declared. Each value is passed straight to native code, so it must
+''' equal the native constant.
+''' </summary>
+Public Enum D3DFORMAT
+    D3DFMT_A8R8G8B8 = 21
+    D3DFMT_X8R8G8B8 = 22
+End Enum
+
+Public Enum D3DPOOL
+    D3DPOOL_DEFAULT = 0
+End Enum
+
+Public Enum D3D_DRIVER_TYPE
+    D3D_DRIVER_TYPE_UNKNOWN = 0
+    ''' <summary>
+    ''' Each member adds one to the one before it, giving 0 through 5. Inserting a member would
+    ''' shift every value after it.
+    ''' </summary>
+    D3D_DRIVER_TYPE_HARDWARE = (D3D_DRIVER_TYPE_UNKNOWN + 1)
+    D3D_DRIVER_TYPE_REFERENCE = (D3D_DRIVER_TYPE_HARDWARE + 1)
+    D3D_DRIVER_TYPE_NULL = (D3D_DRIVER_TYPE_REFERENCE + 1)
+    D3D_DRIVER_TYPE_SOFTWARE = (D3D_DRIVER_TYPE_NULL + 1)
+    D3D_DRIVER_TYPE_WARP = (D3D_DRIVER_TYPE_SOFTWARE + 1)
+End Enum
+
+''' <summary>
+''' These are bit flags and are combined with Or. Bit &amp;H10 has no member here.
+''' </summary>
+<Flags> Public Enum D3D11_CREATE_DEVICE_FLAG
+    D3D11_CREATE_DEVICE_SINGLETHREADED = &H1
+    D3D11_CREATE_DEVICE_DEBUG = &H2
+    D3D11_CREATE_DEVICE_SWITCH_TO_REF = &H4
+    D3D11_CREATE_DEVICE_PREVENT_INTERNAL_THREADING_OPTIMIZATIONS = &H8
+    D3D11_CREATE_DEVICE_BGRA_SUPPORT = &H20
+    D3D11_CREATE_DEVICE_DEBUGGABLE = &H40
+    D3D11_CREATE_DEVICE_PREVENT_ALTERING_LAYER_SETTINGS_FROM_REGISTRY = &H80
+    D3D11_CREATE_DEVICE_DISABLE_GPU_TIMEOUT = &H100
+    D3D11_CREATE_DEVICE_VIDEO_SUPPORT = &H800
+End Enum
+
+''' <summary>
+''' This is a sparse subset, and the values are the native format numbers rather than positions.
+''' </summary>
+Public Enum DXGI_FORMAT
+    DXGI_FORMAT_R8G8B8A8_TYPELESS = 27
+    DXGI_FORMAT_R8G8B8A8_UNORM = 28
+    DXGI_FORMAT_R8G8B8A8_UNORM_SRGB = 29
+    DXGI_FORMAT_R8G8B8A8_UINT = 30
+    DXGI_FORMAT_R8G8B8A8_SNORM = 31
+    DXGI_FORMAT_R8G8B8A8_SINT = 32
+    DXGI_FORMAT_B8G8R8X8_UNORM = 88
+End Enum
+
+<Flags> Public Enum D3D11_BIND_FLAG
+    D3D11_BIND_VERTEX_BUFFER = &H1
+    D3D11_BIND_INDEX_BUFFER = &H2
+    D3D11_BIND_CONSTANT_BUFFER = &H4
+    D3D11_BIND_SHADER_RESOURCE = &H8
+    D3D11_BIND_STREAM_OUTPUT = &H10
+    D3D11_BIND_RENDER_TARGET = &H20
+    D3D11_BIND_DEPTH_STENCIL = &H40
+    D3D11_BIND_UNORDERED_ACCESS = &H80
+    D3D11_BIND_DECODER = &H200
+    D3D11_BIND_VIDEO_ENCODER = &H400
+End Enum
+
+Public Enum D3D11_USAGE
+    D3D11_USAGE_DEFAULT = 0
+    D3D11_USAGE_IMMUTABLE = 1
+    D3D11_USAGE_DYNAMIC = 2
+    D3D11_USAGE_STAGING = 3
+End Enum
+
+<Flags> Public Enum D3D11_CPU_ACCESS_FLAG
+    ''' <summary>
+    ''' These sit in bits 16 and 17. Or them together to request both read and write access.
+    ''' </summary>
+    D3D11_CPU_ACCESS_WRITE = &H10000
+    D3D11_CPU_ACCESS_READ = &H20000
+End Enum
+
+Public Enum D3D11_VPOV_DIMENSION
+    D3D11_VPOV_DIMENSION_UNKNOWN = 0
+    D3D11_VPOV_DIMENSION_TEXTURE2D = 1
+    D3D11_VPOV_DIMENSION_TEXTURE2DARRAY = 2
+End Enum
+
+Public Enum D3D11_VIDEO_USAGE
+    D3D11_VIDEO_USAGE_PLAYBACK_NORMAL = 0
+    D3D11_VIDEO_USAGE_OPTIMAL_SPEED = 1
+    D3D11_VIDEO_USAGE_OPTIMAL_QUALITY = 2
+End Enum
+
+Public Enum D3D11_VIDEO_FRAME_FORMAT
+    D3D11_VIDEO_FRAME_FORMAT_PROGRESSIVE = 0
+    D3D11_VIDEO_FRAME_FORMAT_INTERLACED_TOP_FIELD_FIRST = 1
+    D3D11_VIDEO_FRAME_FORMAT_INTERLACED_BOTTOM_FIELD_FIRST = 2
+End Enum
+
+Public Enum D3D11_VPIV_DIMENSION
+    D3D11_VPIV_DIMENSION_UNKNOWN = 0
+    D3D11_VPIV_DIMENSION_TEXTURE2D = 1
+End Enum
+
+Public Enum DXGI_MAP
+    DXGI_MAP_READ = 1
+End Enum
+
+Public Enum D3D11_MAP
+    ''' <summary>
+    ''' Numbering starts at 1, so zero is not a valid map type.
+    ''' </summary>
+    D3D11_MAP_READ = 1
+    D3D11_MAP_WRITE = 2
+    D3D11_MAP_READ_WRITE = 3
+    D3D11_MAP_WRITE_DISCARD = 4
+    D3D11_MAP_WRITE_NO_OVERWRITE = 5
+End Enum
