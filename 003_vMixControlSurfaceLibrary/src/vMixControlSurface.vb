@@ -76,7 +76,7 @@ Public Class vMixControlSurface
 		End If
 	End Sub
 
-	Public Sub Close()
+	Public Sub Close() Implements IvMixPlugin.Close
 		If m_PingTimer IsNot Nothing Then
 			m_PingTimer.Dispose()
 			m_PingTimer = Nothing

@@ -34,7 +34,6 @@ Public Class XMLDataSource
                 LoadXML(xml, szXPath)
             End If
         Catch ex As Exception
-            MyBase.OnFileChanged(szPath)
         End Try
     End Sub
     Protected Overrides Sub OnURLChanged(u As System.Uri)

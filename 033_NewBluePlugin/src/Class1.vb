@@ -265,7 +265,7 @@ Public Class NewBlueVariable
     Private m_OriginalName As String
 
     Public Sub New(ByVal p As NewBluePlugin3, ByVal szID As String, ByVal szTitle As String, ByVal szName As String, ByVal szValue As String)
-        MyBase.New(p, VariableType.VString, szTitle & "." & szName, szValue)
+        MyBase.New(p, VariableType.Text, szTitle & "." & szName, szValue)
         m_ID = szID
         m_Title = szTitle
         m_OriginalName = szName
