@@ -76,6 +76,21 @@ Public Class MJPEGDMO
     ''' </summary>
     Private m_OutputFormat2 As VideoInfoHeader2
 
+    Public Sub New()
+        m_InputTypes = New Guid() {MediaSubType.UYVY, MediaSubType.YUY2}
+        m_OutputType = MediaSubType.MJPG
+        m_OutputFourCC = BitConverter.ToInt32(Encoding.ASCII.GetBytes("MJPG"), 0)
+        ' Two frames in flight, as GetInputStatus reports; the encoder's third pair is spare.
+        m_QueueLength = 2
+        ' put_Quality saves the percentage.
+        Dim q As Object = Registry.GetValue("HKEY_CURRENT_USER\Software\calneRel", "MJPEGQuality", Nothing)
+        If q IsNot Nothing Then
+            m_Quality = CDbl(q) / 100
+        Else
+            m_Quality = DEFAULT_QUALITY
+        End If
+    End Sub
+
     Public Function AllocateStreamingResources() As Integer Implements IMediaObject.AllocateStreamingResources
 
         Return S_OK

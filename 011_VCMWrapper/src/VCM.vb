@@ -26,7 +26,7 @@ Public Class VCM
     Public Shared Function FourCCToGUID(ByVal value As Int32) As Guid
         ' FourCC-based media subtype GUIDs carry the code in their first 32-bit field on this
         ' fixed base.
-        Dim guid As New Guid(Hex(FourCCToUpper(value)) & "-0000-0010-8000-00AA00389B71")
+        Dim guid As New Guid(Hex(FourCCToUpper(value)).PadLeft(8, "0"c) & "-0000-0010-8000-00AA00389B71")
         Return guid
     End Function
 
