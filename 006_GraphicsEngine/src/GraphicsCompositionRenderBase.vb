@@ -278,7 +278,7 @@ Public Class GraphicsCompositionRenderBase
    ''' "circle5" exist, the first candidate is "Circle6". The loop stops at the first candidate no
    ''' other object uses.
    ''' </summary>
-   Public Function CreateUniqueName(ByVal baseName As String, ByVal excludeObject As GraphicsObject) As String
+   Public Function CreateUniqueName(ByVal baseName As String, Optional ByVal excludeObject As GraphicsObject = Nothing) As String
       Dim sb As New StringBuilder
       Dim szBase As String = baseName
       For i As Integer = baseName.Length - 1 To 0 Step -1
@@ -615,7 +615,7 @@ Public Class GraphicsCompositionRenderBase
    ''' The contents of a layer are removed first, with the same flags. The removal notice and the
    ''' Render invalidation are issued even when o was not in the list.
    ''' </summary>
-   Public Sub Remove(ByVal o As GraphicsObject, ByVal skipDispose As Boolean, ByVal skipEvents As Boolean)
+   Public Sub Remove(ByVal o As GraphicsObject, Optional ByVal skipDispose As Boolean = False, Optional ByVal skipEvents As Boolean = False)
       SyncLock m_SyncRoot
          If Not m_Editor Is Nothing Then
             m_Editor.UnselectObject(o)

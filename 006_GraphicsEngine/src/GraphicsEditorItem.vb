@@ -124,7 +124,7 @@ Public Class GraphicsEditorItem
         m_Rotate = New ImageObject(c)
         ' 32 by 32 at scale 1. At scale 2 it becomes 64 by 64.
         m_Rotate.Dimensions = New GraphicsVector(32 * m_Scale, 32 * m_Scale, 0)
-        m_Rotate.Bitmap.Source = "resource:rotate32"
+        CType(m_Rotate.Bitmap, GraphicsBitmapSource).Source = "resource:rotate32"
         AddDisp(m_Rotate)
 
     End Sub

@@ -193,7 +193,7 @@ Public Class GraphicsFontDisplayList
             ' with one entry per font in the same order.
             For q As Integer = 0 To m_Fonts.Length - 1
                 Dim f As GraphicsFontBase = m_Fonts(q)
-                propText.FontFamily = f.DisplayName
+                propText.FontFamily = f.FamilyName
                 propText.FontStretch = f.Stretch
 
                 fillName.Color = ColorF.Black
@@ -280,10 +280,7 @@ Public Class GraphicsFontDisplayList
             m_Composition.Dispose()
             m_Composition = Nothing
         End If
-        If m_Device IsNot Nothing Then
-            m_Device.Dispose()
-            m_Device = Nothing
-        End If
+        m_Device = Nothing
         MyBase.DisposeInternal()
     End Sub
 End Class

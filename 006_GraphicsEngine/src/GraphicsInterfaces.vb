@@ -32,6 +32,9 @@ Public Interface IGraphicsObject
     Inherits IGraphicsInterface
 
     Property Visible() As Boolean
+    Property Dimensions() As GraphicsVector
+    Property Location() As GraphicsVector
+    Property ZIndex() As Integer
 
 End Interface
 

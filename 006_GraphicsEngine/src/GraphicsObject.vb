@@ -806,7 +806,7 @@ Public MustInherit Class GraphicsObject
         Private Function BuildEffectsGraph(ByVal l As GraphicsPropertiesList, ByVal input As GraphicsEffectSurface, ByVal mode As GraphicsEffectMode) As GraphicsEffectSurface
             Dim prevSurface As GraphicsEffectSurface = Nothing
             For i As Integer = 0 To l.Count - 1
-                Dim p As GraphicsProperty = l(i)
+                Dim p As GraphicsProperties = l(i)
                 Dim e As GraphicsEffect = CType(p, GraphicsEffect)
                 If e.Type <> GraphicsEffectType.None AndAlso e.Mode = mode Then
                     Dim effect As GraphicsEffectResource = CType(e.GetResource(), GraphicsEffectResource)
@@ -826,7 +826,7 @@ Public MustInherit Class GraphicsObject
 
         Private Sub RenderEffectsResources(ByVal l As GraphicsPropertiesList)
             For i As Integer = 0 To l.Count - 1
-                Dim p As GraphicsProperty = l(i)
+                Dim p As GraphicsProperties = l(i)
                 Dim e As GraphicsEffect = CType(p, GraphicsEffect)
                 Dim effect As GraphicsEffectResource = CType(e.GetResource(), GraphicsEffectResource)
                 If effect IsNot Nothing Then
@@ -1271,9 +1271,9 @@ Public MustInherit Class GraphicsObject
 
     Public Overrides Function ToXML(ByVal x As XmlDocument, Optional ByVal flags As GraphicsXMLFlags = GraphicsXMLFlags.None) As XmlNode
         Dim n As XmlNode = MyBase.ToXML(x, flags)
-        ' Animations are written only when every AllAttributes bit is set. Clone uses the default
+        ' Animations are written only when every IncludeAll bit is set. Clone uses the default
         ' flags, so this class adds no Animations node there.
-        If (flags And GraphicsXMLFlags.AllAttributes) = GraphicsXMLFlags.AllAttributes Then
+        If (flags And GraphicsXMLFlags.IncludeAll) = GraphicsXMLFlags.IncludeAll Then
             Dim animsNode As XmlNode = DirectCast(m_Composition.GetRootComposition(), GraphicsComposition).GetAllAnimationBuildersForObject(Me).ToXML(x, "Animations")
             n.AppendChild(animsNode)
         End If

@@ -286,10 +286,10 @@ Public MustInherit Class GraphicsProperties
 
         'Check if forcing output of default values
         Dim force As Boolean = False
-        ' True only when the IncludeDefaultValues bit is set, because ORing in a bit already
-        ' present leaves flags unchanged. For example, None Or IncludeDefaultValues differs from
+        ' True only when the IncludeDefault bit is set, because ORing in a bit already
+        ' present leaves flags unchanged. For example, None Or IncludeDefault differs from
         ' None, so force stays False.
-        If flags = (flags Or GraphicsXMLFlags.IncludeDefaultValues) Then
+        If flags = (flags Or GraphicsXMLFlags.IncludeDefault) Then
             force = True
         End If
 

@@ -65,7 +65,7 @@ Public Class GraphicsPropertyEventArgs
     ''' <summary>
     ''' Return the full property list name
     ''' </summary>
-    Public Function GetSourceName(ByRef p As GraphicsProperty) As String
+    Public Function GetSourceName(Optional ByRef p As GraphicsProperty = Nothing) As String
         ' Builds a dotted path from outermost to innermost and returns the innermost property
         ' through p. For example, "Shape" wrapping "Opacity" gives "Shape.Opacity".
         If SubProperty Is Nothing = True Then

@@ -12,4 +12,5 @@ End Structure
 Public Enum GraphicsVertexType
     TriangleStrip
     TriangleList
+    Simple = TriangleList
 End Enum

@@ -2,7 +2,7 @@
 ''' Editable text element. The drawable text object (m_Text) is built lazily on render, and it is
 ''' rebuilt only after ResetText has flagged it.
 ''' </summary>
-<GraphicsXMLAttributeAttribute("TextBlock", True)> _
+<GraphicsXMLAttribute("TextBlock", True)> _
 Public Class TextObject
     Inherits TextObjectBase
 

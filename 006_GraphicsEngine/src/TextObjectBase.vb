@@ -420,7 +420,7 @@ Public Class TextObjectBase
     ''' <summary>
     ''' True when any decoration sits at location d.
     ''' </summary>
-    Private Property IFont_Decoration(d As GraphicsTextDecorationLocation) As Boolean Implements IGraphicsFont.Decoration
+    Private Property IFont_Decoration(d As GraphicsTextDecorationLocation) As Boolean Implements IGraphicsFont.Decorations
         Get
             Dim p As GraphicsTextProperties = ToProperties()
             If p.Decorations IsNot Nothing Then

@@ -461,7 +461,7 @@ Public Class TickerObject
             If c IsNot Nothing AndAlso c.Count > 0 Then
                 Return c.Objects(0)
             ElseIf m_Queue.Count > 0 Then
-                Return m_Queue.ToArray(0)
+                Return m_Queue.ToArray()(0)
             End If
         End SyncLock
 

@@ -99,8 +99,8 @@ Public Class NDINodeServer
     End Sub
 
     Private Sub _Connected(ByVal state As Object)
-        m_Server.EndWaitForConnection(m_Wait)
-        m_Wait = Nothing
+        ' The helper may connect before m_Wait is stored, so the result comes from the callback.
+        m_Server.EndWaitForConnection(CType(state, IAsyncResult))
     End Sub
 
     Private Sub SendSource(ByVal src As NDISource, ByVal preferUYVY As Boolean)

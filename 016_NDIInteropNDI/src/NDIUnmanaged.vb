@@ -310,6 +310,11 @@ Public Class NDIUnmanaged
         NDIlib_frame_format_type_field_1 = 3
     End Enum
 
+    Public Enum NDIlib_FourCC_type_e As UInteger
+        NDIlib_FourCC_type_UYVY = &H59565955UI
+        NDIlib_FourCC_type_BGRA = &H41524742UI
+    End Enum
+
     Public Enum NDIlib_frame_type_e
         NDIlib_frame_type_none = 0
         NDIlib_frame_type_video = 1

@@ -404,6 +404,13 @@ Public Enum ZoomCommand
 
   ''' <summary>Wide.</summary>
   Wide = 2
+
+  ''' <summary>Names the providers use for the same commands.</summary>
+  ZoomIn = Tele
+  ZoomOut = Wide
+  StopZoom = [Stop]
+  None = [Stop]
+  Halt = [Stop]
 End Enum
 
 ''' <summary>
@@ -457,4 +464,17 @@ Public Enum PanTiltCommand
 
   ''' <summary>Down right.</summary>
   DownRight = 80
+
+  ''' <summary>Names the providers use for the same commands.</summary>
+  None = [Stop]
+  Halt = [Stop]
+  FocusNear = Home
+  TiltUp = Up
+  TiltDown = Down
+  PanLeft = Left
+  PanRight = Right
+  TiltLeftUp = UpLeft
+  TiltRightUp = UpRight
+  TiltLeftDown = DownLeft
+  TiltRightDown = DownRight
 End Enum

@@ -500,6 +500,115 @@ Public Class AJAChannel
            Return AJANative.NTV2VideoFormat.NTV2_FORMAT_UNKNOWN
        End Function
 
+       ''' <summary>
+       ''' Convert from a native AJA format value to an AVVideoFormat, the inverse of
+       ''' ConvertToNativeVideoFormat. Frames are 8-bit YUV, 2 bytes a pixel; the rate counts frames,
+       ''' so 1080i_5000 is interlaced 25. Formats with no AVVideoFormat give an empty size.
+       ''' </summary>
+       Friend Shared Function ConvertVideoFormat(fmt As AJANative.NTV2VideoFormat) As AVVideoFormat
+           Select Case fmt
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080i_5000
+                   Return MakeVideoFormat(1920, 1080, 25, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_2500
+                   Return MakeVideoFormat(1920, 1080, 25, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080psf_2500_2
+                   Return MakeVideoFormat(1920, 1080, 25, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_5000_A, AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_5000
+                   Return MakeVideoFormat(1920, 1080, 50, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_5994_A, AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_5994
+                   Return MakeVideoFormat(1920, 1080, 59.94F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_6000_A, AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_6000
+                   Return MakeVideoFormat(1920, 1080, 60, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080i_6000
+                   Return MakeVideoFormat(1920, 1080, 30, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_3000
+                   Return MakeVideoFormat(1920, 1080, 30, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080psf_3000_2
+                   Return MakeVideoFormat(1920, 1080, 30, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080i_5994
+                   Return MakeVideoFormat(1920, 1080, 29.97F, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_2997
+                   Return MakeVideoFormat(1920, 1080, 29.97F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080psf_2997_2
+                   Return MakeVideoFormat(1920, 1080, 29.97F, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_2398
+                   Return MakeVideoFormat(1920, 1080, 23.98F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_1080p_2400
+                   Return MakeVideoFormat(1920, 1080, 24, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_720p_2500
+                   Return MakeVideoFormat(1280, 720, 25, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_720p_5000
+                   Return MakeVideoFormat(1280, 720, 50, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_720p_5994
+                   Return MakeVideoFormat(1280, 720, 59.94F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_720p_6000
+                   Return MakeVideoFormat(1280, 720, 60, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_720p_2398
+                   Return MakeVideoFormat(1280, 720, 23.98F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_625_5000
+                   Return MakeVideoFormat(720, 576, 25, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_625psf_2500
+                   Return MakeVideoFormat(720, 576, 25, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_525_5994
+                   Return MakeVideoFormat(720, 480, 29.97F, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_525psf_2997
+                   Return MakeVideoFormat(720, 480, 29.97F, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_525_2398
+                   Return MakeVideoFormat(720, 480, 23.98F, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_525_2400
+                   Return MakeVideoFormat(720, 480, 24, AVFieldFormat.Interlaced)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_2500, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_2500
+                   Return MakeVideoFormat(4096, 2160, 25, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160psf_2500, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080psf_2500
+                   Return MakeVideoFormat(4096, 2160, 25, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_3000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_3000
+                   Return MakeVideoFormat(4096, 2160, 30, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160psf_3000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080psf_3000
+                   Return MakeVideoFormat(4096, 2160, 30, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_2997, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_2997
+                   Return MakeVideoFormat(4096, 2160, 29.97F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160psf_2997, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080psf_2997
+                   Return MakeVideoFormat(4096, 2160, 29.97F, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_2398, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_2398
+                   Return MakeVideoFormat(4096, 2160, 23.98F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_2400, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_2400
+                   Return MakeVideoFormat(4096, 2160, 24, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_5000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_5000
+                   Return MakeVideoFormat(4096, 2160, 50, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_5994, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_5994
+                   Return MakeVideoFormat(4096, 2160, 59.94F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_4096x2160p_6000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x2048x1080p_6000
+                   Return MakeVideoFormat(4096, 2160, 60, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_2500, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_2500
+                   Return MakeVideoFormat(3840, 2160, 25, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160psf_2500, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080psf_2500
+                   Return MakeVideoFormat(3840, 2160, 25, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_3000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_3000
+                   Return MakeVideoFormat(3840, 2160, 30, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160psf_3000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080psf_3000
+                   Return MakeVideoFormat(3840, 2160, 30, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_2997, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_2997
+                   Return MakeVideoFormat(3840, 2160, 29.97F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160psf_2997, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080psf_2997
+                   Return MakeVideoFormat(3840, 2160, 29.97F, AVFieldFormat.SegmentedFrames)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_2398, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_2398
+                   Return MakeVideoFormat(3840, 2160, 23.98F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_2400, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_2400
+                   Return MakeVideoFormat(3840, 2160, 24, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_5000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_5000
+                   Return MakeVideoFormat(3840, 2160, 50, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_5994, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_5994
+                   Return MakeVideoFormat(3840, 2160, 59.94F, AVFieldFormat.Progressive)
+               Case AJANative.NTV2VideoFormat.NTV2_FORMAT_3840x2160p_6000, AJANative.NTV2VideoFormat.NTV2_FORMAT_4x1920x1080p_6000
+                   Return MakeVideoFormat(3840, 2160, 60, AVFieldFormat.Progressive)
+           End Select
+           Return New AVVideoFormat With {.ColorSpace = AVColorSpace.YUV}
+       End Function
+
+       Private Shared Function MakeVideoFormat(width As Integer, height As Integer, rate As Single, field As AVFieldFormat) As AVVideoFormat
+           Return New AVVideoFormat With {.Dimensions = New Size(width, height), .FrameRate = rate, .FieldFormat = field, .ColorSpace = AVColorSpace.YUV, .Stride = width * 2}
+       End Function
+
        Public Overrides Function GetVideoFormat() As AVVideoFormat
            Return m_VideoFormat
        End Function

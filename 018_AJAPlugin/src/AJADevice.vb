@@ -155,8 +155,8 @@ Public Class AJADevice
     End Sub
 
     Public Overrides Function GetChannel(ByVal index As Integer, ByVal type As AVChannelType) As AVChannel
-        If type = AVChannelType.Recorder Then
-            ' On cards with one output and two frame stores, every recorder channel uses index
+        If type = AVChannelType.Output Then
+            ' On cards with one output and two frame stores, every output channel uses index
             ' 1 whatever index was requested.
             If (AJANative.AJAGetOutputCount(m_Device) = 1) And (AJANative.AJAGetFrameStoreCount(m_Device) = 2) Then
                 index = 1
@@ -166,9 +166,9 @@ Public Class AJADevice
     End Function
 
     Public Overrides Function GetChannelCount(ByVal type As AVChannelType) As Integer
-        ' Player channels are counted from the card's inputs, and every other channel type
+        ' Input channels are counted from the card's inputs, and every other channel type
         ' from its outputs.
-        If type = AVChannelType.Player Then
+        If type = AVChannelType.Input Then
             Return AJANative.AJAGetInputCount(m_Device)
         Else
             Return AJANative.AJAGetOutputCount(m_Device)

@@ -340,6 +340,18 @@ Public Class AJANative
     End Enum
 
     ''' <summary>
+    ''' The running driver states that CIRCULATE_STATUS.State reports, by their
+    ''' NTV2AutoCirculateState values; the diagnostic and media-clock pause states follow
+    ''' NTV2_AUTOCIRCULATE_INVALID.
+    ''' </summary>
+    Public Enum AutoCirculateState
+        eStarting = NTV2AutoCirculateState.NTV2_AUTOCIRCULATE_STARTING
+        eRunning = NTV2AutoCirculateState.NTV2_AUTOCIRCULATE_RUNNING
+        eDiagnostic = NTV2AutoCirculateState.NTV2_AUTOCIRCULATE_INVALID + 1
+        ePauseMediaClock
+    End Enum
+
+    ''' <summary>
     ''' Runs before any shared member of this class is first used, so the matching library is
     ''' already in the process when the first import binds "AJANative.dll" by module name.
     ''' IntPtr.Size is 8 only in a 64-bit process, and a library of the other bitness cannot be

@@ -138,7 +138,7 @@ Public Class AJAStream
         m_Device = CType(channel.Device, AJADevice)
 
         m_Output = False
-        If typ = AVChannelType.Video_Out Then
+        If typ = AVChannelType.Output Then
             m_Output = True
         End If
 
@@ -170,11 +170,11 @@ Public Class AJAStream
         ' Connectors not listed here pass 0 frame stores to routing, and unlisted audio connectors
         ' below likewise pass 0 audio channels.
         Select Case videoInput
-            Case AVVideoConnector.SDI_2
+            Case AVVideoConnector.RGB
                 frameStores = 2
-            Case AVVideoConnector.SDI_3
+            Case AVVideoConnector.YPrPb
                 frameStores = 3
-            Case AVVideoConnector.SDI_4
+            Case AVVideoConnector.YPrPb_SD
                 frameStores = 4
             Case AVVideoConnector.HDMI
                 frameStores = 1
@@ -182,9 +182,9 @@ Public Class AJAStream
         Dim audioInput As AVAudioConnector = m_Channel.GetAudioConnector()
         Dim audioChannels As Integer = 0
         Select Case audioInput
-            Case AVAudioConnector.SDI_2
+            Case AVAudioConnector.Analog
                 audioChannels = 2
-            Case AVAudioConnector.MADIA, AVAudioConnector.EMBEDDED_AUDIO
+            Case AVAudioConnector.AES
                 audioChannels = 1
         End Select
 
@@ -237,7 +237,7 @@ Public Class AJAStream
 
             With Me.m_VideoBuffer
                 .VideoFormat = m_Channel.GetVideoFormat
-                ' A stride of 7680 bytes and a height of 1080 give 8,294,400 bytes.
+                ' A stride of 3840 bytes and a height of 1080 give 4,147,200 bytes.
                 .MemorySize = .VideoFormat.Stride * .VideoFormat.Dimensions.Height
 
                 m_AlignedVideo = New AlignedMemory(.MemorySize, BUFFER_ALIGNMENT)

@@ -15,6 +15,16 @@ Public Class DecklinkChannel
     Dim m_FormatChanged As Boolean
     Friend m_Flags As AVFlags
 
+    ''' <summary>
+    ''' 16-bit 48 kHz audio, with as many channels as the card reports (16 or 8).
+    ''' </summary>
+    Public Sub New(ByVal device As DecklinkDevice, ByVal type As AVChannelType)
+        MyBase.New(device)
+        m_Decklink = device
+        m_Type = type
+        m_AudioFormat = New AVAudioFormat With {.Channels = GetMaximumAudioChannels(), .BitRate = 16, .SampleRate = 48000, .Float = False}
+    End Sub
+
     Friend Sub SetFormatChanged(ByVal v As AVVideoFormat)
         m_VideoFormat = v
         m_FormatChanged = True
@@ -287,6 +297,15 @@ Public Class DecklinkDevices
 
 
 End Class
+
+''' <summary>
+''' Bits of AVFlags that SetFlags passes to the stream.
+''' </summary>
+<Flags>
+Public Enum DecklinkOptionFlags
+    DecklinkConvert10bit = 1
+    DecklinkAlphaChannel = 2
+End Enum
 
 Public Class DecklinkException
 

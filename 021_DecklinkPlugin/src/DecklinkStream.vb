@@ -351,7 +351,7 @@ Partial Public Class DecklinkStream
                 End If
             Case 480
                 If v.FieldFormat = AVFieldFormat.None Then
-                    If v.FrameRate = 59.94 Then
+                    If v.FrameRate = 59.94F Then
                         Return _BMDDisplayMode.bmdModeNTSCp
                     Else
                         Return _BMDDisplayMode.bmdModeNTSC
@@ -359,7 +359,7 @@ Partial Public Class DecklinkStream
                 Else
                     ' Interlaced 480 at 23.98 maps to the NTSC2398 mode, and every other
                     ' interlaced 480 maps to plain NTSC.
-                    If v.FrameRate = 23.98 Then
+                    If v.FrameRate = 23.98F Then
                         Return _BMDDisplayMode.bmdModeNTSC2398
                     Else
                         Return _BMDDisplayMode.bmdModeNTSC

@@ -543,7 +543,7 @@ namespace VALMEBEX
 				return response;
 			}
 
-			protected override Message CreateExceptionResponse(Message request, TransportAddress remoteAddress, Error error)
+			protected override Message CreateExceptionResponse(Message request, TransportAddress remoteAddress, Stun.Error error)
 			{
 				Message response = base.CreateExceptionResponse(request, remoteAddress, error);
 
@@ -565,7 +565,7 @@ namespace VALMEBEX
 				return response;
 			}
 
-			internal Error CheckNonce(Message request, TransportAddress remoteAddress, TurnAuthOperation operation)
+			internal Stun.Error CheckNonce(Message request, TransportAddress remoteAddress, TurnAuthOperation operation)
 			{
 				bool missingNonce = false;
 				if (!this.CheckNonce(request, out missingNonce))
@@ -613,7 +613,7 @@ namespace VALMEBEX
 				return (nonce.Value == Nonce);
 			}
 
-			internal Error Authenticate(Message request, TransportAddress remoteAddress, TurnAuthOperation operation, out byte[] longTermKeyBytes)
+			internal Stun.Error Authenticate(Message request, TransportAddress remoteAddress, TurnAuthOperation operation, out byte[] longTermKeyBytes)
 			{
 				bool missingCredentials = false;
 				if (!this.TryAuthenticate(request, operation, out missingCredentials, out longTermKeyBytes))
@@ -725,7 +725,7 @@ namespace VALMEBEX
 
 			private Message ProcessAllocateRequest(AllocateRequest request, ProtocolType protocolType, DatagramSocket udpServerSocket, StreamSocket tcpServerSocket, ServerAddress localAddress, TransportAddress remoteAddress, out byte[] longTermKeyBytes, out Allocation allocation)
 			{
-				Error error = null;
+				Stun.Error error = null;
 				longTermKeyBytes = null;
 				allocation = null;
 
@@ -1188,7 +1188,7 @@ namespace VALMEBEX
 
 			internal Message ProcessRefreshRequest(RefreshRequest request, TransportAddress remoteAddress, out byte[] longTermKeyBytes)
 			{
-				Error error = null;
+				Stun.Error error = null;
 				longTermKeyBytes = null;
 
 				error = this.CheckNonce(request, remoteAddress, TurnAuthOperation.Refresh);
@@ -1299,7 +1299,7 @@ namespace VALMEBEX
 
 			internal Message ProcessCreatePermissionRequest(CreatePermissionRequest request, TransportAddress remoteAddress, out byte[] longTermKeyBytes)
 			{
-				Error error = null;
+				Stun.Error error = null;
 				longTermKeyBytes = null;
 
 				error = this.CheckNonce(request, remoteAddress, TurnAuthOperation.CreatePermission);
@@ -1393,7 +1393,7 @@ namespace VALMEBEX
 
 			internal Message ProcessChannelBindRequest(Stun.Turn.ChannelBindRequest request, TransportAddress remoteAddress, out byte[] longTermKeyBytes)
 			{
-				Error error = null;
+				Stun.Error error = null;
 				longTermKeyBytes = null;
 
 				error = this.CheckNonce(request, remoteAddress, TurnAuthOperation.ChannelBind);

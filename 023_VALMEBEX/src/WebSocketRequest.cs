@@ -1,7 +1,5 @@
-using VALMEBEX.Net;
 using System.ServiceModel.Channels;
 using System.Collections.Concurrent;
-using VALMEBEX.WebSockets;
 
 namespace VALMEBEX {
     /// <summary>

@@ -207,6 +207,85 @@ Public Class DXGICapture
     End Sub
 
     ''' <summary>
+    ''' Waits up to one 30 fps frame for the next desktop image. The image is copied into the staging
+    ''' texture, mapped, and copied into the local buffer that did not hold the last frame, so the
+    ''' other buffer is DataPrev. A lost duplication leaves the capture invalid, and the update thread
+    ''' creates it again. With gpuCopy, Data is the shared handle of the render target instead.
+    ''' </summary>
+    Public Overrides Function Capture(ByRef d As DesktopCaptureData, r As Rectangle) As DesktopCaptureResult
+        If m_Output Is Nothing OrElse m_Staging Is Nothing Then Return DesktopCaptureResult.Error
+
+        Dim fi As New DXGI_OUTDUPL_FRAME_INFO
+        Dim res As ID3D11Texture2D = Nothing
+        Dim ret As Int32 = m_Output.AcquireNextFrame(33, fi, res)
+        If ret = DXGI_ERROR_WAIT_TIMEOUT Then Return DesktopCaptureResult.RegionNotReady
+        If ret = DXGI_ERROR_ACCESS_LOST Or ret = DXGI_ERROR_INVALID_CALL Then
+            DestroyDuplicate()
+            Return DesktopCaptureResult.Error
+        End If
+        If ret <> 0 Then Return DesktopCaptureResult.Error
+
+        Try
+            ' Both times are zero when neither the image nor the pointer changed.
+            If fi.LastPresentTime = 0 And fi.LastMouseUpdateTime = 0 Then Return DesktopCaptureResult.RegionNotReady
+            If fi.LastPresentTime <> 0 Then m_LastPresentTime = fi.LastPresentTime
+            If fi.LastMouseUpdateTime <> 0 Then m_LastMouseTime = fi.LastMouseUpdateTime
+            m_Context.CopySubresourceRegion(m_Staging, 0, 0, 0, 0, res, 0, m_DefaultBox)
+        Finally
+            If res IsNot Nothing Then Marshal.ReleaseComObject(res)
+            m_Output.ReleaseFrame()
+        End Try
+
+        Dim full As New Size(m_DefaultBox.right, m_DefaultBox.bottom)
+        If m_GPUCursor IsNot Nothing Then
+            If m_Settings.ShowCursor Then
+                m_GPUCursor.Draw(m_Staging, m_RenderTarget, m_Rectangle)
+            Else
+                m_Context.CopyResource(m_RenderTarget, m_Staging)
+            End If
+            d.Data = m_SharedHandle
+            d.DataPrev = IntPtr.Zero
+            d.Stride = 0
+            d.Size = full
+            Return DesktopCaptureResult.Completed
+        End If
+
+        Dim mapped As New D3D11_MAPPED_SUBRESOURCE
+        If m_Context.Map(m_Staging, 0, D3D11_MAP.D3D11_MAP_READ, 0, mapped) <> 0 Then Return DesktopCaptureResult.Error
+        Dim stride As Int32 = mapped.RowPitch
+        Try
+            If m_LocalBuffer(0) = IntPtr.Zero Then
+                For n As Int32 = 0 To m_LocalBuffer.Length - 1
+                    m_LocalBuffer(n) = Marshal.AllocCoTaskMem(stride * full.Height)
+                Next
+            End If
+            ' Slot 0 receives this frame; slot 1 keeps the last one.
+            Dim prev As IntPtr = m_LocalBuffer(0)
+            m_LocalBuffer(0) = m_LocalBuffer(1)
+            m_LocalBuffer(1) = prev
+            Kernel32.CopyMemory(m_LocalBuffer(0), mapped.pData, stride * full.Height)
+        Finally
+            m_Context.Unmap(m_Staging, 0)
+        End Try
+
+        If m_Settings.ShowCursor Then
+            m_Cursor.Draw(m_LocalBuffer(0), stride, m_Rectangle)
+        End If
+
+        ' A non-empty r is a display-relative part of the frame.
+        Dim offset As Int32 = 0
+        If r <> Rectangle.Empty Then
+            offset = r.Y * stride + r.X * 4
+            full = r.Size
+        End If
+        d.Data = New IntPtr(m_LocalBuffer(0).ToInt64 + offset)
+        d.DataPrev = New IntPtr(m_LocalBuffer(1).ToInt64 + offset)
+        d.Stride = stride
+        d.Size = full
+        Return DesktopCaptureResult.Completed
+    End Function
+
+    ''' <summary>
     ''' The duplication and textures are released before the context and device that created them.
     ''' </summary>
     Protected Overrides Sub DisposeInternal()

@@ -50,7 +50,7 @@ Public Class D3D11RenderTarget
 
     Public Sub CompleteRenderTarget()
         If m_Proxy Then
-            m_Device.GetContext.CopyRenderTarget(m_MultiSampleRenderTarget, Surface)
+            DirectCast(m_Device.GetContext, D3D11Context).CopyRenderTarget(m_MultiSampleRenderTarget, Surface)
         End If
     End Sub
 
@@ -78,7 +78,7 @@ Public Class D3D11RenderTarget
     ''' GetMaskRenderTarget must be called first, or there is nothing to copy.
     ''' </summary>
     Public Function CompleteMask() As D3D11Surface
-        m_Device.GetContext.CopyRenderTarget(m_MaskRenderTarget, m_MaskSurface)
+        DirectCast(m_Device.GetContext, D3D11Context).CopyRenderTarget(m_MaskRenderTarget, m_MaskSurface)
         Return m_MaskSurface
     End Function
 

@@ -151,6 +151,11 @@ Public Class D3D11Surface
             Return m_ShaderView
         End Get
     End Property
+    Friend ReadOnly Property Device As D3D11Device
+        Get
+            Return m_Device
+        End Get
+    End Property
     ReadOnly Property Texture As Texture2D
         Get
             Return m_Texture

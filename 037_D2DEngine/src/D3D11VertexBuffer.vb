@@ -95,6 +95,15 @@ Public Class D3D11VertexBuffer
         Public Normal As Vector3
     End Structure
 
+    ''' <summary>
+    ''' The flag the description was created with; True for closed solids such as 3D text.
+    ''' </summary>
+    Friend ReadOnly Property CullBack As Boolean
+        Get
+            Return Description.CullBack
+        End Get
+    End Property
+
     Friend ReadOnly Property Type As PrimitiveTopology
         Get
             Return m_Type

@@ -67,12 +67,16 @@ Public Class GDIHelper
     End Function
 
     Public Shared Function ToColor(ByVal f As ColorF) As Color
-        ' Channels above 1 are clamped to 1 before scaling. Example: 0.5 gives CInt(127.5), which
+        ' Channels are clamped to 0..1 before scaling. Example: 0.5 gives CInt(127.5), which
         ' rounds to even as 128.
         If f.R > 1 Then f.R = 1
         If f.G > 1 Then f.G = 1
         If f.B > 1 Then f.B = 1
         If f.A > 1 Then f.A = 1
+        If f.R < 0 Then f.R = 0
+        If f.G < 0 Then f.G = 0
+        If f.B < 0 Then f.B = 0
+        If f.A < 0 Then f.A = 0
         Return Color.FromArgb(CInt(f.A * 255), CInt(f.R * 255), CInt(f.G * 255), CInt(f.B * 255))
     End Function
 

@@ -6,8 +6,8 @@ Public Interface ID2D1TessellationSink
     ''' <summary>
     ''' trianglesCount gives the array length, via SizeParamIndex 1.
     ''' </summary>
-    Sub AddTriangles(<[In](), MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=1)> _
+    <PreserveSig()> Sub AddTriangles(<[In](), MarshalAs(UnmanagedType.LPArray, SizeParamIndex:=1)> _
                  ByVal triangles As D2D1_TRIANGLE(), _
                  ByVal trianglesCount As UInt32)
-    Function Close() As Int32
+    <PreserveSig()> Function Close() As Int32
 End Interface

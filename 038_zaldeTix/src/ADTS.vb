@@ -34,7 +34,7 @@ Public Class ADTSWriter
                 m_SampleIndex = 10
             Case 8000
                 m_SampleIndex = 11
-            Case 7250
+            Case 7350
                 m_SampleIndex = 12
             Case Else
                 Throw New VCException("Sample Rate not supported in ADTS.")
@@ -195,7 +195,7 @@ Public Class ADTSReader
                 Case 11
                     m_SampleRate = 8000
                 Case 12
-                    m_SampleRate = 7250
+                    m_SampleRate = 7350
                 Case Else
                     ' Unknown indexes give 0.
                     m_SampleRate = 0

@@ -79,7 +79,7 @@ Public Class D3D11VideoProcessor
             End If
         End If
         Dim bt2020 As UInteger = 0
-        If tstate = VCColorSpace.BT601 OrElse tstate = VCColorSpace.BT2020 Then
+        If tstate = VCColorSpace.BT709 OrElse tstate = VCColorSpace.BT2020 Then
             bt2020 = 1
         End If
         m_ColorSpace = New D3D11_VIDEO_PROCESSOR_COLOR_SPACE(0, 0, bt2020, 0, 0)

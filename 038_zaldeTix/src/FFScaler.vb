@@ -1,4 +1,4 @@
-Imports vMixCodecLibrary
+Imports zaldeTix.vMixCodecLibrary
 
 
 ''' <summary>

@@ -127,6 +127,8 @@ Public Enum TSFormatFlags
     None = 0
     CBR = 1
     FMP4 = 2
+    OutputSRT = CBR
+    PacketInput = FMP4
 End Enum
 
 Public Enum TSPacketState

@@ -1,6 +1,6 @@
 Option Strict Off
 
-Imports calneRelCodecLibrary
+Imports zaldeTix.vMixCodecLibrary
 Imports System.Threading
 
 ''' <summary>
@@ -51,7 +51,7 @@ Public Class VCMediaFile
         Private m_Buffer As IntPtr
         Private m_Length As Integer
 
-        Public Sub New(f As FFFrame, index As Integer)
+        Public Sub New(f As vMixCodecLibrary.FFFrame, index As Integer)
             m_Buffer = f.Data(index)
             ' For example, stride 1920 and height 1080 gives 2,073,600 bytes.
             m_Length = f.Stride(index) * f.Height
@@ -78,11 +78,11 @@ Public Class VCMediaFile
     Private Class MediaFrame
         Inherits VCFrame
 
-        Private m_Frame As FFFrame
+        Private m_Frame As vMixCodecLibrary.FFFrame
         Private m_Info As VCVideoInfo
         Private m_Buffers() As MediaBuffer
 
-        Public Sub New(f As FFFrame, interval As Integer)
+        Public Sub New(f As vMixCodecLibrary.FFFrame, interval As Integer)
             m_Frame = f
             m_Info = New VCVideoInfo(f.StreamIndex, GetVCVideoFormat(f.Format), New VCSize(f.Width, f.Height), interval, f.Stride, New VCRectangle(0, 0, New VCSize(f.Width, f.Height)))
 
@@ -100,7 +100,7 @@ Public Class VCMediaFile
             Return m_Buffers(index)
         End Function
 
-        Friend ReadOnly Property Reference As FFFrame
+        Friend ReadOnly Property Reference As vMixCodecLibrary.FFFrame
             Get
                 Return m_Frame
             End Get

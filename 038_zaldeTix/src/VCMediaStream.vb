@@ -1,4 +1,4 @@
-Imports vMixCodecLibrary
+Imports zaldeTix.vMixCodecLibrary
 
 ''' <summary>
 ''' Decodes queued packets on its own thread and raises FrameArrived, SamplesArrived and Completed

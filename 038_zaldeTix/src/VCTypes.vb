@@ -183,7 +183,7 @@ Public Structure VCRational
                 Case 30000
                     Return 333667
                 Case 24000
-                    Return 417888
+                    Return 417083
                 Case 60000
                     Return 166833
             End Select
@@ -203,7 +203,7 @@ Public Structure VCRational
                 Return New VCRational(1001, 60000)
             Case 333667
                 Return New VCRational(1001, 30000)
-            Case 417888
+            Case 417083
                 Return New VCRational(1001, 24000)
         End Select
 

@@ -299,16 +299,16 @@ Public Class VISCAUDPProvider
                 b(8) = &H2
                 b(9) = &H3
             Case PTZProvider.PanTiltCommand.UpRight
-                b(8) = &H1
+                b(8) = &H2
                 b(9) = &H1
             Case PTZProvider.PanTiltCommand.UpLeft
-                b(8) = &H2
+                b(8) = &H1
                 b(9) = &H1
             Case PTZProvider.PanTiltCommand.DownRight
-                b(8) = &H1
+                b(8) = &H2
                 b(9) = &H2
             Case PTZProvider.PanTiltCommand.DownLeft
-                b(8) = &H2
+                b(8) = &H1
                 b(9) = &H2
             Case PTZProvider.PanTiltCommand.Stop
                 b(8) = &H3

@@ -1,4 +1,4 @@
-// Stand-in for libomtnet, the OMT (Open Media Transport) library: discovery finds no sources and a receiver gets no frames.
+// Stand-in for libomtnet, the OMT (Open Media Transport) library: discovery finds no sources, a receiver gets no frames and no receiver connects to a sender.
 using System;
 using System.Threading;
 
@@ -13,6 +13,14 @@ namespace libomtnet
 
     public struct OMTMediaFrame
     {
+        public OMTFrameType Type;
+        public long Timestamp;
+        /// <summary>FourCC of the video data; audio is planar 32-bit float.</summary>
+        public int Codec;
+        public int SampleRate;
+        public int Channels;
+        public int SamplesPerChannel;
+        public int DataLength;
         public int Width;
         public int Height;
         public int Stride;
@@ -45,6 +53,29 @@ namespace libomtnet
         {
             Thread.Sleep(timeoutMilliseconds);
             return false;
+        }
+
+        public void Dispose()
+        {
+        }
+    }
+
+    public class OMTSend : IDisposable
+    {
+        public OMTSend(string name)
+        {
+        }
+
+        /// <summary>No receiver is reached, so the count stays 0.</summary>
+        public int Connections
+        {
+            get { return 0; }
+        }
+
+        /// <summary>Takes the frame; with no receiver it goes nowhere. Returns the bytes sent.</summary>
+        public int Send(ref OMTMediaFrame frame)
+        {
+            return 0;
         }
 
         public void Dispose()

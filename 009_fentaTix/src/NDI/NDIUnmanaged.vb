@@ -126,10 +126,9 @@ Public Class NDIUnmanaged
     End Function
     ' Tally parameters to/from the send site
     <DllImport(DLL_PATH, CallingConvention:=CallingConvention.Cdecl)>
-    <MarshalAs(UnmanagedType.U1)>
     Public Shared Function NDIlib_send_get_tally(p_instance As IntPtr,
                                                  ByRef p_tally As NDIlib_tally_t,
-                                                 timeout_in_ms As UInteger) As Boolean
+                                                 timeout_in_ms As UInteger) As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
 
 #End Region
@@ -231,17 +230,15 @@ Public Class NDIUnmanaged
     End Sub
     ' This will allow you to send metadata to this source
     <DllImport(DLL_PATH, CallingConvention:=CallingConvention.Cdecl)>
-    <MarshalAs(UnmanagedType.U1)>
     Public Shared Function NDIlib_recv_send_metadata(
         p_instance As IntPtr, ByRef p_meta_data As NDIlib_metadata_frame_t) _
-        As Boolean
+        As <MarshalAs(UnmanagedType.U1)> Boolean
     End Function
     ' Set tally parameters on the receive site
     <DllImport(DLL_PATH, CallingConvention:=CallingConvention.Cdecl)>
-    <MarshalAs(UnmanagedType.U1)>
     Public Shared Function NDIlib_recv_set_tally(p_instance As IntPtr,
                                                  ByRef p_tally As NDIlib_tally_t) _
-                                                 As Boolean
+                                                 As <MarshalAs(UnmanagedType.U1)> Boolean
 
     End Function
 #End Region

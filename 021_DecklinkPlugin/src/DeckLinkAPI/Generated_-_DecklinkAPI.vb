@@ -433,14 +433,14 @@ Public Interface IDeckLinkInputCallback
     <System.Runtime.InteropServices.PreserveSig()> _
     Function VideoInputFormatChanged(<Runtime.InteropServices.[In]()> ByVal notificationEvents As _BMDVideoInputFormatChangedEvents, _
                                    <Runtime.InteropServices.[In](), _
-Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.[Interface])> ByVal newDisplayMode As IDeckLinkDisplayMode, <Runtime.InteropServices.[In]()> ByVal detectedSignalFlags As _BMDDetectedVideoInputFormatFlags) As [Integer]
+Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.[Interface])> ByVal newDisplayMode As IDeckLinkDisplayMode, <Runtime.InteropServices.[In]()> ByVal detectedSignalFlags As _BMDDetectedVideoInputFormatFlags) As Integer
 
     '  HRESULT VideoInputFrameArrived (/* in */ IDeckLinkVideoInputFrame* videoFrame, /* in */ IDeckLinkAudioInputPacket* audioPacket);
     <System.Runtime.InteropServices.PreserveSig()> _
     Function VideoInputFrameArrived(<Runtime.InteropServices.[In](), _
  Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.[Interface])> ByVal videoFrame As IDeckLinkVideoInputFrame, _
                                    <Runtime.InteropServices.[In](), _
-Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.[Interface])> ByVal audioPacket As IDeckLinkAudioInputPacket) As [Integer]
+Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.[Interface])> ByVal audioPacket As IDeckLinkAudioInputPacket) As Integer
 
 End Interface  'IDeckLinkInputCallback 
 
@@ -542,14 +542,14 @@ Public Interface IDeckLinkMutableVideoFrame
     ''' Without it, the width would be read as a status code and the real result lost.
     ''' </summary>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.PreserveSig Or Runtime.CompilerServices.MethodImplOptions.InternalCall)> _
-    Shadows Function GetWidth() As [Integer]
+    Shadows Function GetWidth() As Integer
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.PreserveSig Or Runtime.CompilerServices.MethodImplOptions.InternalCall)> _
-    Shadows Function GetHeight() As [Integer]
+    Shadows Function GetHeight() As Integer
     ''' <summary>
     ''' GetRowBytes is the stride between the starts of consecutive rows in the GetBytes buffer.
     ''' </summary>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.PreserveSig Or Runtime.CompilerServices.MethodImplOptions.InternalCall)> _
-    Shadows Function GetRowBytes() As [Integer]
+    Shadows Function GetRowBytes() As Integer
     ''' <summary>
     ''' PreserveSig is needed because the pixel format enum is the native return value itself.
     ''' </summary>

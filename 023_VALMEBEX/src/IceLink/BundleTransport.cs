@@ -6,6 +6,7 @@ using VALMEBEX.IceLink.Rtp;
 using VALMEBEX.IceLink.Sdp;
 using VALMEBEX.IceLink.Srtp;
 using VALMEBEX.IceLink.Ice;
+using Listener = VALMEBEX.IceLink.Rtp.Listener;
 
 namespace VALMEBEX.IceLink
 {

@@ -4,7 +4,7 @@ namespace VALMEBEX.IceLink
     /// An element that accepts and produces audio frames.
     /// </summary>
     [System.Runtime.InteropServices.ComVisible(true)]
-    public interface IAudioInput : IMediaInput<IAudioOutput, IAudioInput, AudioFrame, AudioBuffer, AudioBufferCollection, AudioFormat>
+    public interface IAudioInput : IMediaInput<IAudioOutput, IAudioInput, AudioFrame, AudioBuffer, AudioBufferCollection, AudioFormat>, IAudioElement
     {
         /// <summary>
         /// The audio configuration.

@@ -59,7 +59,11 @@ namespace VALMEBEX.IceLink {
         /// <param name="tag">The tag for this log message</param>
         /// <param name="message">The message to be logged.</param>
         /// <param name="ex">An exception associated with this log.</param>
-        protected override void DoLog(DateTime timestamp, LogLevel level, string tag, string message, Exception ex) {
+        protected override void DoLog(LogEvent logEvent) {
+            DoLog(logEvent.Timestamp, logEvent.Level, logEvent.Tag, logEvent.Message, logEvent.Exception);
+        }
+
+        private void DoLog(DateTime timestamp, LogLevel level, string tag, string message, Exception ex) {
             // PRI value packs facility and severity as facility * 8 + severity; with facility 3 an
             // Error (severity 3) gives 27.
             var sev = _facility * 8 + GetSeverity(level);

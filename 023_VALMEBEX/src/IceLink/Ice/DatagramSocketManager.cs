@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using VALMEBEX.IceLink.Net;
 using VALMEBEX.IceLink.Stun.Turn;
 using System.Threading;
 using VALMEBEX.IceLink.Stun;

@@ -1,5 +1,3 @@
-using VALMEBEX.IO;
-using VALMEBEX.Net;
 
 namespace VALMEBEX.IceLink.Ice {
 	internal class StreamSendMessageArgs : SendMessageArgs {

@@ -3,9 +3,7 @@ using System.Collections.Generic;
 using VALMEBEX;
 using VALMEBEX.IceLink;
 using VALMEBEX.IceLink.Ice;
-using VALMEBEX.IceLink.Sockets;
 using VALMEBEX.IceLink.Stun;
-using VALMEBEX.IceLink.Util;
 
 namespace VALMEBEX.IceLink.Ice
 {

@@ -4,7 +4,6 @@ using System.Net.Sockets;
 using System.Threading;
 using VALMEBEX.IceLink.Stun.Ice;
 using VALMEBEX.IceLink.Stun;
-using VALMEBEX.IceLink.WebRTC;
 
 namespace VALMEBEX.IceLink.Ice
 {

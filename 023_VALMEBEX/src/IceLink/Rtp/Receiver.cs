@@ -4,6 +4,7 @@ using VALMEBEX.IceLink.Fec;
 using VALMEBEX.IceLink.Jitter;
 using VALMEBEX.IceLink.Nack;
 using VALMEBEX.IceLink.Srtp;
+using ProtectionParameters = VALMEBEX.IceLink.Srtp.ProtectionParameters;
 
 namespace VALMEBEX.IceLink.Rtp
 {

@@ -6,6 +6,7 @@ using VALMEBEX.IceLink.Diagnostics;
 using VALMEBEX.IceLink.Rtcp;
 using VALMEBEX.IceLink.Srtp;
 using Context = VALMEBEX.IceLink.Srtp.Context;
+using ProtectionParameters = VALMEBEX.IceLink.Srtp.ProtectionParameters;
 
 namespace VALMEBEX.IceLink.Rtp
 {

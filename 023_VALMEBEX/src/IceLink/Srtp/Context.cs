@@ -1,6 +1,5 @@
 using System;
 using VALMEBEX.IceLink;
-using VALMEBEX.IceLink.Crypto;
 
 namespace VALMEBEX.IceLink.Srtp
 {

@@ -1,6 +1,6 @@
 using System.Runtime.InteropServices;
 
-namespace VALMEBEX.IceLink.WebRTC
+namespace VALMEBEX.IceLink
 {
     /// <summary>
     /// A sender report control frame.

@@ -1,7 +1,7 @@
 using System;
 using System.Runtime.InteropServices;
 
-namespace VALMEBEX.IceLink.WebRTC
+namespace VALMEBEX.IceLink
 {
     /// <summary>
     /// An object that provides context when synchronizing media. For video, it must

@@ -1,6 +1,6 @@
 using System;
 
-namespace VALMEBEX.IceLink.WebRTC
+namespace VALMEBEX.IceLink
 {
     /// <summary>
     /// A manager of queued synchronization.
