@@ -20,7 +20,7 @@ Class RadioFarTally
     Sub New()
         m_Client = New UdpClient
         m_Client.EnableBroadcast = True
-        m_IP = New IPEndPoint(IPAddress.Broadcast, 9101)
+        m_IP = New IPEndPoint(IPAddress.Parse(My.Settings.RadioFarAddress), 9101)
         m_Client.Connect(m_IP)
         ' The first packet goes out with both mask bytes zero.
         m_Client.Send(m_Buffer, m_Buffer.Length)

@@ -38,4 +38,30 @@ Public Class JSONDataSourceTests
             File.Delete(szPath)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ChangedTextReloadsAndUnchangedTextDoesNot()
+        Dim szPath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".json")
+        File.WriteAllText(szPath, "{""i"":[{""a"":1}]}")
+        Try
+            Dim source As New JSONDataSource.XMLDataSource()
+            source.TimerMilliseconds = 100
+            source.Configure(New Uri(szPath))
+            source.SetCallback(Me)
+            Assert.True(m_Changed.Wait(10000))
+            m_Changed.Reset()
+            ' The tick that raised the event saves the file's stamp when it returns; let it finish first.
+            Thread.Sleep(300)
+            File.SetLastWriteTimeUtc(szPath, DateTime.UtcNow.AddMinutes(1))
+            Assert.False(m_Changed.Wait(800))
+
+            File.WriteAllText(szPath, "{""i"":[{""a"":2}]}")
+            File.SetLastWriteTimeUtc(szPath, DateTime.UtcNow.AddMinutes(2))
+            Assert.True(m_Changed.Wait(10000))
+            source.SetCallback(Nothing)
+            Assert.Equal("2", source.GetTable("JSON").Rows(0)("a").ToString())
+        Finally
+            File.Delete(szPath)
+        End Try
+    End Sub
 End Class

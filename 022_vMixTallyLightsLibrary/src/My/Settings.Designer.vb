@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")>  _
+        Public ReadOnly Property RadioFarAddress() As String
+            Get
+                Return CType(Me("RadioFarAddress"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
