@@ -15,6 +15,10 @@ Public Enum ZoomChatMessageType As Integer
     SDKChatMessageType_To_Individual_Panelist = 3
     SDKChatMessageType_To_Individual = 4
     SDKChatMessageType_To_WaitingRoomUsers = 5
+    ''' <summary>
+    ''' Chat from the meeting to the host; the host does not read the type.
+    ''' </summary>
+    Chat = 6
 End Enum
 
 ''' <summary>

@@ -228,6 +228,8 @@ Public Class ZoomInstanceClient
                 OnAnswerReceived(msg.Extra, msg.Extra2, msg.Message)
             Case ZoomNodeMessageType.TestResult
                 OnTestResult(msg.Param1)
+            Case ZoomNodeMessageType.GetStatusResult
+                OnGetStatusResult(CType(msg.Param1, ZoomStatusType), msg.Param2)
             Case ZoomNodeMessageType.UserLowerHand
                 OnUserLowerHand(msg.UserId)
             Case ZoomNodeMessageType.WindowCreated
@@ -309,7 +311,7 @@ Public Class ZoomInstanceClient
 
     Public Overrides Sub GetStatus(typ As ZoomStatusType)
         If m_Server IsNot Nothing Then
-            m_Server.SendMessage(New ZoomNodeMessage(ZoomNodeMessageType.QuestionReceived, CInt(typ)))
+            m_Server.SendMessage(New ZoomNodeMessage(ZoomNodeMessageType.GetStatus, CInt(typ)))
         End If
     End Sub
 

@@ -50,17 +50,35 @@ Public Enum ZoomNodeMessageType
     AnswerReceived = 165
     [Test] = 500
     TestResult = 510
-    ''' <summary>
-    ''' GetStatus equals QuestionReceived (160) and GetStatusResult equals AnswerReceived (165), so
-    ''' they compare equal, the first matching Select Case branch takes both, and ToString may
-    ''' return either name.
-    ''' </summary>
-    GetStatus = 160
-    GetStatusResult = 165
+    GetStatus = 161
+    GetStatusResult = 166
     ParticipantsReset = 170
     ConfigureSetting = 175
     GenericEventReceived = 180
     LanguageAvailable = 190
+    ''' <summary>
+    ''' The node's names for the same messages.
+    ''' </summary>
+    SubscribeVideo = SubscribeUser
+    UnsubscribeVideo = UnsubscribeUser
+    SharedMemoryVideoWriteCreate = SharedMemoryWriteVideoCreated
+    SharedMemoryAudioWriteCreate = SharedMemoryWriteAudioCreated
+    SharedMemoryVideoReadCreate = SharedMemoryReadVideoCreated
+    SharedMemoryAudioReadCreate = SharedMemoryReadAudioCreated
+    Chat = ChatReceived
+    VideoInit = VideoSourceInitialized
+    VideoStart = VideoSourceStarted
+    AudioStart = AudioSourceStarted
+    VideoStop = VideoSourceStopped
+    AudioStop = AudioSourceStopped
+    QuestionUp = UserRaiseHand
+    QuestionDropped = UserLowerHand
+    ShareStart = SharingStarted
+    ShareStop = SharingStopped
+    Question = QuestionReceived
+    Answer = AnswerReceived
+    GenericEvent = GenericEventReceived
+    Language = LanguageAvailable
 End Enum
 Public Enum ZoomExceptionSource
     Unknown = 0
@@ -77,6 +95,7 @@ Public Enum ZoomExceptionSource
     SendVideo = 11
     SendAudio = 12
     Pipe = 20
+    NodeInit = 21
 End Enum
 Public Enum ZoomSettingType
     ZST_NONE = 0

@@ -472,7 +472,7 @@ Public Class NodeContext
     End Sub
 
     Private Sub m_Instance_GetStatusResult(sender As Object, e As ZoomStatusEventArgs) Handles m_Instance.GetStatusResult
-        m_Node.SendMessage(New ZoomNodeMessage(ZoomNodeMessageType.Answer, e.Type, e.Status, 0))
+        m_Node.SendMessage(New ZoomNodeMessage(ZoomNodeMessageType.GetStatusResult, e.Type, e.Status, 0))
         NodeLogging.WriteInfo("GetStatusResult: " & e.Type.ToString & "," & e.Status)
     End Sub
 
