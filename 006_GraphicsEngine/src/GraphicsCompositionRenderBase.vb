@@ -225,7 +225,7 @@ Public Class GraphicsCompositionRenderBase
    ''' The comparison ignores case through ToLower. excludeObject lets an object keep its own name
    ''' when it is checked against the tree.
    ''' </summary>
-   Public Function CheckUniqueName(ByVal name As String, ByVal excludeObject As GraphicsObject) As Boolean
+   Public Function CheckUniqueName(ByVal name As String, Optional ByVal excludeObject As GraphicsObject = Nothing) As Boolean
       If m_AllowDuplicateNames Then
          Return True
       Else
