@@ -327,7 +327,7 @@ namespace VALMEBEX.IceLink
             {
                 if (this.verboseDebugMessages)
                 {
-                    this._log.Debug(String.Format("Ice transport {0} state change to {1}", transport.Id, transport.State.ToString()));
+                    _log.Debug(String.Format("Ice transport {0} state change to {1}", transport.Id, transport.State.ToString()));
                 }
 
                 // The aggregate ICE connection state is recomputed on every transport change,
@@ -348,7 +348,7 @@ namespace VALMEBEX.IceLink
                     }
                     else
                     {
-                        this._log.Debug(String.Format("Connectivity is now available with peer for connection {0}.", this.Id));
+                        _log.Debug(String.Format("Connectivity is now available with peer for connection {0}.", this.Id));
                         this.DoProcessIceTransportReconnected(transport);
                     }
                 }
@@ -453,7 +453,7 @@ namespace VALMEBEX.IceLink
                 List<Stream> streams = null;
                 if (this._StreamsForIceTransport.TryGetValue(transport.Id, out streams))
                 {
-                    this._log.Debug(String.Format("ICE transport {0} connected. Starting remaining transports on associated streams.", transport.Id));
+                    _log.Debug(String.Format("ICE transport {0} connected. Starting remaining transports on associated streams.", transport.Id));
                     foreach (Stream stream in streams)
                     {
                         if (stream.Type == StreamType.Audio || stream.Type == StreamType.Video)
@@ -624,7 +624,7 @@ namespace VALMEBEX.IceLink
         {
             if (!this.IsTerminatingOrTerminated)
             {
-                this._log.Debug(String.Format("Connectivity currently not available with peer for connection {0}.", this.Id));
+                _log.Debug(String.Format("Connectivity currently not available with peer for connection {0}.", this.Id));
             }
         }
 
@@ -657,7 +657,7 @@ namespace VALMEBEX.IceLink
         /// </summary>
         private void ProcessIceTransportDown(Ice.Transport transport)
         {
-            this._log.Debug(String.Format("IceTransport {0} shut down gracefully.", transport.Id));
+            _log.Debug(String.Format("IceTransport {0} shut down gracefully.", transport.Id));
 
             transport.OnStateChange -= this.ProcessIceTransportStateChange;
             transport.OnActiveCandidatePairChange -= this.ProcessActiveCandidatePairChange;
@@ -687,7 +687,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Gatherer transport found for Core Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Debug(message, ex);
+                _log.Debug(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.IceTransport, transport.Id);
             }
         }
@@ -851,7 +851,7 @@ namespace VALMEBEX.IceLink
                 {
                     if (!stream.UseDtls)
                     {
-                        this._log.Debug(String.Format("DTLS encryption is not supported for {0} stream {1}. DTLS transport will be disabled.", stream.Type == StreamType.Audio ? "audio" : stream.Type == StreamType.Video ? "video" : "data", stream.Id));
+                        _log.Debug(String.Format("DTLS encryption is not supported for {0} stream {1}. DTLS transport will be disabled.", stream.Type == StreamType.Audio ? "audio" : stream.Type == StreamType.Video ? "video" : "data", stream.Id));
 
                         CoreTransport rtpTransport = stream.CoreTransportRtp;
                         CoreTransport rtcpTransport = stream.CoreTransportRtcp;
@@ -1008,9 +1008,9 @@ namespace VALMEBEX.IceLink
                     // lock stops concurrent reads from generating twice.
                     if (this._LocalDtlsCertificates == null)
                     {
-                        if (this._log.IsInfoEnabled)
+                        if (_log.IsInfoEnabled)
                         {
-                            this._log.Info(String.Format("Generating {0} certificate for connection {1}...",
+                            _log.Info(String.Format("Generating {0} certificate for connection {1}...",
                                 DtlsCertificate.DefaultKeyType.ToString().ToUpper(),
                                 this.Id));
                         }
@@ -1019,13 +1019,13 @@ namespace VALMEBEX.IceLink
 
                         this._LocalDtlsCertificates = new DtlsCertificate[] { DtlsCertificate.GenerateCertificate() };
 
-                        if (this._log.IsInfoEnabled)
+                        if (_log.IsInfoEnabled)
                         {
                             long generateCertificatesMS =
                                 (ManagedStopwatch.GetTimestamp() - startedGeneratingCertificates) /
                                 Constants.TicksPerMillisecond;
 
-                            this._log.Info(String.Format("{0} certificate generated in {1}ms for connection {2}.",
+                            _log.Info(String.Format("{0} certificate generated in {1}ms for connection {2}.",
                                 DtlsCertificate.DefaultKeyType.ToString().ToUpper(),
                                 generateCertificatesMS.ToString(),
                                 this.Id));
@@ -1039,7 +1039,7 @@ namespace VALMEBEX.IceLink
                         if (this._LocalDtlsCertificates[i].IsExpiring &&
                             this._LocalDtlsCertificates[i].AutoRegenerate)
                         {
-                            this._log.Info(String.Format("Regenerating certificate for connection {0}.", this.Id));
+                            _log.Info(String.Format("Regenerating certificate for connection {0}.", this.Id));
 
                             this._LocalDtlsCertificates[i].Regenerate();
                         }
@@ -1102,7 +1102,7 @@ namespace VALMEBEX.IceLink
                         List<Stream> streams = null;
                         if (this._StreamsForDtlsTransport.TryGetValue(transport.Id, out streams))
                         {
-                            this._log.Debug(String.Format("DTLS transport {0} connected. Starting remaining transports on associated streams.", transport.Id));
+                            _log.Debug(String.Format("DTLS transport {0} connected. Starting remaining transports on associated streams.", transport.Id));
                             foreach (Stream stream in streams)
                             {
                                 if (stream.Type == StreamType.Application)
@@ -1178,7 +1178,7 @@ namespace VALMEBEX.IceLink
                             {
                                 foreach (var stream in streams)
                                 {
-                                    this._log.Debug(String.Format("DTLS transport {0} shut down expectedly. Encryption and Decryption on stream type {1} with id {2} will happen in SRTP transport.", transport.Id, stream.Type.ToString(), stream.Id));
+                                    _log.Debug(String.Format("DTLS transport {0} shut down expectedly. Encryption and Decryption on stream type {1} with id {2} will happen in SRTP transport.", transport.Id, stream.Type.ToString(), stream.Id));
                                 }
                             }
                         }
@@ -1186,7 +1186,7 @@ namespace VALMEBEX.IceLink
                         {
                             if (transport.ClosingShouldNotTriggerGlobalNonGracefulShutdown)
                             {
-                                this._log.Debug(String.Format("DTLS transport {0} shut down expectedly. Proceeding with Ice Transport shutdown.", transport.Id));
+                                _log.Debug(String.Format("DTLS transport {0} shut down expectedly. Proceeding with Ice Transport shutdown.", transport.Id));
                                 this._DtlsTransports.Remove(transport.Id);
                                 this.ProcessDtlsTransportDown(transport);
                             }
@@ -1196,7 +1196,7 @@ namespace VALMEBEX.IceLink
                                 if (state == DtlsState.Failed)
                                 {
                                     error = transport.Error;
-                                    this._log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
+                                    _log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
                                 }
                                 else
                                 {
@@ -1217,7 +1217,7 @@ namespace VALMEBEX.IceLink
                     }
                     else if (this.State == ConnectionState.Closed || this.State == ConnectionState.Failed)
                     {
-                        this._log.Debug(String.Format("DTLS transport reports being in {1} state, but connection {0} is already closed.", this.Id, state.ToString()));
+                        _log.Debug(String.Format("DTLS transport reports being in {1} state, but connection {0} is already closed.", this.Id, state.ToString()));
                         transport.OnStateChange -= this.ProcessDtlsTransportStateChange;
                     }
                 }
@@ -1317,14 +1317,14 @@ namespace VALMEBEX.IceLink
                 }
                 if (iceTransport != null)
                 {
-                    this._log.Debug(String.Format("Shutting down Ice Transport {0} for connection {1}.", iceTransport.Id, this.Id));
+                    _log.Debug(String.Format("Shutting down Ice Transport {0} for connection {1}.", iceTransport.Id, this.Id));
                     iceTransport.Stop();
                 }
             }
             catch (Exception ex)
             {
                 String message = String.Format("No Ice transport found for a core transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Debug(message, ex);
+                _log.Debug(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.DtlsTransport, transport.Id);
             }
         }
@@ -1452,7 +1452,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Dtls transport found for Reliable Data Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.SctpTransport, transport.Id);
             }
         }
@@ -1506,7 +1506,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Dtls transport found for Reliable Data Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.SctpTransport, listener.Id);
             }
         }
@@ -1611,7 +1611,7 @@ namespace VALMEBEX.IceLink
                     catch (Exception ex)
                     {
                         String message = String.Format("SCTP transport started but corresponding reliable data transport cannot be found for the data stream on connection {0}.", this.Id);
-                        this._log.Error(message, ex);
+                        _log.Error(message, ex);
                         Error error = new Error(ErrorCode.ConnectionInvalidArchitecture, ex);
                         this.ShutdownOnFailure(error, TransportType.SctpTransport, transport.Id);
                     }
@@ -1630,7 +1630,7 @@ namespace VALMEBEX.IceLink
                         if (state == SctpState.Failed)
                         {
                             error = transport.Error;
-                            this._log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
+                            _log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
                         }
                         else
                         {
@@ -1647,7 +1647,7 @@ namespace VALMEBEX.IceLink
                         }
                         else if (this.State == ConnectionState.Closed || this.State == ConnectionState.Failed)
                         {
-                            this._log.Debug(String.Format("SCTP transport reports being in {1} state, but connection {0} is already closed.", this.Id, state.ToString()));
+                            _log.Debug(String.Format("SCTP transport reports being in {1} state, but connection {0} is already closed.", this.Id, state.ToString()));
                             transport.OnStateChange -= this.ProcessSctpTransportStateChange;
                         }
                     }
@@ -1681,7 +1681,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Dtls transport found for Reliable Data Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.SctpTransport, transport.Id);
             }
         }
@@ -1743,11 +1743,11 @@ namespace VALMEBEX.IceLink
                             error = transport.Error;
                             if (error != null)
                             {
-                                this._log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
+                                _log.Error(String.Format("{0}. Connection {1} will shut down.", error.GetDescription(), this.Id));
                             }
                             else
                             {
-                                this._log.Error(String.Format("Connection {0} will shut down.", this.Id));
+                                _log.Error(String.Format("Connection {0} will shut down.", this.Id));
                             }
                         }
                         else
@@ -1768,7 +1768,7 @@ namespace VALMEBEX.IceLink
                         }
                         else if (this.State == ConnectionState.Closed || this.State == ConnectionState.Failed)
                         {
-                            this._log.Debug(String.Format("ReliableData transport reports being in {1} state, but Connection {0} is already closed.", this.Id, state.ToString()));
+                            _log.Debug(String.Format("ReliableData transport reports being in {1} state, but Connection {0} is already closed.", this.Id, state.ToString()));
                             transport.OnStateChange -= this.ProcessReliableDataTransportStateChange;
                         }
                     }
@@ -1798,7 +1798,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Sctp transport found for Reliable Data Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Debug(message, ex);
+                _log.Debug(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.ReliableDataTransport, transport.Id);
             }
         }
@@ -1976,7 +1976,7 @@ namespace VALMEBEX.IceLink
                 {
                     if (SetState(ConnectionState.Failing, error))
                     {
-                        this._log.Error(String.Format("Connection: internal transports could not be initialised: {0}", error.GetDescription()));
+                        _log.Error(String.Format("Connection: internal transports could not be initialised: {0}", error.GetDescription()));
                         this.SetState(ConnectionState.Failed);
                     }
                     return false;
@@ -1995,7 +1995,7 @@ namespace VALMEBEX.IceLink
                         {
                             if (SetState(ConnectionState.Failing, error))
                             {
-                                this._log.Error(String.Format("Cannot start gathering: {0}", error.GetDescription()));
+                                _log.Error(String.Format("Cannot start gathering: {0}", error.GetDescription()));
                                 this.SetState(ConnectionState.Failed);
                             }
                             return false;
@@ -2036,7 +2036,7 @@ namespace VALMEBEX.IceLink
                     {
                         if (SetState(ConnectionState.Failing, error))
                         {
-                            this._log.Error(String.Format("Cannot start internal transport core: {0}", error.GetDescription()));
+                            _log.Error(String.Format("Cannot start internal transport core: {0}", error.GetDescription()));
                             this.SetState(ConnectionState.Failed);
                         }
                         return false;
@@ -2497,6 +2497,7 @@ namespace VALMEBEX.IceLink
                 }
 
                 stream.BundlePolicy = this.BundlePolicy;
+                stream.IcePolicy = this.IcePolicy;
                 this.RegisterStreamWithSessionDescriptionManager(stream);
 
                 if (renegotiation)
@@ -3140,7 +3141,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("Could not assign core transport for stream {0}.", stream.Id);
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 Error error = new Error(ErrorCode.ConnectionInternalError, ex);
                 error.Exception = ex;
                 this.ShutdownOnFailure(error, TransportType.Unset, null);
@@ -3294,7 +3295,7 @@ namespace VALMEBEX.IceLink
                 this._DtlsTransports.Clear();
                 this._IceTransports.Clear();
                 String message = String.Format("Could not build core transport for connection {0}.", this.Id);
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 Error error = new Error(ErrorCode.ConnectionInternalError, ex);
                 error.Exception = ex;
                 return error;
@@ -3445,7 +3446,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("Could not shut down Dtls transport. Will attempt to shut down ICE transport.");
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.Unset, null);
             }
         }
@@ -3660,7 +3661,7 @@ namespace VALMEBEX.IceLink
                         if (state == IceGatheringState.Failed)
                         {
                             message = String.Format("Connection {0}: Gatherer {1} error {2}", this.Id, gatherer.Id, (gatherer.Error != null ? gatherer.Error.GetDescription() : "Generic gatherer error."));
-                            this._log.Error(message);
+                            _log.Error(message);
                         }
                         else
                         {
@@ -3694,7 +3695,7 @@ namespace VALMEBEX.IceLink
                     else if (this.State == ConnectionState.Closed ||
                         this.State == ConnectionState.Failed)
                     {
-                        this._log.Debug(String.Format("Gatherer reports being in {1} state, but Connection {0} is already closed.", this.Id, state.ToString()));
+                        _log.Debug(String.Format("Gatherer reports being in {1} state, but Connection {0} is already closed.", this.Id, state.ToString()));
                         gatherer.OnStateChange -= this.ProcessGathererStateChange;
                         gatherer.OnLocalCandidate -= this.ProcessNewLocalCandidate;
                     }
@@ -3883,7 +3884,7 @@ namespace VALMEBEX.IceLink
             catch (Exception ex)
             {
                 String message = String.Format("No Gatherer transport found for Core Transport while shutting down. Will attempt to close all remaining inner transports.");
-                this._log.Error(message, ex);
+                _log.Error(message, ex);
                 this.ShutdownOnFailure(new Error(ErrorCode.ConnectionInvalidArchitecture, ex), TransportType.Gatherer, gatherer.Id);
             }
 
@@ -4098,7 +4099,7 @@ namespace VALMEBEX.IceLink
                     }
                 }
 
-                this._log.Debug(String.Format("Core Transport {0} will be disabled because {1} now bundled with other stream.", disableCoreTransport.Id, streamNames));
+                _log.Debug(String.Format("Core Transport {0} will be disabled because {1} now bundled with other stream.", disableCoreTransport.Id, streamNames));
                 this._PrimaryCoreTransports.Remove(disableCoreTransport);
                 this.DisableCoreTransport(disableCoreTransport);
             }
@@ -4144,7 +4145,7 @@ namespace VALMEBEX.IceLink
 
             if (secondaryCoreTransport != null)
             {
-                this._log.Debug(String.Format("Multiplexing is supported for stream {0} of type {1}. Secondary (Rtcp) component will be disabled and related sockets will be closed.", stream.Id, stream.Type == StreamType.Audio ? "Audio" : stream.Type == StreamType.Video ? "Video" : "Data"));
+                _log.Debug(String.Format("Multiplexing is supported for stream {0} of type {1}. Secondary (Rtcp) component will be disabled and related sockets will be closed.", stream.Id, stream.Type == StreamType.Audio ? "Audio" : stream.Type == StreamType.Video ? "Video" : "Data"));
                 stream.CoreTransportRtcp = null;
                 this._SecondaryCoreTransports.Remove(secondaryCoreTransport);
                 this.DisableCoreTransport(secondaryCoreTransport);
@@ -4204,7 +4205,7 @@ namespace VALMEBEX.IceLink
         {
             get
             {
-                this._log.Warn("Getting the value of SynchronizeMediaStreams is deprecated. Use MediaStream.OutputSynchronizationDisabled instead.");
+                _log.Warn("Getting the value of SynchronizeMediaStreams is deprecated. Use MediaStream.OutputSynchronizationDisabled instead.");
                 foreach (Stream stream in this.Streams)
                 {
                     var syncableStream = (stream as ISynchronizableStream);
@@ -4217,7 +4218,7 @@ namespace VALMEBEX.IceLink
             }
             set
             {
-                this._log.Warn("Setting the value of SynchronizeMediaStreams is deprecated. Use MediaStream.OutputSynchronizationDisabled instead.");
+                _log.Warn("Setting the value of SynchronizeMediaStreams is deprecated. Use MediaStream.OutputSynchronizationDisabled instead.");
                 foreach (Stream stream in this.Streams)
                 {
                     var syncableStream = (stream as ISynchronizableStream);
@@ -4377,7 +4378,7 @@ namespace VALMEBEX.IceLink
                     var synchronizers = slaveStream.Synchronizers;
                     if (synchronizers == null || synchronizers.Length == 0)
                     {
-                        this._log.Warn(String.Format("Cannot synchronize slave {0} stream {1} rendering. Stream outputs do not contain any synchronizers.", slaveStream.Type.ToString(), slaveStream.Id));
+                        _log.Warn(String.Format("Cannot synchronize slave {0} stream {1} rendering. Stream outputs do not contain any synchronizers.", slaveStream.Type.ToString(), slaveStream.Id));
                     }
                     else
                     {
@@ -4397,7 +4398,7 @@ namespace VALMEBEX.IceLink
             var masterSynchronizers = masterStream.Synchronizers;
             if (masterSynchronizers == null)
             {
-                this._log.Warn(String.Format("Cannot synchronize master {0} stream {1} rendering. Stream outputs do not contain any synchronizers.", masterStream.Type.ToString(), masterStream.Id));
+                _log.Warn(String.Format("Cannot synchronize master {0} stream {1} rendering. Stream outputs do not contain any synchronizers.", masterStream.Type.ToString(), masterStream.Id));
             }
             else
             {
@@ -5215,7 +5216,7 @@ namespace VALMEBEX.IceLink
             {
                 if (!this.IsTerminatingOrTerminated && this.SetState(ConnectionState.Failing, error))
                 {
-                    this._log.Error(String.Format("Error encountered: {0} Causing transport: {1}. Connection will shut down.", error.GetDescription(), causingTransport.ToString()));
+                    _log.Error(String.Format("Error encountered: {0} Causing transport: {1}. Connection will shut down.", error.GetDescription(), causingTransport.ToString()));
                     this.SimpleNonGracefulShutdown();
                 }
             }

@@ -398,10 +398,10 @@ namespace VALMEBEX.IceLink
 					}
 					if (ipAddress != null)
 					{
-						var foundation1 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(CandidateType.Unknown,
+						var foundation1 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(Ice.CandidateType.Unknown,
 							ipAddress, null, ProtocolType.Unknown);
 						PrimaryRemoteCandidateFromMLine = new VALMEBEX.IceLink.Ice.Candidate(null, foundation1,
-							ProtocolType.Udp, ipAddress, port, CandidateType.Unknown);
+							ProtocolType.Udp, ipAddress, port, Ice.CandidateType.Unknown);
 					}
 
 					// does rtp description contain a=rtcp
@@ -414,10 +414,10 @@ namespace VALMEBEX.IceLink
 						// carries both components.
 						if (ipAddress != sec_connAddress || port != sec_port)
 						{
-							var foundation2 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(CandidateType.Unknown,
+							var foundation2 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(Ice.CandidateType.Unknown,
 							sec_connAddress, null, ProtocolType.Unknown);
 							SecondaryRemoteCandidateFromMLine = new VALMEBEX.IceLink.Ice.Candidate(null, foundation2,
-								ProtocolType.Udp, sec_connAddress, sec_port, CandidateType.Unknown);
+								ProtocolType.Udp, sec_connAddress, sec_port, Ice.CandidateType.Unknown);
 
 						}
 					}
@@ -442,10 +442,10 @@ namespace VALMEBEX.IceLink
 						{
 							throw new Exception("SDP description contains invalid port assignment for the default primary (RTP) candidate. Cannot identify the port for the default candidate for the secondary (RTCP) component.");
 						}
-						var foundation2 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(CandidateType.Unknown,
+						var foundation2 = VALMEBEX.IceLink.Ice.Candidate.GenerateLocalCandidateFoundation(Ice.CandidateType.Unknown,
 						ipAddress, null, ProtocolType.Unknown);
 						SecondaryRemoteCandidateFromMLine = new VALMEBEX.IceLink.Ice.Candidate(null, foundation2,
-							ProtocolType.Udp, ipAddress, secondary_port, CandidateType.Unknown);
+							ProtocolType.Udp, ipAddress, secondary_port, Ice.CandidateType.Unknown);
 					}
 				}
 			}

@@ -14,7 +14,7 @@ namespace VALMEBEX.IceLink
 
         private long _LastInvocationTime = Unset;
 
-        public ScheduledItem(Action1<ScheduledItem> defaultCallback, int delay, int interval, int lifetimeLimit, int invocationCountLimit)
+        public ScheduledItem(Action1<ScheduledItem> defaultCallback, int delay, int interval = -1, int lifetimeLimit = -1, int repeatCount = -1)
         {
             Id = Utility.GenerateId();
 
@@ -24,7 +24,7 @@ namespace VALMEBEX.IceLink
             Interval = interval;
             Delay = delay;
             InvocationLifetimeLimit = lifetimeLimit;
-            InvocationCountLimit = invocationCountLimit;
+            InvocationCountLimit = repeatCount;
             InvocationCount = 0;
 
             IntervalBackoffMultiplier = 1;

@@ -87,7 +87,7 @@ namespace VALMEBEX.IceLink
 	/// A stream of a connection: direction, encryption and the transports it runs on.
 	/// </summary>
 	[ComVisible(true)]
-	public abstract class Stream : StreamBase, IStream
+	public abstract partial class Stream : StreamBase, IStream
 	{
 		private List<Candidate> _LocalCandidates = new List<Candidate>();
 

@@ -18,6 +18,12 @@ namespace VALMEBEX.IceLink{
     
     {
         /// <summary>
+        /// The server's log, shared with subclasses such as the TURN server.
+        /// </summary>
+        protected ILog Log { get { return _Log; } }
+        private static ILog _Log = global::VALMEBEX.IceLink.Log.GetLogger(typeof(StunServer));
+
+        /// <summary>
         /// These arrays stay null until Start runs, so LocalUdpAddresses and LocalTcpAddresses
         /// throw before the first Start.
         /// </summary>

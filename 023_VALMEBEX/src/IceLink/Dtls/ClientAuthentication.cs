@@ -219,7 +219,7 @@ namespace VALMEBEX.IceLink.Dtls
     /// Wraps the library's DTLS client protocol only to log each handshake message before the base
     /// class processes or generates it.
     /// </summary>
-    internal class ClientProtocol : Org.BouncyCastle.Crypto.Tls.DtlsClientProtocol
+    internal partial class ClientProtocol : Org.BouncyCastle.Crypto.Tls.DtlsClientProtocol
     {
         public ClientProtocol() : base(new SecureRandom())
         {

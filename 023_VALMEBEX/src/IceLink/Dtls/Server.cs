@@ -864,7 +864,7 @@ namespace VALMEBEX.IceLink.Dtls
     /// Wraps the library's DTLS server protocol only to log each handshake message before the base
     /// class handles it.
     /// </summary>
-    internal class ServerProtocol : Org.BouncyCastle.Crypto.Tls.DtlsServerProtocol
+    internal partial class ServerProtocol : Org.BouncyCastle.Crypto.Tls.DtlsServerProtocol
     {
         public ServerProtocol() : base(new SecureRandom())
         {

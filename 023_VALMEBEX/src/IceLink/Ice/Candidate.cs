@@ -474,7 +474,7 @@ namespace VALMEBEX.IceLink.Ice
             stats.Priority = Priority;
             stats.Protocol = Protocol;
             stats.RelayProtocol = RelayProtocol;
-            stats.Type = Type;
+            stats.Type = (VALMEBEX.IceLink.CandidateType)Type;
             return stats;
         }
     }

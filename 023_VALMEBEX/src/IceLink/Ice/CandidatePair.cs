@@ -1267,7 +1267,7 @@ namespace VALMEBEX.IceLink.Ice
             candidatePairStats.RemoteCandidateId = Remote.Id;
             candidatePairStats.Nominated = Nominated;
             candidatePairStats.Priority = Priority;
-            candidatePairStats.State = State;
+            candidatePairStats.State = (VALMEBEX.IceLink.CandidatePairState)State;
             candidatePairStats.TransportId = transportId;
             candidatePairStats.TotalRoundTripTime = TotalRoundTripTime;
             candidatePairStats.CurrentRoundTripTime = LastRoundTripTime;

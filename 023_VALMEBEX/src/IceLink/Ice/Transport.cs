@@ -1427,15 +1427,15 @@ namespace VALMEBEX.IceLink.Ice
                             {
                                 if (this._CandidatePairCache.Count > 0)
                                 {
-                                    this._log.Debug(string.Format("ICE transport {0}: State of connectivity checks on candidate pairs:", Id));
+                                    _log.Debug(string.Format("ICE transport {0}: State of connectivity checks on candidate pairs:", Id));
                                     foreach (CandidatePair pair in this._CandidatePairCache.Values)
                                     {
-                                        this._log.Debug(string.Format("ICE transport {0}: {1} - {2}", Id, pair.ToString(), pair.State.ToString()));
+                                        _log.Debug(string.Format("ICE transport {0}: {1} - {2}", Id, pair.ToString(), pair.State.ToString()));
                                     }
                                 }
                                 else
                                 {
-                                    this._log.Debug(string.Format("ICE transport {0}: Connectivity checks could not be conducted - there were no candidate pairs.", Id));
+                                    _log.Debug(string.Format("ICE transport {0}: Connectivity checks could not be conducted - there were no candidate pairs.", Id));
                                 }
                             }
                         }

@@ -5,6 +5,7 @@ using VALMEBEX.IceLink.Jitter;
 using VALMEBEX.IceLink.Nack;
 using VALMEBEX.IceLink.Srtp;
 using ProtectionParameters = VALMEBEX.IceLink.Srtp.ProtectionParameters;
+using Context = VALMEBEX.IceLink.Srtp.Context;
 
 namespace VALMEBEX.IceLink.Rtp
 {

@@ -203,6 +203,7 @@ namespace VALMEBEX.IceLink.Sctp
 		public const int Pad = 0x8005;
 		public const int SupportedExtensionsParameter = 0x8008;
 		public const int ForwardTsnSupportedParameter = 0xc000;
+		public const int ForwardTsnSupported = 0xc000;
 	}
 
 	

@@ -2134,7 +2134,7 @@ namespace VALMEBEX.IceLink.Sctp
             // stream collection is rebuilt at the smaller count.
             if (highestPossibleNumberofOutboundStreams < this._TCB.OutboundStreams.Count)
             {
-                this._TCB.OutboundStreams = new StreamCollection(highestPossibleNumberofOutboundStreams);
+                this._TCB.OutboundStreams = new Streams(highestPossibleNumberofOutboundStreams);
             }
 
             if (this._TCB.OutboundStreams.Count == 0)

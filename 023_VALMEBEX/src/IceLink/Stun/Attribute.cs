@@ -202,7 +202,7 @@ namespace VALMEBEX.IceLink.Stun
             }
         }
 
-        protected void WritePort(DataBuffer buffer, int offset, int port)
+        protected static void WritePort(DataBuffer buffer, int offset, int port)
         {
             buffer.Write16(port, offset);
         }
@@ -210,13 +210,13 @@ namespace VALMEBEX.IceLink.Stun
         /// <summary>
         /// The plain port is written first, then XORed in place inside the output buffer.
         /// </summary>
-        protected void WriteXorPort(DataBuffer buffer, int offset, int port, DataBuffer transactionId)
+        protected static void WriteXorPort(DataBuffer buffer, int offset, int port, DataBuffer transactionId)
         {
             WritePort(buffer, offset, port);
             XorPort(buffer.Subset(offset, 2), transactionId);
         }
 
-        protected void WriteIPAddress(DataBuffer buffer, int offset, AddressType addressType, string ipAddress)
+        protected static void WriteIPAddress(DataBuffer buffer, int offset, AddressType addressType, string ipAddress)
         {
             byte[] bytes;
             try
@@ -244,7 +244,7 @@ namespace VALMEBEX.IceLink.Stun
         /// Writes the plain address, then XORs it in place; the length follows addressType, 4 or 16
         /// bytes.
         /// </summary>
-        protected void WriteXorIPAddress(DataBuffer buffer, int offset, AddressType addressType, string ipAddress, DataBuffer transactionId)
+        protected static void WriteXorIPAddress(DataBuffer buffer, int offset, AddressType addressType, string ipAddress, DataBuffer transactionId)
         {
             WriteIPAddress(buffer, offset, addressType, ipAddress);
             XorIPAddress(buffer.Subset(offset, (addressType == AddressType.IPv4 ? 4 : 16)), transactionId);

@@ -7,7 +7,7 @@ namespace VALMEBEX.IceLink.Dtls.BouncyCastle
 	/// Adds debug logging around each handshake step and otherwise leaves protocol behaviour to the
 	/// base class.
 	/// </summary>
-	internal class ClientProtocol : DtlsClientProtocol
+	internal partial class ClientProtocol : DtlsClientProtocol
 	{
 		/// <summary>
 		/// Each protocol instance gets its own random source for handshake randomness.

@@ -6,7 +6,7 @@ namespace VALMEBEX.IceLink.Dtls.BouncyCastle
 	/// <summary>
 	/// Protocol subclass that only logs each handshake step before delegating to Bouncy Castle.
 	/// </summary>
-	internal class ServerProtocol : DtlsServerProtocol
+	internal partial class ServerProtocol : DtlsServerProtocol
 	{
 		/// <summary>
 		/// Each protocol instance gets a fresh SecureRandom for handshake randoms and key

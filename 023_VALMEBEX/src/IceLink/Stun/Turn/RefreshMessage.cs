@@ -62,7 +62,7 @@ namespace VALMEBEX.IceLink.Stun.Turn
 		/// <param name="transactionId">The transaction id.</param>
 		/// <param name="success">Success.</param>
 		public RefreshResponse(DataBuffer transactionId, bool success)
-			: base(success ? MessageType.Response : MessageType.Error, transactionId)
+			: base(success ? MessageType.SuccessResponse : MessageType.ErrorResponse, transactionId)
 		{
 
 		}
