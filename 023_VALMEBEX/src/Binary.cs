@@ -4,7 +4,7 @@ using System.Collections.Generic;
 namespace VALMEBEX
 {
 	[ComVisible(true)]
-	public class Binary
+	public partial class Binary
 	{
 		public static byte[] ToBytes16(int value, bool littleEndian) {
 			byte[] buffer = new byte[2];
@@ -12,7 +12,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes16(int value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes16(int value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF00, 8);
@@ -21,6 +21,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes24(int value, bool littleEndian) {
@@ -29,7 +30,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes24(int value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes24(int value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF00, 8);
@@ -40,6 +41,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftInteger(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes32(long value, bool littleEndian) {
@@ -48,7 +50,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes32(long value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes32(long value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
@@ -61,6 +63,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes40(long value, bool littleEndian) {
@@ -69,7 +72,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes40(long value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes40(long value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
@@ -84,6 +87,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes48(long value, bool littleEndian) {
@@ -92,7 +96,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes48(long value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes48(long value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
@@ -109,6 +113,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes56(long value, bool littleEndian) {
@@ -117,7 +122,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes56(long value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes56(long value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
@@ -136,6 +141,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static byte[] ToBytes64(long value, bool littleEndian) {
@@ -144,7 +150,7 @@ namespace VALMEBEX
 			return buffer;
 		}
 		
-		public static void ToBytes64(long value, bool littleEndian, byte[] output, int outputIndex) {
+		public static byte[] ToBytes64(long value, bool littleEndian, byte[] output, int outputIndex) {
 			if (littleEndian) {
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value, 0);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
@@ -165,6 +171,7 @@ namespace VALMEBEX
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF00, 8);
 				output[outputIndex++] = (byte) BitAssistant.RightShiftLong(value & 0xFF, 0);
 			}
+			return output;
 		}
 		
 		public static int FromBytes16(byte[] input, int inputIndex, bool littleEndian) {

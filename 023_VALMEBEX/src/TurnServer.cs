@@ -987,7 +987,7 @@ namespace VALMEBEX
 #pragma warning restore 618
 				// The 8 random bytes are the RESERVATION-TOKEN. Their Base64 form is the
 				// dictionary key that a later allocate request uses to claim the held socket.
-				this.LockedRandomizer.NextBytes(reservation.Data);
+				LockedRandomizer.NextBytes(reservation.Data);
 
 				string reservationKey = Base64.EncodeBuffer(reservation);
 

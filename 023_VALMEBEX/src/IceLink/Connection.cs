@@ -2349,7 +2349,7 @@ namespace VALMEBEX.IceLink
             // role conflicts when both peers claim the same ICE role.
             byte[] bytes = new byte[8];
             LockedRandomizer.NextBytes(bytes);
-            this._IceTieBreaker = VALMEBEX.IceLink.Binary.FromBytes64(bytes, 0, false);
+            this._IceTieBreaker = VALMEBEX.Binary.FromBytes64(bytes, 0, false);
 
             this.RegisterStreams(streams, false);
         }

@@ -810,7 +810,7 @@ public abstract class ConnectionBase<TConnection> : Dynamic
 				ProcessSdpMediaDescription(stream, mediaDescription, i, isLocalDescription, description.Renegotiation);
 
 				// conduct media specific processing
-				var streamResult = stream.ProcessSdpMediaDescription(message, mediaDescription, isLocalDescription, description.IsOffer, description.Renegotiation);
+				var streamResult = stream.ProcessSdpMediaDescription(message, mediaDescription, i, isLocalDescription, description.IsOffer, description.Renegotiation);
 				// Processing stops at the first stream error, and later streams are left
 				// unprocessed.
 				if (streamResult != null) return streamResult;

@@ -80,6 +80,10 @@ namespace VALMEBEX.IceLink
 		public Error()
 		{
 		}
+		public Error(ErrorCode code)
+		{
+			Code = code;
+		}
 		public Error(ErrorCode code, System.Exception exception)
 		{
 			Code = code;

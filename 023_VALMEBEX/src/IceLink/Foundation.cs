@@ -128,9 +128,9 @@ namespace VALMEBEX.IceLink
 	/// </summary>
 	public static class Constants
 	{
-		public const long TicksPerMillisecond = 10000;
-		public const long TicksPerSecond = 10000000;
-		public const long TicksPerDay = TicksPerSecond * 86400;
+		public const int TicksPerMillisecond = 10000;
+		public const int TicksPerSecond = 10000000;
+		public const long TicksPerDay = TicksPerSecond * 86400L;
 		public const int MillisecondsPerSecond = 1000;
 		/// <summary>Length of an RTCP report block (RFC 3550 6.4.1).</summary>
 		public const int ReportBlockLength = 24;

@@ -2373,10 +2373,10 @@ namespace VALMEBEX.IceLink
 					Sdp.Rtp.MapAttribute registeredAttribute = null;
 					var payloadType = attribute.PayloadType;
 					var payloadTypeDescription = payloadType.ToString();
-					var attributeDescription = this.SessionDescriptionManager.GetAttributeDescription(attribute);
+					var attributeDescription = SessionDescriptionManager.GetAttributeDescription(attribute);
 					if (_FormatsRegisteredByOtherStreamsByPT.TryGetValue(payloadTypeDescription, out registeredAttribute))
 					{
-						var registeredAttributeDescription = this.SessionDescriptionManager.GetAttributeDescription(registeredAttribute);
+						var registeredAttributeDescription = SessionDescriptionManager.GetAttributeDescription(registeredAttribute);
 						if (attributeDescription != registeredAttributeDescription)
 						{
 							throw new Exception(string.Format("Payload type {0} was already registered for format {1}, but a stream has attempted to register another format {2} with that payload type.", payloadTypeDescription, registeredAttributeDescription, attributeDescription));
@@ -2542,8 +2542,8 @@ namespace VALMEBEX.IceLink
 						var typeDescription = format.StaticPayloadType.ToString();
 						if (_FormatsRegisteredByOtherStreamsByPT.TryGetValue(typeDescription, out registeredMapAttribute))
 						{
-							var registeredAttributeDescription = this.SessionDescriptionManager.GetAttributeDescription(registeredMapAttribute);
-							var attributeDescription = this.SessionDescriptionManager.GetAttributeDescription(value);
+							var registeredAttributeDescription = SessionDescriptionManager.GetAttributeDescription(registeredMapAttribute);
+							var attributeDescription = SessionDescriptionManager.GetAttributeDescription(value);
 							if (attributeDescription == registeredAttributeDescription)
 							{
                                 payloadType = format.StaticPayloadType;
@@ -2565,7 +2565,7 @@ namespace VALMEBEX.IceLink
                         // skip values.
                         payloadType = _RtpPayloadTypeDynamicOffset++;
 
-						var attributeDescription = this.SessionDescriptionManager.GetAttributeDescription(value);
+						var attributeDescription = SessionDescriptionManager.GetAttributeDescription(value);
 						// A format that another stream in the same session already mapped reuses
 						// that stream's payload type, so one session never gives two numbers to
 						// the same codec.

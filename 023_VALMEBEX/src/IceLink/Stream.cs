@@ -46,6 +46,35 @@ namespace VALMEBEX.IceLink
 
 		internal string ConnectionId { get; set; }
 
+		private string _MediaStreamIdentification;
+		internal string MediaStreamIdentification
+		{
+			get { return _MediaStreamIdentification; }
+			set
+			{
+				var oldValue = _MediaStreamIdentification;
+				_MediaStreamIdentification = value;
+				if (oldValue != value)
+				{
+					ProcessUpdateToMediaStreamIdentification(oldValue);
+				}
+			}
+		}
+
+		/// <summary>
+		/// The tick count (ManagedStopwatch) at which the stream became connected, or -1.
+		/// </summary>
+		internal long ConnectedTimestamp { get; private set; } = -1;
+
+		internal bool IsTerminatingOrTerminated
+		{
+			get
+			{
+				var state = State;
+				return state == StreamState.Closing || state == StreamState.Failing || state == StreamState.Closed || state == StreamState.Failed;
+			}
+		}
+
 		public event Action0 OnStateChange;
 
 		protected StreamBase(StreamType type)
@@ -61,6 +90,12 @@ namespace VALMEBEX.IceLink
 		{
 		}
 
+		protected internal virtual void ProcessUpdateToMediaStreamIdentification(string oldValue)
+		{
+		}
+
+		internal abstract Error ProcessSdpMediaDescription(Sdp.Message sdpMessage, Sdp.MediaDescription sdpMediaDescription, int index, bool isLocalDescription, bool isOffer, bool isRenegotiation);
+
 		/// <summary>
 		/// Moves the stream to a new state; returns false when the transition is not allowed.
 		/// </summary>
@@ -71,6 +106,10 @@ namespace VALMEBEX.IceLink
 				if (!_StateMachine.Transition(state))
 				{
 					return false;
+				}
+				if (state == StreamState.Connected)
+				{
+					ConnectedTimestamp = ManagedStopwatch.GetTimestamp();
 				}
 			}
 			ProcessStateChange();
@@ -148,8 +187,6 @@ namespace VALMEBEX.IceLink
 
 		internal int Index { get; set; }
 
-		internal string MediaStreamIdentification { get; set; }
-
 		internal bool Bundled { get; set; }
 
 		internal IceRole IceRole { get; set; }
@@ -157,6 +194,12 @@ namespace VALMEBEX.IceLink
 		internal IceParameters LocalIceParameters { get; set; }
 
 		internal DtlsParameters LocalDtlsParameters { get; set; }
+
+		internal IceParameters RemoteIceParameters { get; set; }
+
+		internal DtlsParameters RemoteDtlsParameters { get; set; }
+
+		public EncryptionMode EncryptionMode { get; internal set; }
 
 		internal DataBuffer LocalCryptoKey { get; set; }
 
@@ -206,28 +249,65 @@ namespace VALMEBEX.IceLink
 		{
 			lock (_LocalCandidates)
 			{
-				_LocalCandidates.RemoveAll(c => c.ComponentId == componentId);
+				_LocalCandidates.RemoveAll(c => c.SdpCandidateAttribute != null && c.SdpCandidateAttribute.ComponentId == componentId);
 			}
 		}
 
 		/// <summary>
-		/// Hands the stream's local ICE and DTLS parameters to its core transports.
+		/// Hands the stream's local DTLS parameters to the DTLS transports of its core transports.
+		/// The local ICE parameters reach the gatherers when they are created.
 		/// </summary>
 		internal void AssignLocalParametersToCoreTransports()
 		{
 			foreach (var coreTransport in new[] { CoreTransportRtp, CoreTransportRtcp })
 			{
-				if (coreTransport != null)
+				if (coreTransport != null && coreTransport.DtlsTransport != null && LocalDtlsParameters != null)
 				{
-					coreTransport.LocalIceParameters = LocalIceParameters;
-					coreTransport.LocalDtlsParameters = LocalDtlsParameters;
+					coreTransport.DtlsTransport.LocalParameters = LocalDtlsParameters;
 				}
 			}
 		}
 
 		internal abstract Sdp.MediaDescription CreateSdpMediaDescription(Sdp.Message sdpMessage, bool supportSdes, bool isOffer, bool isRenegotiation, BundlePolicy bundlePolicy);
 
-		internal abstract Error ProcessSdpMediaDescription(Sdp.Message sdpMessage, Sdp.MediaDescription sdpMediaDescription, int index, bool isLocalDescription, bool isOffer, bool isRenegotiation);
+		/// <summary>
+		/// Takes over what the media description manager negotiated for this stream.
+		/// </summary>
+		internal void UpdateProperties(bool isRenegotiation, bool isOffer, bool isLocalDescription)
+		{
+			var manager = MediaDescriptionManager as MediaDescriptionManager;
+			if (manager == null)
+			{
+				return;
+			}
+			if (isOffer)
+			{
+				IceRole = manager.IceRole;
+			}
+			EncryptionMode = manager.EncryptionMode;
+			LocalCryptoKey = manager.LocalCryptoKey;
+			LocalCryptoSalt = manager.LocalCryptoSalt;
+			RemoteCryptoKey = manager.RemoteCryptoKey;
+			RemoteCryptoSalt = manager.RemoteCryptoSalt;
+			if (!isLocalDescription)
+			{
+				RemoteIceParameters = manager.RemoteIceParameters;
+				RemoteDtlsParameters = manager.RemoteDtlsParameters;
+			}
+		}
+
+		/// <summary>
+		/// The address of the default local candidate of a core transport, or null before one is gathered.
+		/// </summary>
+		internal TransportAddress ObtainLikelyTransportAddress(CoreTransport coreTransport)
+		{
+			if (coreTransport == null || coreTransport.Gatherer == null)
+			{
+				return null;
+			}
+			var candidate = coreTransport.Gatherer.DefaultLocalCandidate;
+			return candidate == null ? null : candidate.TransportAddress;
+		}
 
 		internal virtual void Close()
 		{
@@ -242,9 +322,6 @@ namespace VALMEBEX.IceLink
 			Bundled = bundled;
 		}
 
-		protected internal virtual void ProcessUpdateToMediaStreamIdentification(string oldValue)
-		{
-		}
 	}
 
 }

@@ -167,6 +167,34 @@ namespace VALMEBEX.IceLink.Asn1
                 {
                     any = new SetOf<Any>(children.ToArray());
                 }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.IntegerType)
+                {
+                    any = new Integer(contents);
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.BitStringType)
+                {
+                    any = BitString.ParseContents(contents);
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.OctetStringType)
+                {
+                    any = new OctetString(contents);
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.NullType)
+                {
+                    any = new Null();
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.ObjectIdentifierType)
+                {
+                    any = ObjectIdentifier.ParseContents(contents);
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.PrintableStringType)
+                {
+                    any = new PrintableString(Utf8.Decode(contents, 0, contents.Length));
+                }
+                else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.GeneralizedTimeType)
+                {
+                    any = new GeneralizedTime(Any.DeserializeTimestamp(Utf8.Decode(contents, 0, contents.Length)));
+                }
                 else if (klass == (int)UniversalClass.Universal && tag == UniversalTag.UtcTimeType)
                 {
                     any = UtcTime.ParseContents(contents);
@@ -276,6 +304,232 @@ namespace VALMEBEX.IceLink.Asn1
                 bytes.AddRange(value.GetBytes());
             }
             return bytes.ToArray();
+        }
+    }
+
+    /// <summary>
+    /// A universal primitive value; the subclasses give its tag and contents.
+    /// </summary>
+    internal abstract class Primitive : Any
+    {
+        protected abstract int Tag { get; }
+
+        public override void GetProperties(out int tag, out int klass, out bool isConstructed, out bool isIndefinite)
+        {
+            tag = Tag;
+            klass = (int)UniversalClass.Universal;
+            isConstructed = false;
+            isIndefinite = false;
+        }
+    }
+
+    /// <summary>
+    /// INTEGER, kept as its unsigned big-endian magnitude. A leading zero is added on writing
+    /// when the high bit is set, so the value stays positive.
+    /// </summary>
+    internal class Integer : Primitive
+    {
+        public byte[] Value { get; set; }
+
+        public Integer(byte[] value)
+        {
+            Value = value;
+        }
+
+        public Integer(int value)
+        {
+            var bytes = new List<byte>();
+            do
+            {
+                bytes.Insert(0, (byte)value);
+                value >>= 8;
+            } while (value > 0);
+            Value = bytes.ToArray();
+        }
+
+        /// <summary>
+        /// The value as an int; only for small values such as a version.
+        /// </summary>
+        public int ToInt32()
+        {
+            int value = 0;
+            foreach (byte b in Value)
+            {
+                value = (value << 8) | b;
+            }
+            return value;
+        }
+
+        protected override int Tag { get { return UniversalTag.IntegerType; } }
+
+        public override byte[] GetContents()
+        {
+            if (Value == null || Value.Length == 0)
+            {
+                return new byte[] { 0 };
+            }
+            if (Value[0] >= 0x80)
+            {
+                var contents = new byte[Value.Length + 1];
+                BitAssistant.Copy(Value, 0, contents, 1, Value.Length);
+                return contents;
+            }
+            return Value;
+        }
+    }
+
+    /// <summary>
+    /// BIT STRING with no unused bits.
+    /// </summary>
+    internal class BitString : Primitive
+    {
+        public byte[] Value { get; set; }
+
+        public BitString(byte[] value)
+        {
+            Value = value;
+        }
+
+        protected override int Tag { get { return UniversalTag.BitStringType; } }
+
+        public override byte[] GetContents()
+        {
+            var contents = new byte[Value.Length + 1];
+            BitAssistant.Copy(Value, 0, contents, 1, Value.Length);
+            return contents;
+        }
+
+        public static BitString ParseContents(byte[] contents)
+        {
+            return new BitString(BitAssistant.SubArray(contents, 1, contents.Length - 1));
+        }
+    }
+
+    internal class OctetString : Primitive
+    {
+        public byte[] Value { get; set; }
+
+        public OctetString(byte[] value)
+        {
+            Value = value;
+        }
+
+        protected override int Tag { get { return UniversalTag.OctetStringType; } }
+
+        public override byte[] GetContents()
+        {
+            return Value;
+        }
+    }
+
+    internal class Null : Primitive
+    {
+        protected override int Tag { get { return UniversalTag.NullType; } }
+
+        public override byte[] GetContents()
+        {
+            return new byte[0];
+        }
+    }
+
+    /// <summary>
+    /// OBJECT IDENTIFIER, kept in dotted form ("1.2.840.113549.1.1.11").
+    /// </summary>
+    internal class ObjectIdentifier : Primitive
+    {
+        public string Value { get; set; }
+
+        public ObjectIdentifier(string value)
+        {
+            Value = value;
+        }
+
+        protected override int Tag { get { return UniversalTag.ObjectIdentifierType; } }
+
+        public override byte[] GetContents()
+        {
+            string[] parts = Value.Split('.');
+            var arcs = new List<long>();
+            arcs.Add(long.Parse(parts[0]) * 40 + long.Parse(parts[1]));
+            for (int i = 2; i < parts.Length; i++)
+            {
+                arcs.Add(long.Parse(parts[i]));
+            }
+            var contents = new List<byte>();
+            foreach (long arc in arcs)
+            {
+                var encoded = new List<byte>();
+                long value = arc;
+                encoded.Insert(0, (byte)(value & 0x7F));
+                for (value >>= 7; value > 0; value >>= 7)
+                {
+                    encoded.Insert(0, (byte)(0x80 | (value & 0x7F)));
+                }
+                contents.AddRange(encoded);
+            }
+            return contents.ToArray();
+        }
+
+        public static ObjectIdentifier ParseContents(byte[] contents)
+        {
+            var arcs = new List<string>();
+            long value = 0;
+            foreach (byte b in contents)
+            {
+                value = (value << 7) | (long)(b & 0x7F);
+                if ((b & 0x80) == 0)
+                {
+                    if (arcs.Count == 0)
+                    {
+                        long first = Math.Min(value / 40, 2);
+                        arcs.Add(first.ToString());
+                        arcs.Add((value - first * 40).ToString());
+                    }
+                    else
+                    {
+                        arcs.Add(value.ToString());
+                    }
+                    value = 0;
+                }
+            }
+            return new ObjectIdentifier(string.Join(".", arcs.ToArray()));
+        }
+    }
+
+    internal class PrintableString : Primitive
+    {
+        public string Value { get; set; }
+
+        public PrintableString(string value)
+        {
+            Value = value;
+        }
+
+        protected override int Tag { get { return UniversalTag.PrintableStringType; } }
+
+        public override byte[] GetContents()
+        {
+            return Utf8.Encode(Value);
+        }
+    }
+
+    /// <summary>
+    /// GeneralizedTime to the second: YYYYMMDDhhmmssZ.
+    /// </summary>
+    internal class GeneralizedTime : Primitive
+    {
+        public DateTime Value { get; set; }
+
+        public GeneralizedTime(DateTime value)
+        {
+            Value = value;
+        }
+
+        protected override int Tag { get { return UniversalTag.GeneralizedTimeType; } }
+
+        public override byte[] GetContents()
+        {
+            return Utf8.Encode(Any.SerializeTimestamp(Value, 4, 2, 2, 2, 2, 2) + "Z");
         }
     }
 }

@@ -42,7 +42,7 @@ namespace VALMEBEX.IceLink.Diagnostics
 			{
 				lock (_beginSamples)
 				{
-					_beginSamples.AddLast(new VALMEBEX.IceLink.Diagnostics.Unit<long>(this.Watch.ElapsedMilliseconds));
+					_beginSamples.AddLast(new Unit<long>(this.Watch.ElapsedMilliseconds));
 				}
 			}
 		}
@@ -54,7 +54,7 @@ namespace VALMEBEX.IceLink.Diagnostics
 			{
 				lock (_endSamples)
 				{
-					_endSamples.AddLast(new VALMEBEX.IceLink.Diagnostics.Unit<long>(this.Watch.ElapsedMilliseconds));
+					_endSamples.AddLast(new Unit<long>(this.Watch.ElapsedMilliseconds));
 				}
 			}
 		}

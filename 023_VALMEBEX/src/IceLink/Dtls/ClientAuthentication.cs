@@ -181,14 +181,14 @@ namespace VALMEBEX.IceLink.Dtls
             // Each key component is read as an unsigned big-endian value; sign 1 keeps a leading 1
             // bit from turning the number negative.
             RsaPrivateCrtKeyParameters x = new RsaPrivateCrtKeyParameters(
-                new BigInteger(1, Certificate.Key.Modulus),
-                new BigInteger(1, Certificate.Key.PublicExponent),
-                new BigInteger(1, Certificate.Key.PrivateExponent),
-                new BigInteger(1, Certificate.Key.Prime1),
-                new BigInteger(1, Certificate.Key.Prime2),
-                new BigInteger(1, Certificate.Key.Exponent1),
-                new BigInteger(1, Certificate.Key.Exponent2),
-                new BigInteger(1, Certificate.Key.Coefficient));
+                new BigInteger(1, ((RsaKey)Certificate.Key).Modulus),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PublicExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PrivateExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Coefficient));
 
             var certificateBytes = Certificate.GetBytes();
             using (var byteStream = new MemoryStream())

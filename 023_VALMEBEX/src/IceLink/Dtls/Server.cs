@@ -765,14 +765,14 @@ namespace VALMEBEX.IceLink.Dtls
 
             // Client may want an Rsa certificate to authenticate us. NB: This is an encryption certificate!
             RsaPrivateCrtKeyParameters x = new RsaPrivateCrtKeyParameters(
-                new BigInteger(1, Certificate.Key.Modulus),
-                new BigInteger(1, Certificate.Key.PublicExponent),
-                new BigInteger(1, Certificate.Key.PrivateExponent),
-                new BigInteger(1, Certificate.Key.Prime1),
-                new BigInteger(1, Certificate.Key.Prime2),
-                new BigInteger(1, Certificate.Key.Exponent1),
-                new BigInteger(1, Certificate.Key.Exponent2),
-                new BigInteger(1, Certificate.Key.Coefficient));
+                new BigInteger(1, ((RsaKey)Certificate.Key).Modulus),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PublicExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PrivateExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Coefficient));
 
             Certificate cert;
             var certificateBytes = Certificate.GetBytes();
@@ -829,14 +829,14 @@ namespace VALMEBEX.IceLink.Dtls
 
             // Client may want an Rsa certificate to authenticate us. NB: This is an encryption certificate!
             RsaPrivateCrtKeyParameters x = new RsaPrivateCrtKeyParameters(
-                new BigInteger(1, Certificate.Key.Modulus),
-                new BigInteger(1, Certificate.Key.PublicExponent),
-                new BigInteger(1, Certificate.Key.PrivateExponent),
-                new BigInteger(1, Certificate.Key.Prime1),
-                new BigInteger(1, Certificate.Key.Prime2),
-                new BigInteger(1, Certificate.Key.Exponent1),
-                new BigInteger(1, Certificate.Key.Exponent2),
-                new BigInteger(1, Certificate.Key.Coefficient));
+                new BigInteger(1, ((RsaKey)Certificate.Key).Modulus),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PublicExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).PrivateExponent),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Prime2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent1),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Exponent2),
+                new BigInteger(1, ((RsaKey)Certificate.Key).Coefficient));
 
             Certificate cert;
             var certificateBytes = Certificate.GetBytes();
