@@ -10,7 +10,7 @@ namespace VALMEBEX
 	/// conversions.
 	/// </summary>
 	[ComVisible(true)]
-	public class BitAssistant
+	public partial class BitAssistant
 	{
 		public static bool IsLittleEndian()
 		{

@@ -181,7 +181,7 @@ namespace VALMEBEX
 
             string remoteEndPoint = ipAddresses[0];
 
-            Log.InfoFormat("WebSocket address resolved to {0}.", remoteEndPoint);
+            Log.Info(String.Format("WebSocket address resolved to {0}.", remoteEndPoint));
 
             Socket = new TcpSocket(false, false, Secure);
             ReceiveBuffer = new ByteCollection();

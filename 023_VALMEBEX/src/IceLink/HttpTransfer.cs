@@ -141,7 +141,7 @@ namespace VALMEBEX.IceLink
                     {
                         if (webException.Response != null)
                         {
-                            using (Stream stream = webException.Response.GetResponseStream())
+                            using (System.IO.Stream stream = webException.Response.GetResponseStream())
                             using (StreamReader streamReader = new StreamReader(stream))
                             {
                                 string responseText = streamReader.ReadToEnd();

@@ -16,6 +16,9 @@ namespace VALMEBEX.IceLink
 
 		public event Action1<double> OnLevel;
 
+		/// <summary>Raised with each PCM buffer of the track's first output.</summary>
+		public event Action1<AudioBuffer> OnPcmBuffer;
+
 		public override string Label
 		{
 			get { return "Audio Track"; }
@@ -117,14 +120,20 @@ namespace VALMEBEX.IceLink
 
 		private void RaiseLevel(AudioFrame frame)
 		{
+			var buffer = frame.GetBuffer(AudioFormat.PcmName);
+			if (buffer == null)
+			{
+				return;
+			}
+			var onPcmBuffer = OnPcmBuffer;
+			if (onPcmBuffer != null)
+			{
+				onPcmBuffer(buffer);
+			}
 			var onLevel = OnLevel;
 			if (onLevel != null)
 			{
-				var buffer = frame.GetBuffer(AudioFormat.PcmName);
-				if (buffer != null)
-				{
-					onLevel(buffer.CalculateLevel());
-				}
+				onLevel(buffer.CalculateLevel());
 			}
 		}
 

@@ -41,7 +41,7 @@ namespace VALMEBEX.IceLink
         /// <summary>
         /// Gets the underlying Network/SSL stream.
         /// </summary>
-        public Stream Stream { get; private set; }
+        public System.IO.Stream Stream { get; private set; }
 
         /// <summary>
         /// Gets whether this is a server socket.
@@ -144,7 +144,7 @@ namespace VALMEBEX.IceLink
             _IPv6 = ipv6;
             _Secure = secure;
 
-            Socket = new Socket(IPv6 ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+            Socket = new Socket(IPv6 ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork, SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp);
 
             RaiseSocketCreated();
         }

@@ -173,7 +173,7 @@ namespace VALMEBEX.IceLink
                 _LocalIPAddress = "0.0.0.0";
             }
             _LocalPort = 0;
-            Socket = new Socket((IPv6) ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp);
+            Socket = new Socket((IPv6) ? AddressFamily.InterNetworkV6 : AddressFamily.InterNetwork, SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
             // -1 is the value every new socket starts with.
             MaxQueuedPackets = -1;
 

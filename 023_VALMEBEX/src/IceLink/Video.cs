@@ -189,6 +189,25 @@ namespace VALMEBEX.IceLink
 			Strides = GetStrides(width, format == null ? null : format.Name);
 		}
 
+		/// <summary>
+		/// Whether the (first) data buffer holds a key frame of the buffer's codec.
+		/// </summary>
+		public bool IsKeyFrame
+		{
+			get
+			{
+				var format = Format;
+				if (format == null)
+				{
+					return false;
+				}
+				if (format.IsVp8) return Vp8.Utility.IsKeyFrame(DataBuffer);
+				if (format.IsVp9) return Vp9.Utility.IsKeyFrame(DataBuffer);
+				if (format.IsH264) return H264.Utility.IsKeyFrame(DataBuffer);
+				return false;
+			}
+		}
+
 		public override VideoBuffer Clone()
 		{
 			var clone = base.Clone();
@@ -279,9 +298,9 @@ namespace VALMEBEX.IceLink
 			else if (f.IsI420 || f.IsYV12 || f.IsNV12 || f.IsNV21)
 			{
 				// BT.601 limited range.
-				var y = (byte)MathAssistant.Clamp(((66 * r + 129 * g + 25 * b + 128) >> 8) + 16, 0, 255);
-				var u = (byte)MathAssistant.Clamp(((-38 * r - 74 * g + 112 * b + 128) >> 8) + 128, 0, 255);
-				var v = (byte)MathAssistant.Clamp(((112 * r - 94 * g - 18 * b + 128) >> 8) + 128, 0, 255);
+				var y = (byte)MathAssistant.Min(MathAssistant.Max(((66 * r + 129 * g + 25 * b + 128) >> 8) + 16, 0), 255);
+				var u = (byte)MathAssistant.Min(MathAssistant.Max(((-38 * r - 74 * g + 112 * b + 128) >> 8) + 128, 0), 255);
+				var v = (byte)MathAssistant.Min(MathAssistant.Max(((112 * r - 94 * g - 18 * b + 128) >> 8) + 128, 0), 255);
 				var lumaLength = width * height;
 				var chromaLength = ((width + 1) / 2) * ((height + 1) / 2);
 				for (int i = 0; i < lumaLength; i++) data[offset + i] = y;
@@ -311,6 +330,113 @@ namespace VALMEBEX.IceLink
 				return null;
 			}
 			return new VideoBuffer(width, height, dataBuffer, f);
+		}
+
+		/// <summary>
+		/// Converts a raw picture to another raw format (RGB family, I420, YV12, NV12, NV21).
+		/// </summary>
+		public VideoBuffer Convert(VideoFormat format)
+		{
+			if (Format != null && Format.IsCompatible(format))
+			{
+				return this;
+			}
+			var target = new VideoBuffer(Width, Height, DataBuffer.Allocate(GetMinimumBufferLength(Width, Height, format.Name)), format);
+			for (var y = 0; y < Height; y++)
+			{
+				for (var x = 0; x < Width; x++)
+				{
+					int r, g, b;
+					GetPixel(x, y, out r, out g, out b);
+					target.SetPixel(x, y, r, g, b);
+				}
+			}
+			return target;
+		}
+
+		private void GetPixel(int x, int y, out int r, out int g, out int b)
+		{
+			var data = DataBuffer.Data;
+			var offset = DataBuffer.Index;
+			var bpp = GetBytesPerPixel(Format.Name);
+			if (bpp > 0)
+			{
+				int ri, gi, bi, ai;
+				GetChannelOffsets(out ri, out gi, out bi, out ai);
+				var i = offset + (y * Width + x) * bpp;
+				r = data[i + ri];
+				g = data[i + gi];
+				b = data[i + bi];
+				return;
+			}
+			int yi, ui, vi;
+			GetPlaneIndexes(x, y, out yi, out ui, out vi);
+			// BT.601 limited range.
+			var c = 298 * (data[offset + yi] - 16);
+			var d = data[offset + ui] - 128;
+			var e = data[offset + vi] - 128;
+			r = MathAssistant.Min(MathAssistant.Max((c + 409 * e + 128) >> 8, 0), 255);
+			g = MathAssistant.Min(MathAssistant.Max((c - 100 * d - 208 * e + 128) >> 8, 0), 255);
+			b = MathAssistant.Min(MathAssistant.Max((c + 516 * d + 128) >> 8, 0), 255);
+		}
+
+		private void SetPixel(int x, int y, int r, int g, int b)
+		{
+			var data = DataBuffer.Data;
+			var offset = DataBuffer.Index;
+			var bpp = GetBytesPerPixel(Format.Name);
+			if (bpp > 0)
+			{
+				int ri, gi, bi, ai;
+				GetChannelOffsets(out ri, out gi, out bi, out ai);
+				var i = offset + (y * Width + x) * bpp;
+				data[i + ri] = (byte)r;
+				data[i + gi] = (byte)g;
+				data[i + bi] = (byte)b;
+				if (ai >= 0)
+				{
+					data[i + ai] = 255;
+				}
+				return;
+			}
+			int yi, ui, vi;
+			GetPlaneIndexes(x, y, out yi, out ui, out vi);
+			data[offset + yi] = (byte)MathAssistant.Min(MathAssistant.Max(((66 * r + 129 * g + 25 * b + 128) >> 8) + 16, 0), 255);
+			// Each chroma sample covers 2x2 pixels; the top-left pixel of the block sets it.
+			if (x % 2 == 0 && y % 2 == 0)
+			{
+				data[offset + ui] = (byte)MathAssistant.Min(MathAssistant.Max(((-38 * r - 74 * g + 112 * b + 128) >> 8) + 128, 0), 255);
+				data[offset + vi] = (byte)MathAssistant.Min(MathAssistant.Max(((112 * r - 94 * g - 18 * b + 128) >> 8) + 128, 0), 255);
+			}
+		}
+
+		private void GetChannelOffsets(out int r, out int g, out int b, out int a)
+		{
+			var f = Format;
+			if (f.IsRgb || f.IsRgba) { r = 0; g = 1; b = 2; a = f.IsRgba ? 3 : -1; }
+			else if (f.IsBgr || f.IsBgra) { r = 2; g = 1; b = 0; a = f.IsBgra ? 3 : -1; }
+			else if (f.IsArgb) { r = 1; g = 2; b = 3; a = 0; }
+			else { r = 3; g = 2; b = 1; a = 0; }
+		}
+
+		// Same layout as CreateCustom: the luma plane, then the chroma plane(s) at half size.
+		private void GetPlaneIndexes(int x, int y, out int yi, out int ui, out int vi)
+		{
+			var f = Format;
+			var lumaLength = Width * Height;
+			var chromaLength = ((Width + 1) / 2) * ((Height + 1) / 2);
+			var ci = (y / 2) * ((Width + 1) / 2) + x / 2;
+			yi = y * Width + x;
+			if (f.IsNV12 || f.IsNV21)
+			{
+				ui = lumaLength + 2 * ci + (f.IsNV12 ? 0 : 1);
+				vi = lumaLength + 2 * ci + (f.IsNV12 ? 1 : 0);
+			}
+			else
+			{
+				ui = lumaLength + (f.IsI420 ? ci : chromaLength + ci);
+				vi = lumaLength + (f.IsI420 ? chromaLength + ci : ci);
+			}
 		}
 	}
 
@@ -535,6 +661,11 @@ namespace VALMEBEX.IceLink
 
 		public BasicAudioDepacketizer(AudioFormat format)
 			: base(format)
+		{
+		}
+
+		public BasicAudioDepacketizer(AudioFormat inputFormat, AudioFormat outputFormat)
+			: base(inputFormat, outputFormat)
 		{
 		}
 

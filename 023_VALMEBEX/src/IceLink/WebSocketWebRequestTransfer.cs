@@ -2,7 +2,7 @@ using System;
 using System.Threading;
 using System.Collections.Specialized;
 
-namespace VALMEBEX.IceLink
+namespace VALMEBEX
 {
 	/// <summary>
 	/// A default <c>WebSocketTransfer</c> built atop native <c>HttpWebRequest</c>.
@@ -108,7 +108,7 @@ namespace VALMEBEX.IceLink
 		/// </summary>
 		/// <param name="requestArgs">The request arguments.</param>
 		/// <param name="callback">The completion callback.</param>
-		public override void SendAsync(HttpRequestArgs requestArgs, Action1<HttpResponseArgs> callback)
+		public override void SendAsync(HttpRequestArgs requestArgs, SingleAction<HttpResponseArgs> callback)
 		{
 			try
 			{

@@ -254,7 +254,7 @@ namespace VALMEBEX.IceLink.Matroska
 			// patched, or the size would be too small.
 			FlushCluster();
 
-			var segmentSizeBytes = SerializeVariableInteger(SegmentSize, 8);
+			var segmentSizeBytes = Element.SerializeVariableInteger(SegmentSize, 8);
 			File.WriteTo(SegmentSizeOffset, segmentSizeBytes, 0, segmentSizeBytes.Length);
 		}
 

@@ -55,6 +55,7 @@ namespace VALMEBEX.IceLink.Sdp
 				throw new Exception("Attribute is session-only.");
 			}
 			_MediaAttributes.Add(attribute);
+			LinkRelatedAttributes(attribute);
 		}
 
 		public void InsertMediaAttribute(Attribute attribute, int index)
@@ -64,6 +65,31 @@ namespace VALMEBEX.IceLink.Sdp
 				throw new Exception("Attribute is session-only.");
 			}
 			_MediaAttributes.Insert(index, attribute);
+			LinkRelatedAttributes(attribute);
+		}
+
+		// Ties each rtpmap to the fmtp and rtcp-fb lines of its payload type (rtcp-fb "*" to all).
+		private void LinkRelatedAttributes(Attribute attribute)
+		{
+			foreach (var other in _MediaAttributes)
+			{
+				var map = (attribute as Rtp.MapAttribute) ?? (other as Rtp.MapAttribute);
+				var related = map == attribute ? other : attribute;
+				if (map == null || related == map)
+				{
+					continue;
+				}
+				var fmtp = related as FormatParametersAttribute;
+				if (fmtp != null && fmtp.Format == map.PayloadType && map.RelatedFormatParametersAttribute == null)
+				{
+					map.RelatedFormatParametersAttribute = fmtp;
+				}
+				var feedback = related as Rtcp.FeedbackAttribute;
+				if (feedback != null && (feedback.PayloadType == map.PayloadType || feedback.PayloadType == Rtcp.FeedbackAttribute.WildcardPayloadType))
+				{
+					map.AddRelatedRtcpFeedbackAttribute(feedback);
+				}
+			}
 		}
 
 		public bool RemoveMediaAttribute(Attribute attribute)
@@ -145,7 +171,109 @@ namespace VALMEBEX.IceLink.Sdp
 
 		public Rtp.SsrcAttribute[] GetSsrcAttributes() { return GetAttributes<Rtp.SsrcAttribute>(); }
 
+		/// <summary>
+		/// The ssrc attributes with the given attribute name (e.g. "cname").
+		/// </summary>
+		public Rtp.SsrcAttribute[] GetSsrcAttributes(string name)
+		{
+			var result = new List<Rtp.SsrcAttribute>();
+			foreach (var attribute in GetSsrcAttributes())
+			{
+				if (attribute.Name == name)
+				{
+					result.Add(attribute);
+				}
+			}
+			return result.ToArray();
+		}
+
 		public Rtp.RidAttribute[] GetRidAttributes() { return GetAttributes<Rtp.RidAttribute>(); }
+
+		/// <summary>
+		/// The rid attributes with the given direction ("send" or "recv").
+		/// </summary>
+		public Rtp.RidAttribute[] GetRidAttributes(string direction)
+		{
+			var result = new List<Rtp.RidAttribute>();
+			foreach (var attribute in GetRidAttributes())
+			{
+				if (attribute.Direction == direction)
+				{
+					result.Add(attribute);
+				}
+			}
+			return result.ToArray();
+		}
+
+		/// <summary>
+		/// Removes every payload type of a format: its rtpmap, fmtp and rtcp-fb lines and its
+		/// entry in the m-line format list.
+		/// </summary>
+		public void PurgeFormat(string formatName)
+		{
+			foreach (var map in GetRtpMapAttributes())
+			{
+				if (!string.Equals(map.FormatName, formatName, StringComparison.OrdinalIgnoreCase))
+				{
+					continue;
+				}
+				_MediaAttributes.Remove(map);
+				if (map.RelatedFormatParametersAttribute != null)
+				{
+					_MediaAttributes.Remove(map.RelatedFormatParametersAttribute);
+				}
+				foreach (var feedback in map.RelatedRtcpFeedbackAttributes)
+				{
+					if (feedback.PayloadType == map.PayloadType)
+					{
+						_MediaAttributes.Remove(feedback);
+					}
+				}
+				var formats = new List<string>(SplitFormats());
+				formats.Remove(map.PayloadType.ToString());
+				Media.FormatDescription = string.Join(" ", formats.ToArray());
+			}
+		}
+
+		/// <summary>
+		/// Moves the payload types of the named formats to the front of the m-line format list,
+		/// in the order given; the others keep their order behind them.
+		/// </summary>
+		public void OrderFormats(string[] formatNames)
+		{
+			var remaining = new List<string>(SplitFormats());
+			var ordered = new List<string>();
+			var maps = GetRtpMapAttributes();
+			foreach (var formatName in formatNames)
+			{
+				foreach (var map in maps)
+				{
+					var payloadType = map.PayloadType.ToString();
+					if (string.Equals(map.FormatName, formatName, StringComparison.OrdinalIgnoreCase) && remaining.Remove(payloadType))
+					{
+						ordered.Add(payloadType);
+					}
+				}
+			}
+			ordered.AddRange(remaining);
+			Media.FormatDescription = string.Join(" ", ordered.ToArray());
+		}
+
+		private string[] SplitFormats()
+		{
+			var formatDescription = Media.FormatDescription;
+			return string.IsNullOrEmpty(formatDescription) ? new string[0] : formatDescription.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries);
+		}
+
+		public bool IsAudio { get { return Media.MediaType == MediaType.Audio; } }
+
+		public bool IsVideo { get { return Media.MediaType == MediaType.Video; } }
+
+		public bool IsApplication { get { return Media.MediaType == MediaType.Application; } }
+
+		public bool IsMessage { get { return Media.MediaType == MediaType.Message; } }
+
+		public bool IsText { get { return Media.MediaType == MediaType.Text; } }
 
 		public Rtp.SimulcastAttribute GetSimulcastAttribute() { return GetAttribute<Rtp.SimulcastAttribute>(); }
 

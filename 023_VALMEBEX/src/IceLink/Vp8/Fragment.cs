@@ -11,6 +11,10 @@ namespace VALMEBEX.IceLink.Vp8
     {
         #region Constructors
         
+        public Fragment()
+        {
+        }
+
         /// <summary>
         /// Creates an instance of the Fragment class.
         /// </summary>

@@ -6,6 +6,10 @@ namespace VALMEBEX.IceLink.Vp9
     [System.Runtime.InteropServices.ComVisible(true)]
     public class Fragment : VideoFragment
     {
+        public Fragment()
+        {
+        }
+
         public Fragment(RtpPacketHeader header, DataBuffer dataBuffer)
         {
             var packet = Packet.Wrap(dataBuffer);
