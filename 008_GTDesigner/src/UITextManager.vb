@@ -415,21 +415,19 @@ Public Class UITextManager  : Inherits UIManagerBase
                     ' The upper bound is fixed when the loop starts, so the loop must stop
                     ' right after Remove. Continuing would index past the shortened
                     ' collection. Only the first matching decoration is removed.
+                    Dim found As Boolean = False
                     For i = 0 To .Count - 1
                         Dim d = DirectCast(.Item(i), GraphicsTextDecoration)
                         If d.Location = location Then
-                            If b.Pressed Then
-                                Exit Sub
-                            Else
-                                .Remove(d)
-                                Exit For
-                            End If
+                            found = True
+                            If Not b.Pressed Then .Remove(d)
+                            Exit For
                         End If
                     Next
 
                     ' Adds a single decoration for the location when none was found for this
                     ' object.
-                    If b.Pressed Then
+                    If b.Pressed And Not found Then
                         Dim td As New GraphicsTextDecoration
                         td.Location = location
                         .Add(td)

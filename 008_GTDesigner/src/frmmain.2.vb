@@ -15,11 +15,11 @@ Partial Public Class frmmain
 
 #Region "Animation Report"
 
-  Private Sub cmdAlignLock_PressedChanged(sender As Object, e As EventArgs)
+  Private Sub cmdAlignLock_PressedChanged(sender As Object, e As EventArgs) Handles cmdAlignLock.PressedChanged
     GraphicsEditor.AlignLock = Me.cmdAlignLock.Pressed
   End Sub
 
-  Private Sub cmdAnimationReport_Click(sender As Object, e As EventArgs)
+  Private Sub cmdAnimationReport_Click(sender As Object, e As EventArgs) Handles cmdAnimationReport.Click
     Using frm As New frmAnimationView
       frm.Fill(Me.m_Instance.Composition)
       frm.ShowDialog()
@@ -30,7 +30,7 @@ Partial Public Class frmmain
 
 #Region "Resize"
 
-  Private Sub cmdResize_Click(sender As Object, e As EventArgs)
+  Private Sub cmdResize_Click(sender As Object, e As EventArgs) Handles cmdResize.Click
     Dim format As GraphicsFormat
     Try
       ' If the user cancels the save prompt, the resize stops before anything changes.

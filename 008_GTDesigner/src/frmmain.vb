@@ -211,7 +211,7 @@ Partial Public Class frmmain
         m_Data.SetObjects(objs)
     End Sub
 
-    Private Sub pContent_ClientSizeChanged(sender As Object, e As System.EventArgs)
+    Private Sub pContent_ClientSizeChanged(sender As Object, e As System.EventArgs) Handles pContent.ClientSizeChanged
         ResizePreview()
     End Sub
 
@@ -390,7 +390,7 @@ Partial Public Class frmmain
         m_Styles = New UIStylesManager(GTMain.Factory, tStyles, mnuStyleSets, galStyles)
     End Sub
 
-    Private Sub toolRectangle_Click(sender As Object, e As System.EventArgs)
+    Private Sub toolRectangle_Click(sender As Object, e As System.EventArgs) Handles toolText.Click, toolRectangle.Click, toolEllipse.Click, toolTriangle.Click, toolRightTriangle.Click, toolImage.Click, toolText3D.Click, toolTicker.Click, toolQRCode.Click
         Try
             Dim layer = oObjects.GetFirstSelectedLayer()
 
@@ -508,7 +508,7 @@ Partial Public Class frmmain
     ''' <summary>
     ''' Each tick advances transition playback and refreshes the FPS readout.
     ''' </summary>
-    Private Sub timTick_Tick(sender As Object, e As System.EventArgs)
+    Private Sub timTick_Tick(sender As Object, e As System.EventArgs) Handles timTick.Tick
         m_Transitions.Tick()
 
         'Refresh Graphics
@@ -519,7 +519,7 @@ Partial Public Class frmmain
 #End Region
 
 #Region "Ribbon Items"
-    Private Sub cmdNew_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdNew_Click(sender As Object, e As System.EventArgs) Handles cmdNew.Click
         Try
             'Prompt to save
             If PromptSave() = False Then Exit Sub
@@ -545,7 +545,7 @@ Partial Public Class frmmain
         End Try
     End Sub
 
-    Private Sub cmdOpen_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdOpen_Click(sender As Object, e As System.EventArgs) Handles cmdOpen.Click
         Try
             'Prompt to save
             If PromptSave() = False Then Exit Sub
@@ -641,7 +641,7 @@ Partial Public Class frmmain
         End Try
     End Sub
 
-    Private Sub cmdImportPSD_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdImportPSD_Click(sender As Object, e As System.EventArgs) Handles cmdImportPSD.Click
         Try
             'Prompt to save
             If PromptSave() = False Then Exit Sub
@@ -672,7 +672,7 @@ Partial Public Class frmmain
         End Try
     End Sub
 
-    Private Sub cmdSave_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdSave_Click(sender As Object, e As System.EventArgs) Handles cmdSave.Click
         Try
             If String.IsNullOrEmpty(m_Filename) = False Then
                 SaveDocument(m_Filename)
@@ -684,7 +684,7 @@ Partial Public Class frmmain
         End Try
     End Sub
 
-    Private Sub cmdSaveAs_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdSaveAs_Click(sender As Object, e As System.EventArgs) Handles cmdSaveAs.Click
         Try
             SaveDocument()
         Catch ex As Exception
@@ -692,7 +692,7 @@ Partial Public Class frmmain
         End Try
     End Sub
 
-    Private Sub tbZoom_ValueChanged(sender As Object, e As System.EventArgs)
+    Private Sub tbZoom_ValueChanged(sender As Object, e As System.EventArgs) Handles tbZoom.ValueChanged
         ' The track bar is in percent, so a value of 150 gives Z = 1.5, and 100 is fit to window.
         Dim per As Single = tbZoom.Value / 100
 
@@ -704,11 +704,11 @@ Partial Public Class frmmain
 
 
 
-    Private Sub pctPreview_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub pctPreview_Paint(sender As Object, e As PaintEventArgs) Handles pctPreview.Paint
         If m_Instance IsNot Nothing Then m_Instance.Invalidate()
     End Sub
 
-    Private Sub cmdExportPNG_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdExportPNG_Click(sender As Object, e As System.EventArgs) Handles cmdExportPNG.Click
         Try
             'Export to PNG
             Using dlg As New System.Windows.Forms.SaveFileDialog()
@@ -775,12 +775,12 @@ Partial Public Class frmmain
     ''' Any mouse release on the preview drops back to the cursor tool, so a drawing tool is used
     ''' once per selection.
     ''' </summary>
-    Private Sub pctPreview_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub pctPreview_MouseUp(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles pctPreview.MouseUp
         UncheckAllTools()
         toolCursor.Checked = True
     End Sub
 
-    Private Sub cmdLog_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdLog_Click(sender As Object, e As System.EventArgs) Handles cmdLog.Click
         frmLog.txtLog.Text = GTMain.Log.ToString()
         ' Moves the caret to the end and scrolls to it, so the newest log lines are in view.
         frmLog.txtLog.SelectionStart = frmLog.txtLog.TextLength
@@ -800,11 +800,11 @@ Partial Public Class frmmain
         End Select
     End Sub
 
-    Private Sub cmdHelp_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdHelp_Click(sender As Object, e As System.EventArgs) Handles cmdHelp.Click
         GTMain.BrowseURL("https://help.example/graphics/" & My.Application.Info.Version.Major & "/")
     End Sub
 
-    Private Sub cmdSafeAreas_PressedChanged(sender As Object, e As System.EventArgs)
+    Private Sub cmdSafeAreas_PressedChanged(sender As Object, e As System.EventArgs) Handles cmdSafeAreas.PressedChanged
         If m_Instance IsNot Nothing Then
             m_Instance.SafeAreasVisible = cmdSafeAreas.Pressed
             m_Instance.Invalidate()
@@ -828,7 +828,7 @@ Partial Public Class frmmain
     End Sub
 
 #Region "Pan"
-    Private Sub ContentHScroll_Scroll(sender As Object, e As System.EventArgs)
+    Private Sub ContentHScroll_Scroll(sender As Object, e As System.EventArgs) Handles ContentHScroll.Scroll
         If IsUpdating() Then Exit Sub
 
         'Get the new pan
@@ -841,7 +841,7 @@ Partial Public Class frmmain
         ResizePreview()
     End Sub
 
-    Private Sub ContentVScroll_ValueChanged(sender As Object, e As System.EventArgs)
+    Private Sub ContentVScroll_ValueChanged(sender As Object, e As System.EventArgs) Handles ContentVScroll.ValueChanged
         If IsUpdating() Then Exit Sub
 
         'Get the new pan
@@ -854,7 +854,7 @@ Partial Public Class frmmain
         ResizePreview()
     End Sub
 
-    Private Sub cmdFitWindow_Click(sender As Object, e As System.EventArgs)
+    Private Sub cmdFitWindow_Click(sender As Object, e As System.EventArgs) Handles cmdFitWindow.Click
         FitToWindow()
     End Sub
 
@@ -893,11 +893,11 @@ Partial Public Class frmmain
         End If
     End Sub
 
-    Private Sub pObjectsHolder_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub pObjectsHolder_Paint(sender As Object, e As PaintEventArgs) Handles pObjectsHolder.Paint
 
     End Sub
 
-    Private Sub pObjectsHolder_Resize(sender As Object, e As EventArgs)
+    Private Sub pObjectsHolder_Resize(sender As Object, e As EventArgs) Handles pObjectsHolder.Resize
 
     End Sub
 End Class
