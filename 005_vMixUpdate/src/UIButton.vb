@@ -1,4 +1,4 @@
-Friend Class UIButton
+Public Class UIButton
     Inherits System.Windows.Forms.Button
 
     Private m_Painting As Boolean = False
@@ -201,14 +201,14 @@ Friend Class UIButton
 
 End Class
 
-Friend Class UIButtonProperty
+Public Class UIButtonProperty
     Protected m_Button As UIButton
     Public Sub New(ByVal b As UIButton)
         m_Button = b
     End Sub
 End Class
 
-Friend Class UIButtonValues
+Public Class UIButtonValues
     Inherits UIButtonProperty
 
     Public Sub New(ByVal b As UIButton)
@@ -261,7 +261,7 @@ Friend Class UIButtonValues
     End Property
 End Class
 
-Friend Class UIButtonState
+Public Class UIButtonState
     Inherits UIButtonProperty
 
     Public Sub New(ByVal b As UIButton)
@@ -281,7 +281,7 @@ Friend Class UIButtonState
     End Property
 End Class
 
-Friend Class UIButtonContent
+Public Class UIButtonContent
     Inherits UIButtonProperty
 
     Public Sub New(ByVal b As UIButton)
@@ -295,7 +295,7 @@ Friend Class UIButtonContent
     End Property
 End Class
 
-Friend Class UIButtonShortText
+Public Class UIButtonShortText
     Inherits UIButtonProperty
 
     Public Sub New(ByVal b As UIButton)
