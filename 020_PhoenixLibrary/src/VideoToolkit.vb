@@ -5,6 +5,12 @@ Public Class FrameBuffer
     Public Timestamp As Long
     Public Format As FrameFormat
 
+    Public Sub New(ByVal w As Integer, ByVal h As Integer, ByVal p() As FramePlane, ByVal f As FrameFormat)
+        Size = New Size(w, h)
+        Planes = p
+        Format = f
+    End Sub
+
     Public ReadOnly Property Width As Integer
         Get
             Return Size.Width
@@ -38,6 +44,13 @@ Public Class UYVYBuffer
     Public NativeBuffer As IntPtr
     Public TimestampTicks As Long
     Public Stride As Integer
+
+    Public Sub New(ByVal w As Integer, ByVal h As Integer, ByVal str As Integer, ByVal b() As Byte, ByVal p As IntPtr)
+        Size = New Size(w, h)
+        Stride = str
+        Buffer = b
+        NativeBuffer = p
+    End Sub
 
     Public ReadOnly Property TimestampRtp As Long
         Get

@@ -75,6 +75,7 @@ Public MustInherit Class WebRTCInstance
         UpdateStats(m_AudioReceiveStatistics)
         UpdateStats(m_VideoSendStatistics)
         UpdateStats(m_AudioSendStatistics)
+        CheckBuffers()
     End Sub
 
     ''' <summary>

@@ -35,7 +35,7 @@ Friend Class DirectVideoSource
 		End Get
 	End Property
 
-	Public Sub Send(data As PhoenixLibrary.WebRTCData, sz As Size, systemTimestamp As Int64)
+	Public Sub Send(data As PhoenixLibrary.WebRTCData, sz As System.Drawing.Size, systemTimestamp As Int64)
 		Dim inputBuffer As VideoBuffer = New VideoBuffer(sz.Width, sz.Height, VALMEBEX.IceLink.DataBuffer.Wrap(data.Data, data.Index, data.Length), m_EncodedVideoFormat)
 
 		Dim f As VideoFrame = New VALMEBEX.IceLink.VideoFrame()

@@ -4,6 +4,7 @@ Imports PhoenixLibrary
 
 Friend Class NACKHandler
 	Const rtpTransportName As String = "get_RtpTransport"
+	Const rtpSenderName As String = "get_FirstSender"
 	Const resendName As String = "ResendRtpPacket"
 
 	Private m_rtpTransportMethod As MethodInfo
@@ -22,18 +23,21 @@ Friend Class NACKHandler
 		Return Nothing
 	End Function
 
-	Private m_rtpTransport As Object = Nothing
+	Private m_rtpSender As Object = Nothing
 	Private m_resendMethod As MethodInfo = Nothing
 	''' <summary>
-	''' Repeated on every resend attempt; if the getter returns Nothing, the previously found
-	''' transport and method stay in use.
+	''' Repeated on every resend attempt; if a getter returns Nothing, the previously found
+	''' sender and method stay in use. The resend method is the transport's sender's.
 	''' </summary>
 	Private Sub TryGetResendMethod()
 		If m_rtpTransportMethod IsNot Nothing Then
 			Dim rtpTransportObject As Object = m_rtpTransportMethod.Invoke(m_VideoStream, Nothing)
 			If rtpTransportObject IsNot Nothing Then
-				m_rtpTransport = rtpTransportObject
-				m_resendMethod = GetMethod(rtpTransportObject, resendName)
+				Dim rtpSenderObject As Object = GetMethod(rtpTransportObject, rtpSenderName).Invoke(rtpTransportObject, Nothing)
+				If rtpSenderObject IsNot Nothing Then
+					m_rtpSender = rtpSenderObject
+					m_resendMethod = GetMethod(rtpSenderObject, resendName)
+				End If
 			End If
 		End If
 	End Sub
@@ -87,7 +91,7 @@ Friend Class NACKHandler
 
 						If m_resendMethod IsNot Nothing Then
 							For Each n As Integer In nackList
-								m_resendMethod.Invoke(m_rtpTransport, New Object() {n})
+								m_resendMethod.Invoke(m_rtpSender, New Object() {n})
 							Next
 
 							m_ResentPacketsCount += nackList.Count

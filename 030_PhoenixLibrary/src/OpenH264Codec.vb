@@ -553,8 +553,8 @@ Public Class OpenH264Codec
         m_SP.iStride(0) = frame.Width
         m_SP.iStride(1) = frame.Width / 2
         m_SP.iStride(2) = frame.Width / 2
-        ' For example, a Timestamp of 10,000,000 becomes 1000.
-        m_SP.uiTimeStamp = frame.Timestamp / 10000
+        ' For example, a TimestampTicks of 10,000,000 becomes 1000.
+        m_SP.uiTimeStamp = frame.TimestampTicks / 10000
 
         If DoKeyFrame() Then
             Dim ForceIntraFrame As EncoderForceIntraFrame = Marshal.GetDelegateForFunctionPointer(m_EncoderTbl.ForceIntraFrame, GetType(EncoderForceIntraFrame))

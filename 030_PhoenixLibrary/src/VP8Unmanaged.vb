@@ -102,6 +102,15 @@ Public Class VP8Unmanaged
     End Function
 
     ''' <summary>
+    ''' Result codes of Decode, with the values libvpx gives them.
+    ''' </summary>
+    Public Enum vpx_codec_err_t
+        VPX_CODEC_OK = 0
+        VPX_CODEC_UNSUP_BITSTREAM = 5
+        VPX_CODEC_CORRUPT_FRAME = 7
+    End Enum
+
+    ''' <summary>
     ''' UYVY is packed at 2 bytes per pixel; I420 has a full-size Y plane and U and V planes at half
     ''' width and half height. Example: 640x480 gives a UYVY stride of 1280, Y stride 640 and U/V
     ''' stride 320.

@@ -42,6 +42,22 @@ Friend Class WebRTCHost
 
     End Function
 
+    ''' <summary>
+    ''' Turns STUN on or off for the session; like ValidateSession, any failure yields False.
+    ''' </summary>
+    Public Shared Function SetSTUN(ByVal authenticationKey As String, ByVal key As String, ByVal enabled As Boolean) As Boolean
+        Try
+            Dim wc As New WebClientTimeout(TIMEOUT)
+            Dim str As String = wc.DownloadString(WebRTCConstants.HOST_URL & "webrtc.ashx?C=SetSTUN&A=" & authenticationKey & "&K=" & key & "&E=" & If(enabled, "1", "0"))
+            Return True
+
+        Catch ex As Exception
+            Return False
+
+        End Try
+
+    End Function
+
     Public Sub New(ByVal key As String, ByVal authenticationKey As String, ByVal serverMode As Boolean)
         Try
             m_AuthKey = authenticationKey
