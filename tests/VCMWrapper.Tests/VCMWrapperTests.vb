@@ -16,4 +16,16 @@ Public Class VCMWrapperTests
         Assert.Equal(VCM.RGB24, VCM.GUIDToFourCC(MediaSubType.RGB24))
         Assert.Equal(VCM.UYVY, VCM.GUIDToFourCC(MediaSubType.UYVY))
     End Sub
+
+    <Fact>
+    Public Sub UYVYBecomesYUY2()
+        Dim frame As IntPtr = Marshal.AllocHGlobal(8)
+        Marshal.Copy(New Byte() {&H80, 16, &H81, 17, &H82, 18, &H83, 19}, 0, frame, 8)
+        Using c As New UYVY2YUY2Converter(2, 2)
+            Dim result(7) As Byte
+            Marshal.Copy(c.Convert(frame), result, 0, 8)
+            Assert.Equal(New Byte() {16, &H80, 17, &H81, 18, &H82, 19, &H83}, result)
+        End Using
+        Marshal.FreeHGlobal(frame)
+    End Sub
 End Class
