@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 ''' events delivered through a callback.
 ''' </summary>
 Public Class vMixZoomPluginUnmanaged
-    Private Const PLUGIN_DLL As String = "vMixZoomPlugin.dll"
+    Private Const PLUGIN_DLL As String = "ZoomPlugin.dll"
 
     Public Enum SDKERR As Integer
         SDKERR_SUCCESS = 0
