@@ -337,17 +337,17 @@ Public Class ZCamProvider
         ' b(6) and b(7) carry the direction pair; 3 in both is the None (stop) case.
         Select Case pt
             Case PTZProvider.PanTiltCommand.Left
-                b(6) = &H3
-                b(7) = &H1
-            Case PTZProvider.PanTiltCommand.Right
-                b(6) = &H3
-                b(7) = &H2
-            Case PTZProvider.PanTiltCommand.Up
                 b(6) = &H1
                 b(7) = &H3
-            Case PTZProvider.PanTiltCommand.Down
+            Case PTZProvider.PanTiltCommand.Right
                 b(6) = &H2
                 b(7) = &H3
+            Case PTZProvider.PanTiltCommand.Up
+                b(6) = &H3
+                b(7) = &H1
+            Case PTZProvider.PanTiltCommand.Down
+                b(6) = &H3
+                b(7) = &H2
             Case PTZProvider.PanTiltCommand.UpLeft
                 b(6) = &H1
                 b(7) = &H1

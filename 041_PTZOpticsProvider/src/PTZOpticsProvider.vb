@@ -75,10 +75,10 @@ Public Class PTZOpticsProvider
                 _S(b)
                 m_FocusManual = True
             Case FocusCommand.Far
-                b = New Byte() {&H81, &H1, &H4, &H8, CByte(&H30 + s), &HFF}
+                b = New Byte() {&H81, &H1, &H4, &H8, CByte(&H20 + s), &HFF}
                 _S(b)
             Case FocusCommand.Near
-                b = New Byte() {&H81, &H1, &H4, &H8, CByte(&H20 + s), &HFF}
+                b = New Byte() {&H81, &H1, &H4, &H8, CByte(&H30 + s), &HFF}
                 _S(b)
             Case FocusCommand.Stop
                 b = New Byte() {&H81, &H1, &H4, &H8, &H0, &HFF}

@@ -13,6 +13,7 @@ Public Class CameraState
     Public ZoomSpeed As Single
     Public FocusSpeed As Single
     Public FocusManual As Boolean
+    Public FocusMoved As String = "" ' direction of the last focus drive: far or near
     Public Tally As Integer
     Private m_Last As DateTime = DateTime.UtcNow
 

@@ -20,7 +20,7 @@ Module Program
             Thread.Sleep(1000)
             SyncLock state
                 state.Update()
-                Console.WriteLine("pan {0:0.000} tilt {1:0.000} zoom {2:0.000} focus {3:0.000} tally {4}", state.Pan, state.Tilt, state.Zoom, state.Focus, state.Tally)
+                Console.WriteLine("pan {0:0.000} tilt {1:0.000} zoom {2:0.000} focus {3:0.000} {5} tally {4}", state.Pan, state.Tilt, state.Zoom, state.Focus, state.Tally, state.FocusMoved)
             End SyncLock
         End While
     End Sub

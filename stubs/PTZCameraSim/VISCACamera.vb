@@ -76,8 +76,9 @@ Public Class VISCACamera
                 State.Pan = 0 : State.Tilt = 0 : State.PanSpeed = 0 : State.TiltSpeed = 0
             Case &H10407 ' zoom 00 stop, 2p tele, 3p wide
                 State.ZoomSpeed = Drive(m(4))
-            Case &H10408 ' focus 00 stop, 2p up, 3p down
-                State.FocusSpeed = Drive(m(4))
+            Case &H10408 ' focus 00 stop, 2p far (position falls), 3p near (position rises)
+                State.FocusSpeed = -Drive(m(4))
+                If State.FocusSpeed <> 0 Then State.FocusMoved = If(State.FocusSpeed < 0, "far", "near")
             Case &H10447 ' zoom direct, with focus when 13 bytes long
                 State.Zoom = FromNibbles(m, 4) / 32767.0F
                 If m.Length = 13 Then State.Focus = FromNibbles(m, 8) / 32767.0F

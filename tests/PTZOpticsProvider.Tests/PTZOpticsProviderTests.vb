@@ -51,6 +51,7 @@ Public Class PTZOpticsProviderTests
         m_Provider.Focus(FocusCommand.Stop, 0)
         Dim p = m_Provider.GetPosition()
         Assert.True(p.Pan < -0.05F AndAlso p.Tilt > 0.05F AndAlso p.Zoom > 0.05F AndAlso p.Focus > 0.05F)
+        Assert.Equal("near", m_Camera.State.FocusMoved)
         Thread.Sleep(200)
         Dim q = m_Provider.GetPosition()
         Assert.Equal({p.Pan, p.Tilt, p.Zoom, p.Focus}, {q.Pan, q.Tilt, q.Zoom, q.Focus})

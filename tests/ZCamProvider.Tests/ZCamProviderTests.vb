@@ -39,6 +39,25 @@ Public Class ZCamProviderTests
         Assert.Equal({0.0F, 0.0F}, {m_Camera.State.Pan, m_Camera.State.Tilt})
     End Sub
 
+    ''' <summary>Right drives pan only, Down tilt only.</summary>
+    <Fact>
+    Public Sub StraightDirectionsMoveOneAxis()
+        Dim s = m_Camera.State
+        m_Provider.PanTilt(PanTiltCommand.Right, 0.5F, 0.5F)
+        Thread.Sleep(300)
+        m_Provider.PanTilt(PanTiltCommand.None, 0, 0)
+        m_Provider.GetPosition()
+        Dim pan = s.Pan
+        Assert.True(pan > 0.05F)
+        Assert.Equal(0.0F, s.Tilt)
+        m_Provider.PanTilt(PanTiltCommand.Down, 0.5F, 0.5F)
+        Thread.Sleep(300)
+        m_Provider.PanTilt(PanTiltCommand.None, 0, 0)
+        m_Provider.GetPosition()
+        Assert.True(s.Tilt < -0.05F)
+        Assert.Equal(pan, s.Pan)
+    End Sub
+
     <Fact>
     Public Sub ContinuousMovesStopAndHome()
         m_Provider.PanTilt(PanTiltCommand.DownLeft, 0.5F, 0.5F)
