@@ -2,10 +2,12 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Does the host's part for the NDI library: sends a test pattern from one NDISend, finds it,
-''' receives it in-process with NDIReceiveProxy, sets tally and prints what arrives.
+''' receives it in-process with NDIReceiveProxy, sets tally and prints what arrives. With a number
+''' of seconds as argument it then goes on sending the pattern at its frame rate for that long, so that
+''' other programs find it.
 ''' </summary>
 Module Program
-    Sub Main()
+    Sub Main(args As String())
         Using send As New NDISend("Example")
             Dim src As NDISource
             Using find As New NDIFind(True)
@@ -17,17 +19,7 @@ Module Program
                 recv.SendTally(True, False)
                 Console.WriteLine("Connections: " & send.Connections())
 
-                ' Eight vertical colour bars, 320x180 BGRA.
-                Dim bars As Integer() = {&HFFFFFFFF, &HFFFFFF00, &HFF00FFFF, &HFF00FF00, &HFFFF00FF, &HFFFF0000, &HFF0000FF, &HFF000000}
-                Dim pixels(320 * 180 - 1) As Integer
-                For i As Integer = 0 To pixels.Length - 1
-                    pixels(i) = bars((i Mod 320) \ 40)
-                Next
-                Dim video As New NDIFrame With {.type = NDIFrameType.Video, .xres_samplerate = 320, .yres_channels = 180,
-                    .fourcc_no_samples = NDIFourCC.BGRA, .stride = 1280, .progressive = True, .aspect_ratio = 16 / 9.0F}
-                video.FrameRate = 25
-                video.data = Marshal.AllocHGlobal(pixels.Length * 4)
-                Marshal.Copy(pixels, 0, video.data, pixels.Length)
+                Dim video As NDIFrame = ColourBars()
                 Try
                     send.Send(video)
                     Dim meta As Byte() = Text.Encoding.UTF8.GetBytes("<example frame=""1""/>" & vbNullChar)
@@ -51,6 +43,31 @@ Module Program
                 Dim back As NDIFrame = send.Receive(1000)
                 If back IsNot Nothing Then Console.WriteLine("Sender got: " & back.GetXML())
             End Using
+
+            If args.Length > 0 Then
+                Dim bars As NDIFrame = ColourBars()
+                Dim sw As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+                While sw.Elapsed.TotalSeconds < Double.Parse(args(0))
+                    send.Send(bars)
+                    Threading.Thread.Sleep(1000 \ 25)
+                End While
+                Marshal.FreeHGlobal(bars.data)
+            End If
         End Using
     End Sub
+
+    ''' <summary>Eight vertical colour bars, 320x180 BGRA at 25 frames a second.</summary>
+    Private Function ColourBars() As NDIFrame
+        Dim bars As Integer() = {&HFFFFFFFF, &HFFFFFF00, &HFF00FFFF, &HFF00FF00, &HFFFF00FF, &HFFFF0000, &HFF0000FF, &HFF000000}
+        Dim pixels(320 * 180 - 1) As Integer
+        For i As Integer = 0 To pixels.Length - 1
+            pixels(i) = bars((i Mod 320) \ 40)
+        Next
+        Dim video As New NDIFrame With {.type = NDIFrameType.Video, .xres_samplerate = 320, .yres_channels = 180,
+            .fourcc_no_samples = NDIFourCC.BGRA, .stride = 1280, .progressive = True, .aspect_ratio = 16 / 9.0F}
+        video.FrameRate = 25
+        video.data = Marshal.AllocHGlobal(pixels.Length * 4)
+        Marshal.Copy(pixels, 0, video.data, pixels.Length)
+        Return video
+    End Function
 End Module

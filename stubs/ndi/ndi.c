@@ -1,12 +1,20 @@
-/* Stand-in for the NDI runtime (Processing.NDI.Lib.dll): senders, finders and receivers of one process, no network. */
+/* Stand-in for the NDI runtime (Processing.NDI.Lib.dll): senders, finders and receivers on this machine. A receiver joins a
+   sender of its own process directly; a sender also listens on 127.0.0.1 (the port in its address) and lists itself in
+   /tmp/ndi-standin-<uid>/<port>, so that finders and receivers of other processes reach it over TCP. */
 /* A sender's connection metadata may hold <capabilities ptz="true" recording="true" web_control="URL"/>; PTZ calls
    report the receiver's PTZ state to the sender as <ptz .../> metadata. */
+#include <arpa/inet.h>
+#include <dirent.h>
+#include <errno.h>
 #include <pthread.h>
+#include <signal.h>
 #include <stdbool.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <sys/socket.h>
+#include <sys/stat.h>
 #include <time.h>
 #include <unistd.h>
 
@@ -22,7 +30,7 @@ typedef struct { int length; int64_t timecode; char *p_data; } meta_t;
 typedef struct { bool on_program, on_preview; } tally_t;
 typedef struct { int64_t start_time, last_time; } rec_times_t;
 
-enum { T_NONE = 0, T_VIDEO = 1, T_AUDIO = 2, T_META = 3 };
+enum { T_NONE = 0, T_VIDEO = 1, T_AUDIO = 2, T_META = 3, T_TALLY = 4, T_HELLO = 5 };
 enum { FOURCC_UYVY = 0x59565955, FOURCC_BGRA = 0x41524742, FOURCC_BGRX = 0x58524742 };
 enum { BW_METADATA_ONLY = -10, BW_AUDIO_ONLY = 10, COLOR_BGRX_BGRA = 0 };
 #define MAX_QUEUE 64
@@ -32,6 +40,7 @@ typedef struct { item_t *head, *tail; int count; } queue_t;
 
 typedef struct sender {
     char *name, *short_name, url[32];
+    int listen_fd; pthread_t listener;
     queue_t in;                 /* metadata from receivers */
     char **conn_meta; int n_conn_meta;
     tally_t last_tally; struct sender *next;
@@ -42,6 +51,7 @@ typedef struct receiver {
     int color_format, bandwidth; queue_t q; tally_t tally;
     float pan, tilt, zoom, focus, pan_speed, tilt_speed, zoom_speed, focus_speed; bool auto_focus;
     bool recording; int64_t rec_start; char *rec_file;
+    int fd; bool proxy, closed; pthread_t thread;   /* the TCP connection of a sender in another process */
     struct receiver *next;
 } receiver_t;
 
@@ -51,7 +61,6 @@ static pthread_mutex_t g_lock = PTHREAD_MUTEX_INITIALIZER;
 static pthread_cond_t g_cond = PTHREAD_COND_INITIALIZER;
 static sender_t *g_senders;
 static receiver_t *g_receivers;
-static int g_next_port = 5961;
 
 static int64_t now_100ns(void) {
     struct timespec t; clock_gettime(CLOCK_REALTIME, &t);
@@ -107,8 +116,89 @@ static bool capability_on(sender_t *s, const char *attr) {
     char *v = capability(s, attr); bool on = v && strcmp(v, "true") == 0; free(v); return on;
 }
 
+/* ---- across processes: each item goes as a header holding the frame's fields, then its data and metadata text ---- */
+typedef struct { int type, len; union { video_t v; audio_t a; meta_t m; tally_t t; int hello[2]; } u; } wire_t;
+
+static bool send_all(int fd, const void *p, size_t n) {
+    while (n) { ssize_t k = send(fd, p, n, MSG_NOSIGNAL); if (k <= 0) return false; p = (const char *)p + k; n -= k; }
+    return true;
+}
+static bool recv_all(int fd, void *p, size_t n) {
+    while (n) { ssize_t k = recv(fd, p, n, 0); if (k <= 0) return false; p = (char *)p + k; n -= k; }
+    return true;
+}
+static bool send_item(int fd, const item_t *it) {
+    wire_t w = { it->type }; const char *data = NULL, *text = NULL; size_t n = 0, tn = 0;
+    if (it->type == T_VIDEO) { w.u.v = it->v; data = (char *)it->v.p_data; n = (size_t)it->v.line_stride * it->v.yres; text = it->v.p_metadata; }
+    else if (it->type == T_AUDIO) { w.u.a = it->a; data = (char *)it->a.p_data; n = (size_t)it->a.channel_stride * it->a.no_channels; }
+    else if (it->type == T_META) { w.u.m = it->m; data = it->m.p_data; n = strlen(data) + 1; }
+    if (text) tn = strlen(text) + 1;
+    w.len = (int)(n + tn);
+    return send_all(fd, &w, sizeof w) && send_all(fd, data, n) && send_all(fd, text, tn);
+}
+/* Reads one item; tally and hello carry their values in w only. NULL when the connection ends. */
+static item_t *recv_item(int fd, wire_t *w) {
+    if (!recv_all(fd, w, sizeof *w) || w->len < 0) return NULL;
+    char *buf = malloc((size_t)w->len + 1);
+    if (!recv_all(fd, buf, w->len)) { free(buf); return NULL; }
+    buf[w->len] = 0;
+    item_t *it = calloc(1, sizeof(item_t));
+    it->type = w->type;
+    if (w->type == T_VIDEO) {
+        size_t n = (size_t)w->u.v.line_stride * w->u.v.yres;
+        it->v = w->u.v; it->v.p_data = (uint8_t *)buf; it->v.p_metadata = (size_t)w->len > n ? strdup(buf + n) : NULL;
+    } else if (w->type == T_AUDIO) { it->a = w->u.a; it->a.p_data = (float *)buf; it->a.p_metadata = NULL; }
+    else if (w->type == T_META) { it->m = w->u.m; it->m.p_data = buf; }
+    else free(buf);
+    return it;
+}
+
+static void registry_dir(char *buf, size_t n) { snprintf(buf, n, "/tmp/ndi-standin-%d", (int)getuid()); }
+/* Next sender that another running process lists; entries of ended processes are removed. */
+static bool registry_next(DIR *d, const char *dir, int *port, char *name, size_t n) {
+    struct dirent *e; char path[300], fmt[32]; int pid;
+    snprintf(fmt, sizeof fmt, "%%d\n%%%zu[^\n]", n - 1);
+    while ((e = readdir(d))) {
+        if ((*port = atoi(e->d_name)) <= 0) continue;
+        snprintf(path, sizeof path, "%s/%s", dir, e->d_name);
+        FILE *f = fopen(path, "r"); if (!f) continue;
+        bool ok = fscanf(f, fmt, &pid, name) == 2; fclose(f);
+        if (!ok || pid == getpid()) continue;
+        if (kill(pid, 0) != 0 && errno != EPERM) { unlink(path); continue; }
+        return true;
+    }
+    return false;
+}
+
+/* Receiving side: the frames a sender of another process writes go to the receiver's queue. */
+static void *remote_reader(void *p) {
+    receiver_t *r = p; wire_t w; item_t *it;
+    while ((it = recv_item(r->fd, &w))) {
+        pthread_mutex_lock(&g_lock);
+        push(&r->q, it);
+        pthread_mutex_unlock(&g_lock);
+    }
+    return NULL;
+}
+static void connect_remote(receiver_t *r) {
+    char dir[64], name[512], url[32]; int port; DIR *d;
+    registry_dir(dir, sizeof dir);
+    if (!(d = opendir(dir))) return;
+    while (r->fd < 0 && registry_next(d, dir, &port, name, sizeof name)) {
+        snprintf(url, sizeof url, "127.0.0.1:%d", port);
+        if (!(r->want_name ? strcmp(r->want_name, name) == 0 : r->want_url && strcmp(r->want_url, url) == 0)) continue;
+        struct sockaddr_in a = { .sin_family = AF_INET, .sin_port = htons(port), .sin_addr.s_addr = htonl(INADDR_LOOPBACK) };
+        int fd = socket(AF_INET, SOCK_STREAM, 0);
+        wire_t w = { T_HELLO }; w.u.hello[0] = r->color_format; w.u.hello[1] = r->bandwidth;
+        if (connect(fd, (struct sockaddr *)&a, sizeof a) != 0 || !send_all(fd, &w, sizeof w)) { close(fd); continue; }
+        r->fd = fd;
+        pthread_create(&r->thread, NULL, remote_reader, r);
+    }
+    closedir(d);
+}
+
 static void try_connect(receiver_t *r) {
-    if (r->src) return;
+    if (r->src || r->proxy) return;
     for (sender_t *s = g_senders; s; s = s->next) {
         if ((r->want_name && strcmp(r->want_name, s->name) == 0) || (!r->want_name && r->want_url && strcmp(r->want_url, s->url) == 0)) {
             r->src = s;
@@ -117,6 +207,68 @@ static void try_connect(receiver_t *r) {
             return;
         }
     }
+    if (r->fd < 0) connect_remote(r);
+}
+
+/* Sending side: a connection from another process is a receiver in the list whose queue a thread writes to the socket. */
+static void *proxy_writer(void *p) {
+    receiver_t *r = p;
+    pthread_mutex_lock(&g_lock);
+    while (!r->closed) {
+        WAIT_UNTIL(r->q.head || r->closed, 1000);
+        item_t *it = pop(&r->q);
+        if (!it) continue;
+        pthread_mutex_unlock(&g_lock);
+        bool ok = send_item(r->fd, it);
+        free_item(it);
+        pthread_mutex_lock(&g_lock);
+        if (!ok) break;
+    }
+    pthread_mutex_unlock(&g_lock);
+    shutdown(r->fd, SHUT_RDWR);
+    return NULL;
+}
+static void *proxy_reader(void *p) {
+    receiver_t *r = p; wire_t w; item_t *it = recv_item(r->fd, &w); pthread_t writer; bool alive = false;
+    if (it && w.type == T_HELLO) {
+        r->color_format = w.u.hello[0]; r->bandwidth = w.u.hello[1];
+        pthread_mutex_lock(&g_lock);
+        for (sender_t *s = g_senders; s; s = s->next) alive |= s == r->src;
+        if (alive) {
+            r->next = g_receivers; g_receivers = r;
+            for (int i = 0; i < r->src->n_conn_meta; i++) push(&r->q, meta_item(r->src->conn_meta[i], now_100ns()));
+        }
+        pthread_mutex_unlock(&g_lock);
+    }
+    if (it) free_item(it);
+    if (alive) {
+        pthread_create(&writer, NULL, proxy_writer, r);
+        while ((it = recv_item(r->fd, &w))) {
+            pthread_mutex_lock(&g_lock);
+            if (w.type == T_TALLY) { r->tally = w.u.t; pthread_cond_broadcast(&g_cond); }
+            else if (w.type == T_META && r->src) { push(&r->src->in, it); it = NULL; }
+            pthread_mutex_unlock(&g_lock);
+            if (it) free_item(it);
+        }
+        pthread_mutex_lock(&g_lock);
+        r->closed = true;
+        for (receiver_t **pp = &g_receivers; *pp; pp = &(*pp)->next) if (*pp == r) { *pp = r->next; break; }
+        clear(&r->q);
+        pthread_cond_broadcast(&g_cond);
+        pthread_mutex_unlock(&g_lock);
+        pthread_join(writer, NULL);
+    }
+    close(r->fd); free(r);
+    return NULL;
+}
+static void *sender_listen(void *p) {
+    sender_t *s = p; int fd; pthread_t t;
+    while ((fd = accept(s->listen_fd, NULL, NULL)) >= 0) {
+        receiver_t *r = calloc(1, sizeof(receiver_t));
+        r->src = s; r->fd = fd; r->proxy = true;
+        pthread_create(&t, NULL, proxy_reader, r); pthread_detach(t);
+    }
+    return NULL;
 }
 
 bool NDIlib_initialize(void) { return true; }
@@ -133,17 +285,24 @@ void NDIlib_find_destroy(void *p) {
     for (int i = 0; i < f->count; i++) { free((void *)f->list[i].p_ndi_name); free((void *)f->list[i].p_ip_address); }
     free(f->list); free(f);
 }
-/* Every sender lives in this process, so all are local sources. */
+static void add_source(finder_t *f, const char *name, const char *url) {
+    f->list = realloc(f->list, sizeof(source_t) * (f->count + 1));
+    f->list[f->count].p_ndi_name = strdup(name); f->list[f->count++].p_ip_address = strdup(url);
+}
+/* Every sender runs on this machine, so all are local sources: this process's first, then those of the others. */
 const source_t *NDIlib_find_get_current_sources(void *p, int *n) {
     finder_t *f = p;
     pthread_mutex_lock(&g_lock);
     for (int i = 0; i < f->count; i++) { free((void *)f->list[i].p_ndi_name); free((void *)f->list[i].p_ip_address); }
     free(f->list); f->list = NULL; f->count = 0;
     if (f->show_local) {
-        for (sender_t *s = g_senders; s; s = s->next) f->count++;
-        f->list = calloc(f->count ? f->count : 1, sizeof(source_t));
-        int i = 0;
-        for (sender_t *s = g_senders; s; s = s->next, i++) { f->list[i].p_ndi_name = strdup(s->name); f->list[i].p_ip_address = strdup(s->url); }
+        char dir[64], name[512], url[32]; int port; DIR *d;
+        for (sender_t *s = g_senders; s; s = s->next) add_source(f, s->name, s->url);
+        registry_dir(dir, sizeof dir);
+        if ((d = opendir(dir))) {
+            while (registry_next(d, dir, &port, name, sizeof name)) { snprintf(url, sizeof url, "127.0.0.1:%d", port); add_source(f, name, url); }
+            closedir(d);
+        }
     }
     pthread_mutex_unlock(&g_lock);
     *n = f->count;
@@ -158,8 +317,17 @@ void *NDIlib_send_create(const send_create_t *c) {
     s->short_name = strdup(c->p_ndi_name);
     s->name = malloc(strlen(host) + strlen(c->p_ndi_name) + 4);
     sprintf(s->name, "%s (%s)", host, c->p_ndi_name);
+    struct sockaddr_in a = { .sin_family = AF_INET, .sin_addr.s_addr = htonl(INADDR_LOOPBACK) }; socklen_t an = sizeof a;
+    char path[128]; FILE *f;
+    s->listen_fd = socket(AF_INET, SOCK_STREAM, 0);
+    bind(s->listen_fd, (struct sockaddr *)&a, sizeof a); listen(s->listen_fd, 8);
+    getsockname(s->listen_fd, (struct sockaddr *)&a, &an);
+    snprintf(s->url, sizeof s->url, "127.0.0.1:%d", ntohs(a.sin_port));
+    pthread_create(&s->listener, NULL, sender_listen, s);
+    registry_dir(path, sizeof path); mkdir(path, 0700);
+    snprintf(path + strlen(path), sizeof path - strlen(path), "/%d", ntohs(a.sin_port));
+    if ((f = fopen(path, "w"))) { fprintf(f, "%d\n%s\n", (int)getpid(), s->name); fclose(f); }
     pthread_mutex_lock(&g_lock);
-    snprintf(s->url, sizeof s->url, "127.0.0.1:%d", g_next_port++);
     s->next = g_senders; g_senders = s;
     for (receiver_t *r = g_receivers; r; r = r->next) try_connect(r);
     pthread_mutex_unlock(&g_lock);
@@ -174,10 +342,15 @@ void NDIlib_send_clear_connection_metadata(void *p) {
 }
 void NDIlib_send_destroy(void *p) {
     sender_t *s = p; if (!s) return;
+    char path[128];
+    registry_dir(path, sizeof path);
+    snprintf(path + strlen(path), sizeof path - strlen(path), "/%s", strchr(s->url, ':') + 1);
+    unlink(path);
+    shutdown(s->listen_fd, SHUT_RDWR); pthread_join(s->listener, NULL); close(s->listen_fd);
     NDIlib_send_clear_connection_metadata(s);
     pthread_mutex_lock(&g_lock);
     for (sender_t **pp = &g_senders; *pp; pp = &(*pp)->next) if (*pp == s) { *pp = s->next; break; }
-    for (receiver_t *r = g_receivers; r; r = r->next) if (r->src == s) r->src = NULL;
+    for (receiver_t *r = g_receivers; r; r = r->next) if (r->src == s) { r->src = NULL; if (r->proxy) shutdown(r->fd, SHUT_RDWR); }
     clear(&s->in);
     pthread_cond_broadcast(&g_cond);
     pthread_mutex_unlock(&g_lock);
@@ -299,7 +472,7 @@ void *NDIlib_recv_create_v3(const recv_create_v3_t *c) {
     if (!c || (!c->source.p_ndi_name && !c->source.p_ip_address)) return NULL;
     receiver_t *r = calloc(1, sizeof(receiver_t));
     r->want_name = dup_str(c->source.p_ndi_name); r->want_url = dup_str(c->source.p_ip_address);
-    r->color_format = c->color_format; r->bandwidth = c->bandwidth; r->auto_focus = true;
+    r->color_format = c->color_format; r->bandwidth = c->bandwidth; r->auto_focus = true; r->fd = -1;
     pthread_mutex_lock(&g_lock);
     r->next = g_receivers; g_receivers = r;
     try_connect(r);
@@ -308,6 +481,7 @@ void *NDIlib_recv_create_v3(const recv_create_v3_t *c) {
 }
 void NDIlib_recv_destroy(void *p) {
     receiver_t *r = p; if (!r) return;
+    if (r->fd >= 0) { shutdown(r->fd, SHUT_RDWR); pthread_join(r->thread, NULL); close(r->fd); }
     pthread_mutex_lock(&g_lock);
     for (receiver_t **pp = &g_receivers; *pp; pp = &(*pp)->next) if (*pp == r) { *pp = r->next; break; }
     clear(&r->q);
@@ -341,8 +515,10 @@ void NDIlib_recv_free_string(void *p, char *s) { free(s); }
 bool NDIlib_recv_send_metadata(void *p, const meta_t *m) {
     receiver_t *r = p;
     pthread_mutex_lock(&g_lock);
-    bool ok = r->src != NULL;
-    if (ok) push(&r->src->in, meta_item(m->p_data ? m->p_data : "", m->timecode));
+    bool ok = r->src != NULL || r->fd >= 0;
+    item_t *it = meta_item(m->p_data ? m->p_data : "", m->timecode);
+    if (r->src) push(&r->src->in, it);
+    else { if (ok) ok = send_item(r->fd, it); free_item(it); }
     pthread_mutex_unlock(&g_lock);
     return ok;
 }
@@ -350,6 +526,8 @@ bool NDIlib_recv_set_tally(void *p, const tally_t *t) {
     receiver_t *r = p;
     pthread_mutex_lock(&g_lock);
     r->tally = *t;
+    wire_t w = { T_TALLY }; w.u.t = *t;
+    if (r->fd >= 0) send_all(r->fd, &w, sizeof w);
     pthread_cond_broadcast(&g_cond);
     pthread_mutex_unlock(&g_lock);
     return true;

@@ -49,4 +49,41 @@ Public Class fentaTixTests
             If Directory.Exists(dir) Then Directory.Delete(dir, True)
         End Try
     End Sub
+
+    ''' <summary>The source is the example's colour bars, sent by another process.</summary>
+    <Fact>
+    Public Sub HelperSavesAThumbnailOfASourceInAnotherProcess()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim example As String = Path.Combine(Path.GetDirectoryName(GetType(fentaTixTests).Assembly.Location), "../../../../examples/NDIExample/bin/Debug/NDIExample.exe")
+        Dim sender As Process = Process.Start(New ProcessStartInfo("mono", """" & example & """ 30") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Try
+            Dim address As String = Nothing
+            Dim sw As Stopwatch = Stopwatch.StartNew()
+            Using find As New NDIFind(True)
+                While address Is Nothing AndAlso sw.ElapsedMilliseconds < 10000
+                    Thread.Sleep(200)
+                    address = find.GetSources().Where(Function(s) s.SourceName = "Example").Select(Function(s) s.IPAddress).FirstOrDefault()
+                End While
+            End Using
+            Assert.NotNull(address)
+            Dim png As String = Path.Combine(dir, New String(address.Where(Function(ch) Char.IsDigit(ch)).ToArray()) & ".png")
+
+            Dim helper As New Thread(Sub() Program.Main({dir})) With {.IsBackground = True}
+            helper.Start()
+            While Not File.Exists(png) AndAlso sw.ElapsedMilliseconds < 25000
+                Thread.Sleep(100)
+            End While
+            Thread.Sleep(500)
+
+            Dim bars As Integer() = {&HFFFFFFFF, &HFFFFFF00, &HFF00FFFF, &HFF00FF00, &HFFFF00FF, &HFFFF0000, &HFF0000FF, &HFF000000}
+            Using bmp As New Bitmap(png)
+                For i As Integer = 0 To 7
+                    Assert.Equal(bars(i), bmp.GetPixel(i * 20 + 10, 45).ToArgb())
+                Next
+            End Using
+        Finally
+            If Not sender.HasExited Then sender.Kill()
+            If Directory.Exists(dir) Then Directory.Delete(dir, True)
+        End Try
+    End Sub
 End Class
