@@ -324,13 +324,13 @@ void *NDIlib_send_create(const send_create_t *c) {
     getsockname(s->listen_fd, (struct sockaddr *)&a, &an);
     snprintf(s->url, sizeof s->url, "127.0.0.1:%d", ntohs(a.sin_port));
     pthread_create(&s->listener, NULL, sender_listen, s);
-    registry_dir(path, sizeof path); mkdir(path, 0700);
-    snprintf(path + strlen(path), sizeof path - strlen(path), "/%d", ntohs(a.sin_port));
-    if ((f = fopen(path, "w"))) { fprintf(f, "%d\n%s\n", (int)getpid(), s->name); fclose(f); }
     pthread_mutex_lock(&g_lock);
     s->next = g_senders; g_senders = s;
     for (receiver_t *r = g_receivers; r; r = r->next) try_connect(r);
     pthread_mutex_unlock(&g_lock);
+    registry_dir(path, sizeof path); mkdir(path, 0700);
+    snprintf(path + strlen(path), sizeof path - strlen(path), "/%d", ntohs(a.sin_port));
+    if ((f = fopen(path, "w"))) { fprintf(f, "%d\n%s\n", (int)getpid(), s->name); fclose(f); }
     return s;
 }
 void NDIlib_send_clear_connection_metadata(void *p) {
