@@ -54,13 +54,14 @@ Public Class GDIContext
     End Sub
 
     ''' <summary>
-    ''' Draws the source at its own size from the destination's top-left; destination pixels outside
-    ''' that area are left as they were.
+    ''' Copies the source at its own size to the destination's top-left, replacing the pixels there;
+    ''' destination pixels outside that area are left as they were.
     ''' </summary>
     Public Overrides Sub CopySurface(ByVal src As GraphicsSurface, ByVal dst As GraphicsSurface)
         Dim dst_sf As GDISurface = DirectCast(dst, GDISurface)
         Dim src_sf As GDISurface = DirectCast(src, GDISurface)
         Using g As Graphics = Graphics.FromImage(dst_sf.Bitmap)
+            g.CompositingMode = CompositingMode.SourceCopy
             g.DrawImage(src_sf.Bitmap, Point.Empty)
         End Using
     End Sub

@@ -32,12 +32,29 @@ Module Program
             End If
             Using i
                 Dim d As IGraphicsData = i.Composition.GetData()
-                Console.WriteLine("Fields: " & String.Join(", ", d.GetNames()))
+                Dim names() As String = d.GetNames()
+                Console.WriteLine("Fields: " & String.Join(", ", names))
+                For Each kv As String() In fields
+                    If Array.IndexOf(names, kv(0)) < 0 Then
+                        Console.Error.WriteLine("No field " & kv(0) & "; the fields are: " & String.Join(", ", names))
+                        Return 1
+                    End If
+                Next
                 d.BeginUpdate()
                 For Each kv As String() In fields
                     d.GetItem(kv(0)).Value = kv(1)
                 Next
                 d.EndUpdate()
+                ' The render thread applies the values from its task queue: the batch on its next
+                ' pass, each object's items on the pass after. Two tasks queued in turn behind them
+                ' wait for both, so the snapshot and the frames show the new values.
+                For k As Integer = 1 To 2
+                    Using w As New GraphicsDelegateTask(Sub()
+                                                        End Sub)
+                        i.Composition.AddTask(w)
+                        w.WaitForComplete(Threading.Timeout.Infinite)
+                    End Using
+                Next
 
                 Dim still As String = IO.Path.Combine(outDir, "snapshot.png")
                 i.SaveSnapshot(still)
@@ -72,7 +89,8 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' A lower third: a dark bar with the text field Title1 on it, both fading in over one second.
+    ''' A lower third: a dark bar with the text Title1 (field Title1.Text) on it, both fading in
+    ''' over one second.
     ''' </summary>
     Private Sub MakeTitle(ByVal c As GraphicsComposition)
         Dim layer As LayerObject = DirectCast(c.Objects(0), LayerObject)

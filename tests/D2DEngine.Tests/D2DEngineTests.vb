@@ -106,6 +106,34 @@ Public Class D2DEngineTests
     End Sub
 
     <Fact>
+    Public Sub MemoryDestinationFramesShowAFlyingBoxOnce()
+        Dim widths As New List(Of Integer)
+        Using f As New GDIFactory(New GraphicsRational(25, 1))
+            Dim text As TextObject = Nothing
+            Using i As GraphicsInstance = CreateTitle(f, text)
+                Dim st As GraphicsStoryboard = i.Composition.GetStoryboard(GraphicsEventType.TransitionIn)
+                Dim fly As GraphicsAnimationBuilder = st.Create("Fly")
+                fly.Object = "Box1"
+                st.Animations.Add(fly)
+                Using m As New GraphicsMemoryDestination(f.Device)
+                    i.AddDestination(m)
+                    Dim t As GraphicsTimeline = i.Composition.BeginStoryboard(GraphicsEventType.TransitionIn)
+                    ' The pool's surfaces come round again every 5 frames, so a frame drawn over an
+                    ' earlier one would show the box twice on the row through it.
+                    While widths.Count < 40 AndAlso (Not t.StoppedOrHolding OrElse m.ReadyCount > 0)
+                        Using b As Bitmap = GDIHelper.ToBitmap(m.Lock())
+                            widths.Add(Enumerable.Range(0, 400).Count(Function(x) b.GetPixel(x, 150).A > 0))
+                        End Using
+                        m.Unlock()
+                    End While
+                    i.RemoveDestination(m)
+                End Using
+            End Using
+        End Using
+        Assert.InRange(widths.Max, 150, 202)
+    End Sub
+
+    <Fact>
     Public Sub ThumbnailIsScaledPng()
         Using f As New GDIFactory(New GraphicsRational(25, 1))
             Dim text As TextObject = Nothing
