@@ -152,30 +152,30 @@ namespace VALMEBEX
 		}
 		public int Read16()
 		{
-			// Reads 2 bytes into a 4-byte buffer. The Binary decoder gets that buffer at offset 0
-			// with LittleEndian.
-			return Binary.FromBytes16(GetValue32(2), 0, LittleEndian);
+			// Reads 2 bytes into a 4-byte buffer. The Binary decoder gets that buffer at the offset
+			// where the bytes landed, with LittleEndian.
+			return Binary.FromBytes16(GetValue32(2), LittleEndian ? 0 : 2, LittleEndian);
 		}
 		public int Read24()
 		{
-			return Binary.FromBytes24(GetValue32(3), 0, LittleEndian);
+			return Binary.FromBytes24(GetValue32(3), LittleEndian ? 0 : 1, LittleEndian);
 		}
 		public long Read32()
 		{
 			// Widths from 4 to 8 bytes read into an 8-byte buffer and return a long.
-			return Binary.FromBytes32(GetValue64(4), 0, LittleEndian);
+			return Binary.FromBytes32(GetValue64(4), LittleEndian ? 0 : 4, LittleEndian);
 		}
 		public long Read40()
 		{
-			return Binary.FromBytes40(GetValue64(5), 0, LittleEndian);
+			return Binary.FromBytes40(GetValue64(5), LittleEndian ? 0 : 3, LittleEndian);
 		}
 		public long Read48()
 		{
-			return Binary.FromBytes48(GetValue64(6), 0, LittleEndian);
+			return Binary.FromBytes48(GetValue64(6), LittleEndian ? 0 : 2, LittleEndian);
 		}
 		public long Read56()
 		{
-			return Binary.FromBytes56(GetValue64(7), 0, LittleEndian);
+			return Binary.FromBytes56(GetValue64(7), LittleEndian ? 0 : 1, LittleEndian);
 		}
 		public long Read64()
 		{

@@ -343,7 +343,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The integer.</returns>
         public int Read16()
         {
-            return Binary.FromBytes16(GetValue32(2), 0, LittleEndian);
+            return Binary.FromBytes16(GetValue32(2), LittleEndian ? 0 : 2, LittleEndian);
         }
 
         /// <summary>
@@ -352,7 +352,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The integer.</returns>
         public int Read24()
         {
-            return Binary.FromBytes24(GetValue32(3), 0, LittleEndian);
+            return Binary.FromBytes24(GetValue32(3), LittleEndian ? 0 : 1, LittleEndian);
         }
 
         /// <summary>
@@ -361,7 +361,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The long.</returns>
         public long Read32()
         {
-            return Binary.FromBytes32(GetValue64(4), 0, LittleEndian);
+            return Binary.FromBytes32(GetValue64(4), LittleEndian ? 0 : 4, LittleEndian);
         }
 
         /// <summary>
@@ -370,7 +370,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The long.</returns>
         public long Read40()
         {
-            return Binary.FromBytes40(GetValue64(5), 0, LittleEndian);
+            return Binary.FromBytes40(GetValue64(5), LittleEndian ? 0 : 3, LittleEndian);
         }
 
         /// <summary>
@@ -379,7 +379,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The long.</returns>
         public long Read48()
         {
-            return Binary.FromBytes48(GetValue64(6), 0, LittleEndian);
+            return Binary.FromBytes48(GetValue64(6), LittleEndian ? 0 : 2, LittleEndian);
         }
 
         /// <summary>
@@ -388,7 +388,7 @@ namespace VALMEBEX.IceLink
         /// <returns>The long.</returns>
         public long Read56()
         {
-            return Binary.FromBytes56(GetValue64(7), 0, LittleEndian);
+            return Binary.FromBytes56(GetValue64(7), LittleEndian ? 0 : 1, LittleEndian);
         }
 
         /// <summary>
