@@ -20,7 +20,7 @@ namespace VALMEBEX.IceLink.Aes
             this.Aes.Padding = PaddingMode.None;
 
             // ECB does not use the IV; it is set only so the algorithm object has one.
-            var iv = new byte[key.Length];
+            var iv = new byte[this.Aes.BlockSize / 8];
             RandomNumberGenerator.Create().GetBytes(iv);
             this.Aes.IV = iv;
 
