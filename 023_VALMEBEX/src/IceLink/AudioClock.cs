@@ -106,7 +106,7 @@ namespace VALMEBEX.IceLink
             long swDelta = 0;
             sw.Start();
 
-            while (Running)
+            while (Running && _thread == thread)
             {
                 int duration = (int)(sw.ElapsedMilliseconds - swDelta);
 
@@ -130,7 +130,7 @@ namespace VALMEBEX.IceLink
                             swDelta += StrictDuration;
                         }
                     }
-                    else
+                    else if (!strictDuration)
                     {
                         int length = (ClockRate * ChannelCount * BytesPerSample * duration / 1000 + BlockAlign - 1) / BlockAlign * BlockAlign;
                         _raiseCallback(length, duration);
