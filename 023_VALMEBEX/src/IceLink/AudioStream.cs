@@ -402,7 +402,7 @@ namespace VALMEBEX.IceLink
 			foreach (var input in Inputs)
 			{
 				var outputFormat = input.OutputFormat;
-				if (outputFormat.IsEquivalent(format))
+				if (outputFormat != null && outputFormat.IsEquivalent(format))
 				{
 					format.IsInjected = outputFormat.IsInjected;
 				}
@@ -410,7 +410,7 @@ namespace VALMEBEX.IceLink
 			foreach (var output in Outputs)
 			{
 				var inputFormat = output.InputFormat;
-				if (inputFormat.IsEquivalent(format))
+				if (inputFormat != null && inputFormat.IsEquivalent(format))
 				{
 					format.IsInjected = inputFormat.IsInjected;
 				}
@@ -507,7 +507,7 @@ namespace VALMEBEX.IceLink
 				{
 					foreach (var dtmfSender in map.Values)
 					{
-						RemoveOutput(dtmfSender);
+						RemoveInput(dtmfSender);
 						dtmfSender.Destroy();
 						dtmfSender.OnTone -= DtmfSender_OnTone;
 						dtmfSender.OnToneChange -= DtmfSender_OnToneChange;

@@ -337,7 +337,7 @@ namespace VALMEBEX.IceLink
 			foreach (var input in Inputs)
 			{
 				var outputFormat = input.OutputFormat;
-				if (outputFormat.IsEquivalent(format))
+				if (outputFormat != null && outputFormat.IsEquivalent(format))
 				{
 					format.IsInjected = outputFormat.IsInjected;
 				}
@@ -345,7 +345,7 @@ namespace VALMEBEX.IceLink
 			foreach (var output in Outputs)
 			{
 				var inputFormat = output.InputFormat;
-				if (inputFormat.IsEquivalent(format))
+				if (inputFormat != null && inputFormat.IsEquivalent(format))
 				{
 					format.IsInjected = inputFormat.IsInjected;
 				}
