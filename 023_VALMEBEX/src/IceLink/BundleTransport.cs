@@ -205,11 +205,14 @@ namespace VALMEBEX.IceLink
 
             // Remembered so that, while it is the only listener, packets can reach it even when
             // their SSRC, mid and payload type are all unknown.
-            _LastListener = listener;
-            _Listeners[listener.Id] = listener;
-            if (mid != null)
+            lock (_Lock)
             {
-                _ListenerIdByMid[mid] = listener.Id;
+                _LastListener = listener;
+                _Listeners[listener.Id] = listener;
+                if (mid != null)
+                {
+                    _ListenerIdByMid[mid] = listener.Id;
+                }
             }
 
             if (_Stopped)
@@ -229,21 +232,31 @@ namespace VALMEBEX.IceLink
                 return;
             }
 
-            if (mid != null)
+            lock (_Lock)
             {
-                string listenerId = null;
-                if (_ListenerIdByMid.TryGetValue(mid, out listenerId))
+                if (mid != null)
                 {
-                    _Listeners.Remove(listenerId);
-                    _ListenerIdByMid.Remove(mid);
+                    string listenerId = null;
+                    if (_ListenerIdByMid.TryGetValue(mid, out listenerId))
+                    {
+                        _Listeners.Remove(listenerId);
+                        _ListenerIdByMid.Remove(mid);
+                    }
                 }
-            }
 
-            // Clears the single-listener fallback only when no listeners remain. With exactly one
-            // left, the remembered listener may still be the one just removed.
-            if (_Listeners.Count == 0)
-            {
-                _LastListener = null;
+                // Clears the single-listener fallback when no listeners remain. With exactly one
+                // left, that listener becomes the remembered one.
+                if (_Listeners.Count == 0)
+                {
+                    _LastListener = null;
+                }
+                else if (_Listeners.Count == 1)
+                {
+                    foreach (Listener remaining in _Listeners.Values)
+                    {
+                        _LastListener = remaining;
+                    }
+                }
             }
 
             if (_Stopped)
@@ -268,22 +281,25 @@ namespace VALMEBEX.IceLink
 
             // Local and remote SSRCs share one table, so an SSRC listed for two listeners maps to
             // whichever was added last.
-            _Listeners[listener.Id] = listener;
-            _LastListener = listener;
-
-            if (localSsrcs != null)
+            lock (_Lock)
             {
-                foreach (long localSsrc in localSsrcs)
+                _Listeners[listener.Id] = listener;
+                _LastListener = listener;
+
+                if (localSsrcs != null)
                 {
-                    _ListenerIdBySsrc[localSsrc] = listener.Id;
+                    foreach (long localSsrc in localSsrcs)
+                    {
+                        _ListenerIdBySsrc[localSsrc] = listener.Id;
+                    }
                 }
-            }
 
-            if (remoteSsrcs != null)
-            {
-                foreach (long remoteSsrc in remoteSsrcs)
+                if (remoteSsrcs != null)
                 {
-                    _ListenerIdBySsrc[remoteSsrc] = listener.Id;
+                    foreach (long remoteSsrc in remoteSsrcs)
+                    {
+                        _ListenerIdBySsrc[remoteSsrc] = listener.Id;
+                    }
                 }
             }
 
@@ -403,10 +419,10 @@ namespace VALMEBEX.IceLink
                 lock (_Lock)
                 {
                     List<string> listenerIds = null;
-                    // Matches only when exactly one listener holds the payload type. The listener
-                    // is assigned before the count test, so with two or more ids it can still be
-                    // returned even though no association is recorded.
-                    if (_ListenerIdsByPt.TryGetValue(pt, out listenerIds) && listenerIds.Count > 0 && _Listeners.TryGetValue(listenerIds[0], out listener) && listenerIds.Count < 2)
+                    // Matches only when exactly one listener holds the payload type. The count is
+                    // tested before the listener is assigned, so with two or more ids none is
+                    // returned.
+                    if (_ListenerIdsByPt.TryGetValue(pt, out listenerIds) && listenerIds.Count > 0 && listenerIds.Count < 2 && _Listeners.TryGetValue(listenerIds[0], out listener))
                     {
                         _log.Debug(Id, string.Format("Associated SSRC {0} with stream having payload type {1}.", ssrc.ToString(), pt.ToString()));
                         _RemoteSsrcByPt[pt] = new LongHolder(ssrc);
@@ -452,11 +468,15 @@ namespace VALMEBEX.IceLink
 
             int pt = rtpHeader.PayloadType;
 
-            Listener listener = FindListener(ssrc, pt, mid);
-
-            if (listener == null && _Listeners.Count == 1 && _LastListener != null)
+            Listener listener = null;
+            lock (_Lock)
             {
-                listener = _LastListener;
+                listener = FindListener(ssrc, pt, mid);
+
+                if (listener == null && _Listeners.Count == 1 && _LastListener != null)
+                {
+                    listener = _LastListener;
+                }
             }
 
             if (listener == null)
@@ -608,7 +628,7 @@ namespace VALMEBEX.IceLink
                 {
                     SRControlFrame srFrame = (SRControlFrame)rcf;
                     // Tagged on the incoming frame with the full compound buffer length. The
-                    // rebuilt frame passed to listeners is a new object.
+                    // rebuilt frame passed to listeners is a new object and is tagged too.
                     srFrame.SetDynamicValue(RtcpPacketLengthTag, new IntegerHolder(length));
                     long senderSsrc = srFrame.SynchronizationSource;
 
@@ -620,6 +640,7 @@ namespace VALMEBEX.IceLink
                         // Only the sender information is copied. The report blocks are sent
                         // separately below, each to the listener that owns it.
                         SRControlFrame newSrFrame = new SRControlFrame(senderSsrc, srFrame.NtpTimestamp, srFrame.RtpTimestamp, srFrame.PacketCount, srFrame.OctetCount);
+                        newSrFrame.SetDynamicValue(RtcpPacketLengthTag, new IntegerHolder(length));
                         AddToDistributionList(distributionHash, listener.Id, newSrFrame);
                     }
 
@@ -968,13 +989,22 @@ namespace VALMEBEX.IceLink
             }
 
             MediaControlFrame[] frames = MediaControlFrame.Parse(packets);
-            Dictionary<string, List<MediaControlFrame>> distHash = ParseMediaControlFrames(frames, remoteSsrc, rtcpBuffer.Length);
+            Dictionary<string, List<MediaControlFrame>> distHash = null;
+            lock (_Lock)
+            {
+                distHash = ParseMediaControlFrames(frames, remoteSsrc, rtcpBuffer.Length);
+            }
             foreach (string id in distHash.Keys)
             {
                 List<MediaControlFrame> idFrames = distHash[id];
 
                 Listener listener = null;
-                if (_Listeners.TryGetValue(id, out listener))
+                bool found;
+                lock (_Lock)
+                {
+                    found = _Listeners.TryGetValue(id, out listener);
+                }
+                if (found)
                 {
                     listener.ProcessRtcp(new InboundRtcp() { Frames = idFrames.ToArray(), NetworkSystemTimestamp = networkSystemTimestamp });
                 }
@@ -997,13 +1027,16 @@ namespace VALMEBEX.IceLink
 
             _Stopped = true;
 
-            _LastListener = null;
-            _Listeners.Clear();
-            _ListenerIdByMid.Clear();
-            _ListenerIdBySsrc.Clear();
-            _ListenerIdsByPt.Clear();
-            _ListenerIdByRemoteSsrcViaPt.Clear();
-            _RemoteSsrcByPt.Clear();
+            lock (_Lock)
+            {
+                _LastListener = null;
+                _Listeners.Clear();
+                _ListenerIdByMid.Clear();
+                _ListenerIdBySsrc.Clear();
+                _ListenerIdsByPt.Clear();
+                _ListenerIdByRemoteSsrcViaPt.Clear();
+                _RemoteSsrcByPt.Clear();
+            }
 
             // Wait until ProcessRtcp completes.
             while (_ProcessingRtcp)
