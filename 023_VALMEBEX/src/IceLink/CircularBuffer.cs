@@ -47,7 +47,7 @@ namespace VALMEBEX.IceLink
         {
             get
             {
-                return WriteOffset - ReadOffset;
+                return (WriteOffset - ReadOffset + Length) % Length;
             }
         }
 
