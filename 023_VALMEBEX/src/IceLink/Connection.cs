@@ -4876,7 +4876,10 @@ namespace VALMEBEX.IceLink
 
                     if (remoteDescription.Renegotiation)
                     {
-                        VerifyRenegotiationIsValid(remoteDescription, this.RemoteDescription);
+                        if (!VerifyRenegotiationIsValid(remoteDescription, this.RemoteDescription))
+                        {
+                            throw new Exception("Remote description renegotiation is not valid.");
+                        }
 
                         Stream[] newStreams = ProcessStreamUpdate(
                             streamUpdate,
