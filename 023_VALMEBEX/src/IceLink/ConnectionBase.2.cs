@@ -385,6 +385,7 @@ namespace VALMEBEX.IceLink {
 
             // Candidates that arrive before the connection is connecting are held and replayed
             // when the state reaches Connecting.
+            lock (ConnectionLock) {
             if (State == ConnectionState.New || State == ConnectionState.Initializing) {
                 EarlyRemoteCandidatePromises.Add(promise);
 
@@ -396,6 +397,7 @@ namespace VALMEBEX.IceLink {
             }
             else if (!IsInTerminatingOrTerminatedState) {
                 AddRemoteCandidatePromise(promise);
+            }
             }
 
             return promise;
@@ -638,7 +640,10 @@ namespace VALMEBEX.IceLink {
 
                     // Connection-level processing runs before the stream's own, and a stream error
                     // stops the loop, leaving earlier streams already updated.
-                    ProcessSdpMediaDescription(stream, streamSdpMediaDescription, i, isLocalDescription, description.Renegotiation);
+                    var connectionDescriptionError = ProcessSdpMediaDescription(stream, streamSdpMediaDescription, i, isLocalDescription, description.Renegotiation);
+                    if (connectionDescriptionError != null) {
+                        return connectionDescriptionError;
+                    }
 
                     var streamDescriptionError = stream.ProcessSdpMediaDescription(sdpMessage, streamSdpMediaDescription, isLocalDescription, description.IsOffer, description.Renegotiation);
                     if (streamDescriptionError != null) {
