@@ -580,8 +580,10 @@ public abstract class ConnectionBase<TConnection> : Dynamic
 	public Future<Candidate> AddRemoteCandidate(Candidate remoteCandidate)
 	{
 		var remoteCandidatePromise = new RemoteCandidatePromise(remoteCandidate);
-		// The state is read without taking ConnectionLock. Candidates that arrive in New or
+		// The state is read under ConnectionLock. Candidates that arrive in New or
 		// Initializing are queued rather than processed.
+		lock (ConnectionLock)
+		{
 		if (State == ConnectionState.New || State == ConnectionState.Initializing)
 		{
 			EarlyRemoteCandidatePromises.Add(remoteCandidatePromise);
@@ -600,6 +602,7 @@ public abstract class ConnectionBase<TConnection> : Dynamic
 			// In Failing or Failed the candidate is dropped without processing. The returned
 			// promise is then never resolved or rejected here.
 			AddRemoteCandidatePromise(remoteCandidatePromise);
+		}
 		}
 		return remoteCandidatePromise;
 	}
@@ -807,7 +810,8 @@ public abstract class ConnectionBase<TConnection> : Dynamic
 				}
 
 				// conduct stream independent processing
-				ProcessSdpMediaDescription(stream, mediaDescription, i, isLocalDescription, description.Renegotiation);
+				var independentResult = ProcessSdpMediaDescription(stream, mediaDescription, i, isLocalDescription, description.Renegotiation);
+				if (independentResult != null) return independentResult;
 
 				// conduct media specific processing
 				var streamResult = stream.ProcessSdpMediaDescription(message, mediaDescription, i, isLocalDescription, description.IsOffer, description.Renegotiation);
