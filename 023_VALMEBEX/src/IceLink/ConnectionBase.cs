@@ -561,14 +561,18 @@ namespace VALMEBEX.IceLink {
 		}
 
 		/// <summary>
-		/// Replays early remote candidates in arrival order, then empties the cache so that none is
-		/// added twice, and finally sends any local candidates held back until now.
+		/// Takes and empties the cache of early remote candidates so that none is added twice,
+		/// replays them in arrival order, and finally sends any local candidates held back until now.
 		/// </summary>
 		internal void RaiseCachedCandidates() {
-			foreach (var candidate in EarlyRemoteCandidatePromises) {
+			List<RemoteCandidatePromise> cachedPromises;
+			lock (EarlyRemoteCandidatePromises) {
+				cachedPromises = new List<RemoteCandidatePromise>(EarlyRemoteCandidatePromises);
+				EarlyRemoteCandidatePromises.Clear();
+			}
+			foreach (var candidate in cachedPromises) {
 				AddRemoteCandidatePromise(candidate);
 			}
-			EarlyRemoteCandidatePromises.Clear();
 			DoSendCachedLocalCandidates();
 		}
 
@@ -830,21 +834,32 @@ namespace VALMEBEX.IceLink {
 			var promise = new RemoteCandidatePromise(remoteCandidate);			
 			// Candidates that arrive before the connection leaves New or Initializing are cached
 			// and replayed by RaiseCachedCandidates once the state becomes Connecting.
-			if (State == ConnectionState.New || 
-				State == ConnectionState.Initializing) {
+			bool cached = false;
+			lock (EarlyRemoteCandidatePromises) {
+				if (State == ConnectionState.New || 
+					State == ConnectionState.Initializing) {
 
-				//connection has not been initialized, need to cache remote candidate
-				EarlyRemoteCandidatePromises.Add(promise);
+					//connection has not been initialized, need to cache remote candidate
+					EarlyRemoteCandidatePromises.Add(promise);
+					cached = true;
+				}
+			}
+			if (cached) {
 
 				//if connection has been initialized, add remote candidate
 				if (State != ConnectionState.New &&
 					State != ConnectionState.Initializing) {
 
 					//remove candidate from queue
-					EarlyRemoteCandidatePromises.Clear();
+					bool removed;
+					lock (EarlyRemoteCandidatePromises) {
+						removed = EarlyRemoteCandidatePromises.Remove(promise);
+					}
 
 					//add cached candidate
-					AddRemoteCandidatePromise(promise);
+					if (removed) {
+						AddRemoteCandidatePromise(promise);
+					}
 				}
 			}
 			else {
