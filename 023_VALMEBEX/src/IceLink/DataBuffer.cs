@@ -673,7 +673,9 @@ namespace VALMEBEX.IceLink
 		{
 			// Subset(0) shares the underlying array rather than copying it. Use Copy for
 			// independent bytes.
-			return this.Subset(0);
+			DataBuffer clone = this.Subset(0);
+			clone.LittleEndian = littleEndian;
+			return clone;
 		}
 
 		public virtual DataBuffer Subset(int offset)
@@ -918,6 +920,11 @@ namespace VALMEBEX.IceLink
 			// It will compare entire blocks of memory using the CPU instruction cmpblk (faster
 			// than datasets of types > 4 bytes) and also compare the remaining 1-3 bytes.
 			
+			if (this.Length != buffer.Length)
+			{
+				return false;
+			}
+
 			// Compare the underlying data buffers.
 			return BitAssistant.SequencesAreEqual(this.Data, this.Index, buffer.Data, buffer.Index, this.Length);
 		}
@@ -934,6 +941,11 @@ namespace VALMEBEX.IceLink
 			// compare each byte one-by-one and cannot bail early if the byte values do not match.
 			// This operation has constant time for a given length, by design.
 			
+			if (this.Length != buffer.Length)
+			{
+				return false;
+			}
+
 			// Compare the underlying data buffers.
 			return BitAssistant.SequencesAreEqualConstantTime(this.Data, this.Index, buffer.Data, buffer.Index, this.Length);
 		}
