@@ -74,8 +74,12 @@ namespace VALMEBEX.IceLink {
 			// which equals the padded size, so returned arrays land back in the same pool.
 			var strSize = paddedSize.ToString();
 			DataBufferPooled dataBuffer;
-			if (_Pools.ContainsKey(strSize)) {
-				var pool = _Pools[strSize];
+			Stack<byte[]> pool;
+			bool poolExists;
+			lock (_Pools) {
+				poolExists = _Pools.TryGetValue(strSize, out pool);
+			}
+			if (poolExists) {
 				lock (pool) {
 					if (pool.Count > 0) {
 						dataBuffer = new DataBufferPooled(pool.Pop(), size, littleEndian);
@@ -138,8 +142,12 @@ namespace VALMEBEX.IceLink {
 
 		private void InnerReturn(byte[] buffer) {
 			var strSize = buffer.Length.ToString();
-			if (_Pools.ContainsKey(strSize)) {
-				var pool = _Pools[strSize];
+			Stack<byte[]> pool;
+			bool poolExists;
+			lock (_Pools) {
+				poolExists = _Pools.TryGetValue(strSize, out pool);
+			}
+			if (poolExists) {
 				lock(pool) {
 					pool.Push(buffer);
 				}
