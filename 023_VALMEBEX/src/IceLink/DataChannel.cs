@@ -149,8 +149,7 @@ namespace VALMEBEX.IceLink
         }
 
         /// <summary>
-        /// With no inner channel the promise is never resolved or rejected, so callers waiting on
-        /// it will not complete.
+        /// With no inner channel the promise is rejected, so callers waiting on it still complete.
         /// </summary>
         internal override void PromisedSendDataString(string dataString, int dataLength, Promise<object> promise)
         {
@@ -169,6 +168,10 @@ namespace VALMEBEX.IceLink
                     promise.Reject(ex);
                 });
             }
+            else
+            {
+                promise.Reject(new Exception("Data channel is not available."));
+            }
         }
 
         internal override void PromisedSendDataBytes(DataBuffer dataBytes, int dataLength, Promise<object> promise)
@@ -185,6 +188,10 @@ namespace VALMEBEX.IceLink
                 {
                     promise.Reject(ex);
                 });
+            }
+            else
+            {
+                promise.Reject(new Exception("Data channel is not available."));
             }
         }
 
