@@ -163,7 +163,7 @@ namespace VALMEBEX.IceLink
 
             _sum.Add(longSample);
 
-            var arrayPointerValue = _arrayPointer.Increment();
+            var arrayPointerValue = _arrayPointer.Increment() - 1;
             var arrayIndex = arrayPointerValue % _samples.Length;
             _samples[arrayIndex] = longSample;
 
