@@ -158,13 +158,17 @@ namespace VALMEBEX.IceLink.Diagnostics
         }
 
         /// <summary>
-        /// This runs on the output timer's callback and walks the list without taking the lock that
-        /// guards it.
+        /// This runs on the output timer's callback and walks a copy of the list taken under the lock
+        /// that guards it.
         /// </summary>
         private static void LogTick()
         {
             if (Enabled) {
-                foreach (var timer in _timers) {
+                Timer[] snapshot;
+                lock (_timers) {
+                    snapshot = _timers.ToArray();
+                }
+                foreach (var timer in snapshot) {
                     // Timers with no recorded data are skipped, so idle timers add no lines to the
                     // log.
                     if (timer.HasData) {
