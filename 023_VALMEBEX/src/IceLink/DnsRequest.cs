@@ -70,6 +70,10 @@ namespace VALMEBEX.IceLink
 					// Disable proxy checks.
 					TcpSocket.DisableProxy = true;
 				}
+				catch (System.UriFormatException)
+				{
+					// Name cannot form a URI for the proxy check; resolve normally.
+				}
 			}
 
 			// Check whether a resolve has been started yet.

@@ -487,9 +487,9 @@ namespace VALMEBEX.IceLink
                         }
                         else if (!string.IsNullOrEmpty(hostname))
                         {
-                            Uri hostURI = new Uri("http://" + hostname);
                             try
                             {
+                                Uri hostURI = new Uri("http://" + hostname);
                                 if (!System.Net.WebRequest.DefaultWebProxy.IsBypassed(hostURI))
                                 {
                                     var proxyURI = System.Net.WebRequest.DefaultWebProxy.GetProxy(hostURI);
@@ -525,6 +525,10 @@ namespace VALMEBEX.IceLink
                                 // This is set process-wide, so every later socket skips proxy
                                 // detection.
                                 DisableProxy = true;
+                            }
+                            catch (UriFormatException)
+                            {
+                                // Hostname cannot form a URI for the proxy check; connect directly.
                             }
                         }
                     }
