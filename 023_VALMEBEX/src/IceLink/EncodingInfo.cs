@@ -804,7 +804,8 @@ namespace VALMEBEX.IceLink
                     mergedEncodings.Add(new EncodingInfo()
                         {
                             SynchronizationSource = encoding.SynchronizationSource,
-                            RtpStreamId = encoding.RtpStreamId
+                            RtpStreamId = encoding.RtpStreamId,
+                            Deactivated = encoding.Deactivated
                         }
                         .Extend(encoding)
                     );
