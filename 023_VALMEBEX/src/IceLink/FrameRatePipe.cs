@@ -202,7 +202,7 @@ namespace VALMEBEX.IceLink
             double frameRate = FrameRate;
 
             // Get max output frame rate.
-            double maxOutput = MaxOutputFrameRate;
+            double maxOutput = ConstraintUtility.Clamp(MaxOutputFrameRate, MinSupportedFrameRate, MaxSupportedFrameRate);
 
             // Check for a change.
             if (maxOutput > 0 && maxOutput != frameRate)
