@@ -306,7 +306,26 @@ namespace VALMEBEX.IceLink.H264
 
             foreach (var p in packets)
             {
-                result.Append(p.GetBytes());
+                if (p.NaluType == H264.NaluType.FuA)
+                {
+                    if (p.FragmentStart)
+                    {
+                        result.Append(Nalu.StartCode);
+                        result.Append(p.Nalus[0].Buffer);
+                    }
+                    else
+                    {
+                        result.Append(p.Nalus[0].Payload);
+                    }
+                }
+                else
+                {
+                    foreach (var nalu in p.Nalus)
+                    {
+                        result.Append(Nalu.StartCode);
+                        result.Append(nalu.Buffer);
+                    }
+                }
             }
 
             return result;
