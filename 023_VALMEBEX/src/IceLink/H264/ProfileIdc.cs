@@ -15,6 +15,6 @@ namespace VALMEBEX.IceLink.H264
         public static int High10 { get { return 0x6E; } }
         public static int High422 { get { return 0x7A; } }
         public static int High444 { get { return 0x90; } }
-        public static int Cavlc444 { get { return 0xf4; } }
+        public static int Cavlc444 { get { return 0x2C; } }
     }
 }
