@@ -395,12 +395,11 @@ namespace VALMEBEX.IceLink.Ice
         }
 
         /// <summary>
-        /// Hashing by reference while Equals compares by value means two equal candidates can land
-        /// in different hash buckets.
+        /// The hash uses the address and port, the same fields that Equals compares.
         /// </summary>
         public override int GetHashCode()
         {
-            return base.GetHashCode();
+            return (IPAddress == null ? 0 : IPAddress.GetHashCode()) ^ Port.GetHashCode();
         }
 
         public CandidateAttribute GenerateAttribute(int componentId)
