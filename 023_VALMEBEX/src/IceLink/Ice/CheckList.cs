@@ -204,7 +204,7 @@ namespace VALMEBEX.IceLink.Ice {
 							return false;
 						}
 					}
-					return false;
+					return true;
 				}
 			}
 		}
@@ -352,6 +352,7 @@ namespace VALMEBEX.IceLink.Ice {
 			// A different instance with the same key string is resolved here. A closed or failed
 			// entry is dropped from the list and replaced. A live entry wins, and the newcomer is
 			// stopped and false is returned.
+			lock (_Lock) {
 			if (_OrdinaryCheckListHash.TryGetValue(pairStr, out _cp)) {
 				if (_cp != candidatePair) {
 					// if we already added this same pair to the checklist
@@ -396,6 +397,7 @@ namespace VALMEBEX.IceLink.Ice {
 				candidatePair.State = CandidatePairState.Waiting;
 
 				_OrdinaryCheckListHash[pairStr] = candidatePair;
+			}
 			}
 
 			return true;
