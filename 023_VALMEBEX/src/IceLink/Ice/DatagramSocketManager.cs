@@ -848,6 +848,8 @@ namespace VALMEBEX.IceLink.Ice
                     {
                         _Log.Error(String.Format("Could not find local server relayed candidate matching incoming binding request for remote IP {0} and relay server {1}:{2}.",
                             newAddy.IPAddress, remoteIPAddress, remotePort.ToString()));
+                        if (State != IceGatheringState.Closed && State != IceGatheringState.Failed)
+                            DoListen();
                         return;
                     }
 
@@ -877,8 +879,10 @@ namespace VALMEBEX.IceLink.Ice
                         if (!LocalRelayedCandidates.TryGetValue (addy.ToString (), out lrc)) {
                             _Log.Error (String.Format ("Could not find local server relayed candidate matching incoming binding request for remote IP {0} and relay server {1}:{2}.",
                                 newAddy.IPAddress, remoteIPAddress, remotePort.ToString ()));
-                            // Returning here skips DoListen, so an unmatched relayed packet stops
-                            // the receive loop.
+                            // An unmatched relayed packet is dropped, and the receive loop
+                            // continues.
+                            if (State != IceGatheringState.Closed && State != IceGatheringState.Failed)
+                                DoListen();
                             return;
                         }
 
