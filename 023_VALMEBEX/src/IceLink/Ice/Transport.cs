@@ -1346,9 +1346,9 @@ namespace VALMEBEX.IceLink.Ice
                         }
                         else if (value == TransportState.Connected)
                         {
-                            // The dead-stream timer is cancelled before the active-pair test, so
-                            // even a refused move to Connected stops the pending failure.
-                            if (scheduler != null)
+                            // The dead-stream timer is cancelled only when an active pair exists,
+                            // so a refused move to Connected keeps the pending failure.
+                            if (scheduler != null && _ActiveCandidatePair != null)
                             {
                                 //As this transition is no longer Disconnected, there is no longer a need to await its deadstream timeout.
                                 scheduler.Remove(_TransitionToFailedStateSI);
@@ -1706,13 +1706,21 @@ namespace VALMEBEX.IceLink.Ice
                 _LocalCandidates.Clear();
                 _RemoteCandidates.Clear();
                 _ValidList.Clear();
-                _CheckList.Clear();
+                List<CandidatePair> stoppedPairs = new List<CandidatePair>(_CandidatePairCache.Values);
                 _CandidatePairCache.Clear();
+                _ActiveCandidatePair = null;
 
                 //The underlying candidates are not closed here, as they may be shared with other connections.
                 if (State != TransportState.Failed)
                 {
                     State = TransportState.Closed;
+                }
+                // Pairs are stopped only after Closed, so their closing does not move the
+                // transport to Failed.
+                _CheckList.Clear();
+                foreach (CandidatePair pair in stoppedPairs)
+                {
+                    pair.Stop();
                 }
 
                 Gatherer gatherer = _Gatherer;
