@@ -13,7 +13,7 @@ namespace VALMEBEX.IceLink
 	{
         /// <summary>
         /// Guards against concurrent runs. The lock orders the check and the set; the flag is
-        /// cleared only when setup fails.
+        /// cleared when setup fails or a run ends.
         /// </summary>
         volatile bool Running = false;
         private object RunningLock = new object();
@@ -116,7 +116,8 @@ namespace VALMEBEX.IceLink
                     {
                         if (Running)
                         {
-                            throw new System.Exception("Test is already running.");
+                            promise.Reject(new System.Exception("Test is already running."));
+                            return;
                         }
                         Running = true;
                     }
@@ -154,8 +155,9 @@ namespace VALMEBEX.IceLink
                 if (g.State == IceGatheringState.Failed)
                 {
 					_Scheduler.Stop();
-                    // A failed run stops the scheduler but does not clear Running, so a later Run
-                    // on this instance still throws.
+                    // A failed run stops the scheduler and clears Running, so a later Run on this
+                    // instance may start again.
+                    Running = false;
                     promise.Reject(new System.Exception(string.Format("ICE gatherer failed.{0}", g.Error == null ? string.Empty : " " + g.Error.Exception.Message)));
                 }
                 else if (g.State == IceGatheringState.Complete)
@@ -169,6 +171,7 @@ namespace VALMEBEX.IceLink
 
                     //stop the scheduler
                     _Scheduler.Stop();
+                    Running = false;
                 }
             };
             this.IceGatherer.OnLocalCandidate += (g, iceCandidate) =>
