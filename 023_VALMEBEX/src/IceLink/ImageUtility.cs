@@ -90,10 +90,10 @@ namespace VALMEBEX.IceLink
                 var bitmapStride = bitmapData.Stride;
                 var bitmapScan0 = bitmapData.Scan0;
 
-                // The destination starts at offset 0 of Data, ignoring the data buffer's Index,
-                // unlike BufferToBitmapNoCheck.
+                // The destination starts at the data buffer's Index, as in BufferToBitmapNoCheck,
+                // so buffers that are a subset of a larger array are written in the right place.
                 var srcPos = 0;
-                var destPos = 0;
+                var destPos = dataBuffer.Index;
 
                 for (int y = 0; y < height; y++)
                 {
