@@ -595,7 +595,27 @@ namespace VALMEBEX.IceLink
 		/// </summary>
 		public void RemoveRemoteViews()
 		{
-			RemoveRemoteViews(GetRemoteViewIds());
+			var ids = new List<string>();
+			var views = new List<T>();
+			lock (RemoteViewsLock)
+			{
+				foreach (var entry in RemoteViewsTable)
+				{
+					foreach (var view in entry.Value)
+					{
+						ids.Add(entry.Key);
+						views.Add(view);
+					}
+				}
+			}
+			try
+			{
+				DispatchToMainThread(RemoveRemoteViewsUI, ids.ToArray(), views);
+			}
+			catch (Exception e)
+			{
+				Log.Error("Could not remove remote views.", e);
+			}
 		}
 
 		/// <summary>
