@@ -41,6 +41,8 @@ namespace VALMEBEX.IceLink.Matroska
 
         private volatile bool _ThreadExited;
 
+        private volatile int _CaptureThreadId;
+
         private long _LastTimestamp = -1;
 
         private long _LastTimestampChange = -1;
@@ -244,8 +246,8 @@ namespace VALMEBEX.IceLink.Matroska
                         throw new Exception("Matroska audio track has no codec-private data.");
 
                     // The channel count and clock rate here override the track's audio fields only
-                    // for mapping family 1 (byte 8); the clock rate is read little-endian at
-                    // offset 12.
+                    // for mapping family 1 (byte 8); the rate at offset 12 is the original input
+                    // rate, so the decoder itself is always run at the Opus decode rate of 48 kHz.
                     if (codecPrivate.Length >= 9 && codecPrivate[8] == 0x01)
                     {
                         if (codecPrivate.Length >= 10)
@@ -253,6 +255,7 @@ namespace VALMEBEX.IceLink.Matroska
                         if (codecPrivate.Length >= 16)
                             _ClockRate = (int)Binary.FromBytes32(codecPrivate, 12, true);
                     }
+                    _ClockRate = 48000;
 
                     _Decoder = CreateOpusDecoder(new AudioConfig(_ClockRate, _ChannelCount));
                 }
@@ -331,8 +334,9 @@ namespace VALMEBEX.IceLink.Matroska
             {
                 _ThreadActive = false;
                 // Stop blocks until the capture loop sees the flag cleared, which can take as long
-                // as the current sleep before the next block.
-                while (!_ThreadExited)
+                // as the current sleep before the next block. On the capture thread itself it
+                // does not wait.
+                while (!_ThreadExited && System.Threading.Thread.CurrentThread.ManagedThreadId != _CaptureThreadId)
                     ManagedThread.Sleep(10);
                 result.Resolve(null);
             }
@@ -345,6 +349,9 @@ namespace VALMEBEX.IceLink.Matroska
 
         private void CaptureLoop(ManagedThread thread)
         {
+            _CaptureThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId;
+            try
+            {
             while (_ThreadActive)
             {
                 var stopwatch = new ManagedStopwatch();
@@ -389,8 +396,11 @@ namespace VALMEBEX.IceLink.Matroska
                 if (OnEnded != null)
                     OnEnded();
             }
-
-            _ThreadExited = true;
+            }
+            finally
+            {
+                _ThreadExited = true;
+            }
         }
 
         private void ProcessBlock(Block block, long clusterTimecode, long elapsedTicks)
