@@ -46,9 +46,9 @@ namespace VALMEBEX.IceLink.Matroska
 		protected override byte[] GetInnerBytes()
 		{
 			// Laced blocks are not supported for writing, so their inner bytes are null.
-			if (Flags == BlockFlags.EbmlLacing ||
-				Flags == BlockFlags.FixedSizeLacing ||
-				Flags == BlockFlags.XiphLacing)
+			if ((Flags & 0x06) == BlockFlags.EbmlLacing ||
+				(Flags & 0x06) == BlockFlags.FixedSizeLacing ||
+				(Flags & 0x06) == BlockFlags.XiphLacing)
 			{
 				return null;
 			}

@@ -11,11 +11,11 @@ namespace VALMEBEX.IceLink.Matroska
 		/// </summary>
 		public static byte NoLacing { get { return 0; } }
 
-		public static byte XiphLacing { get { return 1; } }
+		public static byte XiphLacing { get { return 2; } }
 
-		public static byte EbmlLacing { get { return 17; } }
+		public static byte EbmlLacing { get { return 6; } }
 
-		public static byte FixedSizeLacing { get { return 16; } }
+		public static byte FixedSizeLacing { get { return 4; } }
 
 		public static byte Invisible { get { return 8; } }
 	}
