@@ -149,7 +149,7 @@ namespace VALMEBEX.IceLink.Matroska
 					{
 						// This changes the other cluster's block objects in place, and an offset
 						// past the 16-bit range will wrap when written.
-						bg.Block.Timecode += (int)(Timecode - cluster.Timecode);
+						bg.Block.Timecode += (int)(cluster.Timecode - Timecode);
 					}
 				}
 
@@ -157,7 +157,7 @@ namespace VALMEBEX.IceLink.Matroska
 				{
 					foreach (var b in cluster.SimpleBlocks)
 					{
-						b.Timecode += (int)(Timecode - cluster.Timecode);
+						b.Timecode += (int)(cluster.Timecode - Timecode);
 					}
 				}
 
