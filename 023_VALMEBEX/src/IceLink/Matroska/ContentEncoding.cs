@@ -18,11 +18,12 @@ namespace VALMEBEX.IceLink.Matroska
 		public ContentEncoding()
 			: base()
 		{
+			ContentEncodingScope = DefaultContentEncodingScope;
 		}
 
 		/// <summary>
-		/// Parses a ContentEncoding. An absent field reads as 0, even for scope, whose default for
-		/// writing is 1.
+		/// Parses a ContentEncoding. An absent field takes its default value, which is 1 for scope
+		/// and 0 otherwise.
 		/// </summary>
 		public ContentEncoding(byte[] bytes)
 			: this()
