@@ -274,7 +274,7 @@ namespace VALMEBEX.IceLink.Matroska
 			// Zero is written with no payload bytes; otherwise bytes are added until the bits
 			// above the current byte match the sign.
 			var length = value == 0 ? 0 : 1;
-			long mask = 0xFFFFFF80;
+			long mask = ~0x7FL;
 			long cmp = value < 0 ? mask : 0;
 			while ((length < 8) && ((mask & value) != cmp))
 			{
@@ -302,50 +302,42 @@ namespace VALMEBEX.IceLink.Matroska
 			if (value.Length == 1)
 			{
 				var n = value[0];
-				if (n > 0x7F)
-					return ~n;
+				return n > 0x7F ? n - 0x100 : n;
 			}
 			else if (value.Length == 2)
 			{
 				var n = Binary.FromBytes16(value, 0, false);
-				if (n > 0x7FFF)
-					return ~n;
+				return n > 0x7FFF ? n - 0x10000 : n;
 			}
 			else if (value.Length == 3)
 			{
 				var n = Binary.FromBytes24(value, 0, false);
-				if (n > 0x7FFFFF)
-					return ~n;
+				return n > 0x7FFFFF ? n - 0x1000000 : n;
 			}
 			else if (value.Length == 4)
 			{
 				var n = Binary.FromBytes32(value, 0, false);
-				if (n > 0x7FFFFFFF)
-					return ~n;
+				return n > 0x7FFFFFFF ? n - 0x100000000 : n;
 			}
 			else if (value.Length == 5)
 			{
 				var n = Binary.FromBytes40(value, 0, false);
-				if (n > 0x7FFFFFFFFF)
-					return ~n;
+				return n > 0x7FFFFFFFFF ? n - 0x10000000000 : n;
 			}
 			else if (value.Length == 6)
 			{
 				var n = Binary.FromBytes48(value, 0, false);
-				if (n > 0x7FFFFFFFFFFF)
-					return ~n;
+				return n > 0x7FFFFFFFFFFF ? n - 0x1000000000000 : n;
 			}
 			else if (value.Length == 7)
 			{
 				var n = Binary.FromBytes56(value, 0, false);
-				if (n > 0x7FFFFFFFFFFFFF)
-					return ~n;
+				return n > 0x7FFFFFFFFFFFFF ? n - 0x100000000000000 : n;
 			}
 			else if (value.Length == 8)
 			{
 				var n = Binary.FromBytes64(value, 0, false);
-				if (n > 0x7FFFFFFFFFFFFFFF)
-					return ~n;
+				return n;
 			}
 			return 0;
 		}
