@@ -42,6 +42,7 @@ namespace VALMEBEX.IceLink.Matroska
         private ManagedThread _Thread;
         private volatile bool _ThreadActive;
         private volatile bool _ThreadExited;
+        private volatile int _CaptureThreadId;
         private long __BaseTimestamp;
 
         /// <summary>
@@ -258,8 +259,9 @@ namespace VALMEBEX.IceLink.Matroska
                 _ThreadActive = false;
                 // Stop blocks the caller, polling every 10 ms, until the capture thread has
                 // finished its current pass and marked itself exited, so the decoder is not used
-                // after Stop completes.
-                while (!_ThreadExited)
+                // after Stop completes. When called on the capture thread itself, it does not
+                // wait, and the loop ends once the current handler returns.
+                while (!_ThreadExited && System.Threading.Thread.CurrentThread.ManagedThreadId != _CaptureThreadId)
                 {
                     ManagedThread.Sleep(10);
                 }
@@ -279,6 +281,9 @@ namespace VALMEBEX.IceLink.Matroska
         /// </summary>
         private void CaptureLoop(ManagedThread thread)
         {
+            _CaptureThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId;
+            try
+            {
             while (_ThreadActive)
             {
                 ManagedStopwatch sw = new ManagedStopwatch();
@@ -336,7 +341,11 @@ namespace VALMEBEX.IceLink.Matroska
                     OnEnded();
                 }
             }
-            _ThreadExited = true;
+            }
+            finally
+            {
+                _ThreadExited = true;
+            }
         }
 
         private void ProcessBlock(Block block, long clusterTimecode, long elapsedTicks)
@@ -803,6 +812,10 @@ namespace VALMEBEX.IceLink.Matroska
                 if (Clusters == null)
                 {
                     Clusters = segment.Clusters;
+                    if (tracks2 != null && Clusters != null)
+                    {
+                        UpdateClusters(Clusters, tracks2);
+                    }
                 }
                 else
                 {
@@ -837,6 +850,10 @@ namespace VALMEBEX.IceLink.Matroska
                             clusterIndex++;
                         }
                         Clusters = clusters.ToArray();
+                    }
+                    else if (tracks1 != null)
+                    {
+                        UpdateClusters(Clusters, tracks1);
                     }
                 }
             }
