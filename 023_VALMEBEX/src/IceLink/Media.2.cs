@@ -13,8 +13,7 @@ namespace VALMEBEX.IceLink
 	public class Media : MediaBase
 	{
         /// <summary>
-        /// These are plain lists with no lock. Add, Remove and the snapshot getters are not
-        /// synchronized with each other.
+        /// Each list is guarded by a lock on itself.
         /// </summary>
         private List<AudioTrack> _AudioTracks = new List<AudioTrack>();
         private List<VideoTrack> _VideoTracks = new List<VideoTrack>();
@@ -46,7 +45,7 @@ namespace VALMEBEX.IceLink
         {
             // Returns a copy, so iterating the result stays valid even if tracks are added or
             // removed at the same time.
-            get { return _AudioTracks.ToArray(); }
+            get { lock (_AudioTracks) { return _AudioTracks.ToArray(); } }
         }
 
 		/// <summary>
@@ -56,7 +55,7 @@ namespace VALMEBEX.IceLink
 		/// <example source="Media/Chats/Case 3/GeoStreaming/Wpf/GeoStreamingConnection.xaml.cs" region="CameraVideoCommand" lang="CS" title="Winforms | Wpf" />
 		public override VideoTrack[] VideoTracks
         {
-			get { return _VideoTracks.ToArray(); }
+			get { lock (_VideoTracks) { return _VideoTracks.ToArray(); } }
         }
 
         /// <summary>
@@ -73,7 +72,7 @@ namespace VALMEBEX.IceLink
         {
             // No null or duplicate check is made here. The same track can be added twice and will
             // then be destroyed twice.
-            _AudioTracks.Add(audioTrack);
+            lock (_AudioTracks) { _AudioTracks.Add(audioTrack); }
         }
 
         /// <summary>
@@ -88,7 +87,7 @@ namespace VALMEBEX.IceLink
 		/// <example source="Transcoding/Transcoder/Winforms/SenderForm.cs" region="VideoAddTrack" lang="CS" title="Winforms | Wpf" />
 		public virtual void AddVideoTrack(VideoTrack videoTrack)
         {
-            _VideoTracks.Add(videoTrack);
+            lock (_VideoTracks) { _VideoTracks.Add(videoTrack); }
         }
 
         /// <summary>
@@ -103,7 +102,7 @@ namespace VALMEBEX.IceLink
         {
             // Returns false if the track was not present, rather than throwing. Only the first
             // matching entry is removed.
-            return _AudioTracks.Remove(audioTrack);
+            lock (_AudioTracks) { return _AudioTracks.Remove(audioTrack); }
         }
 
         /// <summary>
@@ -118,7 +117,7 @@ namespace VALMEBEX.IceLink
 		/// <example source="Media/Chats/Case 5/Player/Player/PlayerConnection.xaml.cs" region="AudioVideoProcessorPipe" lang="CS" title="Winforms | Wpf" />
 		public virtual bool RemoveVideoTrack(VideoTrack videoTrack)
         {
-            return _VideoTracks.Remove(videoTrack);
+            lock (_VideoTracks) { return _VideoTracks.Remove(videoTrack); }
         }
 
 		/// <summary>
