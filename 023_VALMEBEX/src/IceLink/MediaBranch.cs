@@ -96,15 +96,14 @@ namespace VALMEBEX.IceLink
             }
         }
 
-        // Because ActiveTracks already excludes disabled tracks, this reads true only if a track
-        // reports Disabled differently between the two checks. In the usual case it is false.
+        // True only when there is at least one track and every track is disabled.
         public Boolean Disabled
         {
             get
             {
                 Boolean disabled = false;
 
-                TTrack[] tracks = ActiveTracks;
+                TTrack[] tracks = Tracks;
                 if (tracks != null && tracks.Length > 0)
                 {
                     disabled = true;
