@@ -268,7 +268,7 @@ namespace VALMEBEX.IceLink
             bool paused = true;
             foreach (TIOutput input in Inputs)
             {
-                if (input.Paused)
+                if (!input.Paused)
                 {
                     paused = false;
                     break;
@@ -1684,7 +1684,7 @@ namespace VALMEBEX.IceLink
 
                 ret = output.ProcessSdpMediaDescriptionFromInput(mediaDescription, isOffer, isLocalDescription);
             }
-            return null;
+            return ret;
         }
 
         public Error ProcessSdpMediaDescriptionFromOutput(MediaDescription mediaDescription, bool isOffer, bool isLocalDescription)
@@ -1699,7 +1699,7 @@ namespace VALMEBEX.IceLink
 
                 ret = input.ProcessSdpMediaDescriptionFromOutput(mediaDescription, isOffer, isLocalDescription);
             }
-            return null;
+            return ret;
         }
 
         protected virtual Error DoProcessSdpMediaDescription(MediaDescription mediaDescription, bool isOffer, bool isLocalDescription)
