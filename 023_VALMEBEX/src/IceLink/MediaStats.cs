@@ -32,6 +32,10 @@ namespace VALMEBEX.IceLink
         public MediaTrackStats GetTrack(string trackId)
         {
             // Returns the first track whose Id equals trackId, or null when none match.
+            if (Tracks == null)
+            {
+                return null;
+            }
             foreach (MediaTrackStats stats in Tracks)
             {
                 if (stats.Id == trackId)
