@@ -1346,6 +1346,10 @@ namespace VALMEBEX.IceLink
 								// reported, with its RTP stream ID filled in from its SSRC.
 								var inputInfo = inputs[0];
 								var encoding = inputInfo.TargetOutputEncoding;
+								if (encoding == null)
+								{
+									return;
+								}
                                 encoding.RtpStreamId = GetLocalRtpStreamId(inputInfo.OutputSynchronizationSource);
 								if (encodingDisabled)
 								{
@@ -3016,9 +3020,15 @@ namespace VALMEBEX.IceLink
             }
 
 			this.SetNegotiatedFormats(sdpMediaDescription);
-			lock (_InputFormats)
+			lock (_InputFormatsLock)
 			{
-				_InputFormats.AddRange(this.RtpParameters.NegotiatedFormats);
+				foreach (var negotiatedFormat in this.RtpParameters.NegotiatedFormats)
+				{
+					if (!_InputFormats.Contains(negotiatedFormat) && !_DisabledInputFormats.Contains(negotiatedFormat))
+					{
+						_InputFormats.Add(negotiatedFormat);
+					}
+				}
 			}
 
             // While a local offer is pending, the offered LocalDirection decides the formats.
