@@ -1057,6 +1057,15 @@ namespace VALMEBEX.IceLink
 					}
 				}
 
+				if (receiveEncodings != null)
+				{
+					error = ProcessReceiveEncodings(receiveEncodings, webrtcMediaDescription, isOffer, mediaStreamRequirements);
+					if (error != null)
+					{
+						return error;
+					}
+				}
+
 				// The local SSRC list is read from the cname attributes in the description, not
 				// from the encodings. RID simulcast also adds the encoding SSRCs in
 				// ProcessRidSimulcast, so an SSRC can appear twice.
