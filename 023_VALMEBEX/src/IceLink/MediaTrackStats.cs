@@ -231,7 +231,18 @@ namespace VALMEBEX.IceLink
             // A null instance is never equivalent.
             if (instance == null) { return false; }
             // Id and the RTP stream ID arrays are not part of this comparison.
-            return instance.Stopped == Stopped && instance.Detached == Detached && instance.Muted == Muted && instance.SynchronizationSources == SynchronizationSources && instance.FrameWidth == FrameWidth && instance.FrameHeight == FrameHeight && instance.FrameRate == FrameRate && instance.FramesSent == FramesSent && instance.FramesReceived == FramesReceived && instance.FramesDecoded == FramesDecoded && instance.FramesDropped == FramesDropped && instance.FramesCorrupted == FramesCorrupted && instance.FramesEncoded == FramesEncoded;
+            return instance.Stopped == Stopped && instance.Detached == Detached && instance.Muted == Muted && LongArraysEqual(instance.SynchronizationSources, SynchronizationSources) && instance.FrameWidth == FrameWidth && instance.FrameHeight == FrameHeight && instance.FrameRate == FrameRate && instance.FramesSent == FramesSent && instance.FramesReceived == FramesReceived && instance.FramesDecoded == FramesDecoded && instance.FramesDropped == FramesDropped && instance.FramesCorrupted == FramesCorrupted && instance.FramesEncoded == FramesEncoded;
+        }
+
+        private static bool LongArraysEqual(long[] a, long[] b)
+        {
+            if (a == b) { return true; }
+            if (a == null || b == null || a.Length != b.Length) { return false; }
+            for (var i = 0; i < a.Length; i++)
+            {
+                if (a[i] != b[i]) { return false; }
+            }
+            return true;
         }
     }
 }
