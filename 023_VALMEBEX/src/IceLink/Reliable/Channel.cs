@@ -186,9 +186,15 @@ namespace VALMEBEX.IceLink.Reliable
                     };
                     try
                     {
-                        // Only the last send result is checked, so a failed open message followed
-                        // by a successful flush does not fail the channel.
+                        // A failed open message fails the channel before any buffered message is
+                        // flushed, so the buffered messages stay queued.
                         Error result = sctpTransport.SendData(openMsg);
+                        if (result != null)
+                        {
+                            Error = result;
+                            State = ChannelState.Failed;
+                            return;
+                        }
                         // send queued packages now that channel is ready
                         foreach (var sctpMsg in _OutgoingBuffer)
                         {
@@ -281,12 +287,13 @@ namespace VALMEBEX.IceLink.Reliable
                     {
                         // send open confirmation to requester
                         Error result = sctpTransport.SendData(ackMsg);
-                        // A non-null ack send result fails the channel but does not return, so the
-                        // buffer is still flushed and the channel moves to Open.
+                        // A non-null ack send result fails the channel and returns, so the
+                        // buffer is not flushed and the channel does not move to Open.
                         if (result != null)
                         {
                             Error = result;
                             State = ChannelState.Failed;
+                            return false;
                         }
                     }
                     catch (Exception ex)
@@ -600,9 +607,9 @@ namespace VALMEBEX.IceLink.Reliable
         /// </summary>
         public void ReceiveSctpMessage(Sctp.Message msg)
         {
-            SctpPayloadProtocolIdentifier msgPpi = GetPpiFromLong(msg.PayloadType);
             try
             {
+                SctpPayloadProtocolIdentifier msgPpi = GetPpiFromLong(msg.PayloadType);
                 // In Open, every message is treated as data, so a control message there hits the
                 // exception below; before Open, data identifiers are still delivered and only
                 // control messages go to the handshake branch.
