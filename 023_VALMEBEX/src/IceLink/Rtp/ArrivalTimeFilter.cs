@@ -53,9 +53,9 @@ namespace VALMEBEX.IceLink.Rtp
             {
                 max = MathAssistant.Max(_InterdepartureTimes[i], max);
             }
-            // The exponent uses integer division, so 30/(1000*max) is 0 whenever max is 1 or more,
-            // making A equal 1; a max of 0 throws a divide-by-zero.
-            double A = MathAssistant.Pow(1.0 - _Chi, (double) (30/(1000*max))); // care: arrival time on packetized packet is at the end, so inter-departure time need to be reduced by the size of a packetgroup
+            // The exponent uses floating-point division; a max of 0 gives an infinite exponent,
+            // making A equal 0.
+            double A = MathAssistant.Pow(1.0 - _Chi, 30.0 / (1000.0 * max)); // care: arrival time on packetized packet is at the end, so inter-departure time need to be reduced by the size of a packetgroup
             double normD = tau;
             // After the first few observations, outliers above three standard deviations are
             // clipped before they feed the variance.
