@@ -214,9 +214,9 @@ namespace VALMEBEX.IceLink.Rtp
             }
             if(includeHeader)
             {
-                // Integer division happens before Ceil, so Ceil has no effect; e.g. written 12
-                // gives (14 / 4) - 1 = 2.
-                int additionalLength = (int)MathAssistant.Ceil((written + 2) / 4 - 1);
+                // Rounds the element bytes after the 4-byte header up to whole 32-bit words; e.g.
+                // written 9 gives 2.
+                int additionalLength = (int)MathAssistant.Ceil((float)(written - 4) / 4);
                 buffer.Write16(additionalLength, offset + 2);
             }
             {
