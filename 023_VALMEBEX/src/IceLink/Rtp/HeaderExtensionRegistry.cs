@@ -448,7 +448,12 @@ namespace VALMEBEX.IceLink.Rtp
                     HeaderExtensionRegistryElement precursorRegistration = null;
                     if (!_IntRegistry.TryGetValue(id, out precursorRegistration))
                     {
-                        // Register also throws if this type is already present under another id.
+                        // A type already present here under another id keeps this registry's entry.
+                        if (_TypeRegistry.ContainsKey(otherRegisteredHeaderExt.Type))
+                        {
+                            _Log.Debug("Encountered a conflict trying to unify two RTP Header Extension registries. Will keep the entry from the tagged m-section of the SDP.");
+                            continue;
+                        }
                         Register(otherRegisteredHeaderExt.Type, otherRegisteredHeaderExt.Direction, otherRegisteredHeaderExt.Uri, otherRegisteredHeaderExt.Id);
                     }
                     else
