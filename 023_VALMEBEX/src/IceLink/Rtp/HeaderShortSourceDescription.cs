@@ -82,7 +82,7 @@ namespace VALMEBEX.IceLink.Rtp
 			id = buf.Read4(offset, 0);
 			int length = buf.Read4(offset, 4) + 1;
 			textUtf8 = buf.Subset(offset + 1, length).ToArray();
-			bytesRead = 2 + length;
+			bytesRead = 1 + length;
 		}
 	}
 }
