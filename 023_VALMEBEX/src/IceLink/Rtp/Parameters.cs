@@ -321,7 +321,7 @@ namespace VALMEBEX.IceLink.Rtp
                     return false;
                 }
 
-                var index = GetLongValueIndex(LocalSynchronizationSources, localSynchronizationSource);
+                var index = Array.IndexOf(LocalSynchronizationSources, localSynchronizationSource);
                 if (localRtpStreamId != null)
                 {
                     LocalRtpStreamIds[index] = localRtpStreamId;
@@ -430,7 +430,7 @@ namespace VALMEBEX.IceLink.Rtp
 
         private static long[] RemoveLongValue(long[] array, long value, out int valueIndex)
         {
-            valueIndex = GetLongValueIndex(array, value);
+            valueIndex = Array.IndexOf(array, value);
             return RemoveLongValueAt(array, valueIndex);
         }
 
@@ -529,7 +529,7 @@ namespace VALMEBEX.IceLink.Rtp
         /// <summary>
         /// A null format removes that payload type. A non-null one is recorded and stamped with the
         /// payload type only when AddOrUpdate hands back this same instance; a format that was
-        /// displaced is left in the negotiated collection.
+        /// displaced is removed from the negotiated collection.
         /// </summary>
         public void SetNegotiatedFormat(int payloadType, TFormat format)
         {
@@ -544,8 +544,13 @@ namespace VALMEBEX.IceLink.Rtp
             }
             else
             {
+                _PayloadTypeRegistry.TryGetValue(payloadType, out dummy);
                 if (_PayloadTypeRegistry.AddOrUpdate(payloadType, format) == format)
                 {
+                    if (dummy != null)
+                    {
+                        _NegotiatedFormats.Remove(dummy);
+                    }
                     format.RegisteredPayloadType = payloadType;
                     _NegotiatedFormats.Add(format);
                 }
