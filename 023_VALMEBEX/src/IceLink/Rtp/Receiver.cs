@@ -445,6 +445,7 @@ namespace VALMEBEX.IceLink.Rtp
 					++sequenceNumber;
 				}
 				_NextNackBufferSequenceNumber = frame.Buffer.SequenceNumber;
+				_NextNackBufferRtpSequenceNumber = frame.Buffer.RtpSequenceNumber;
 			}
 
 			var result = LegacyNackBuffer.Write(frame);
