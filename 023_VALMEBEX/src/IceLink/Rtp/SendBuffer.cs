@@ -55,7 +55,7 @@ namespace VALMEBEX.IceLink.Rtp
 					for (var i = 0; i < dataBuffers.Length; i++)
 					{
 						dataBuffers[i].Keep();
-						rtpPacket = new PacketPair(frame.LastBuffer.RtpHeaders[i], dataBuffers[i]);
+						rtpPacket = new PacketPair(frame.Buffers[index + 1].RtpHeaders[i], dataBuffers[i]);
 						var cacheIndex = rtpPacket.Header.SequenceNumber;
 						// Slot is the sequence number modulo the ring length, so a newer packet
 						// evicts the one Length numbers earlier; the evicted payload is freed here
