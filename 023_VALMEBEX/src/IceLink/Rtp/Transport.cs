@@ -723,6 +723,10 @@ namespace VALMEBEX.IceLink.Rtp
                     sender.RtpTransport = iceTransport;
                 }
             }
+            if (_DefaultSender != null)
+            {
+                _DefaultSender.RtpTransport = iceTransport;
+            }
         }
 
         private void UpdateSendingSecondaryIceTransport(VALMEBEX.IceLink.Transport iceTransport)
@@ -734,6 +738,10 @@ namespace VALMEBEX.IceLink.Rtp
                 {
                     sender.RtcpTransport = iceTransport;
                 }
+            }
+            if (_DefaultSender != null)
+            {
+                _DefaultSender.RtcpTransport = iceTransport;
             }
         }
 
@@ -769,6 +777,9 @@ namespace VALMEBEX.IceLink.Rtp
                 {
                     return false;
                 }
+                var senderList = new List<Sender<TFrame, TBuffer, TBufferCollection, TFormat, TFormatCollection>>(_Senders);
+                senderList.Remove(sender);
+                _Senders = senderList.ToArray();
                 DestroySender(sender);
                 return true;
             }
@@ -816,6 +827,9 @@ namespace VALMEBEX.IceLink.Rtp
                 {
                     return false;
                 }
+                var receiverList = new List<Receiver<TFrame, TBuffer, TBufferCollection, TFormat, TFormatCollection>>(_Receivers);
+                receiverList.Remove(receiver);
+                _Receivers = receiverList.ToArray();
                 DestroyReceiver(receiver);
                 return true;
             }
