@@ -25,7 +25,11 @@ namespace VALMEBEX.IceLink.Rtp
                 buffer.Write8(Id, offset);
                 buffer.Write8(_Length, offset + 1);
             }
-            buffer.Append(Payload);
+            int headerBytes = (Form == HeaderExtensionForm.OneByte) ? 1 : 2;
+            for (int i = 0; i < Payload.Length; i++)
+            {
+                buffer.Write8(Payload.Read8(i), offset + headerBytes + i);
+            }
             // Counts the header byte or bytes as well as the payload.
             bytesWritten = Length;
         }
