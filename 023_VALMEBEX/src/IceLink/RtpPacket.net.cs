@@ -53,7 +53,7 @@ namespace VALMEBEX.IceLink {
 
         /// <summary>
         /// Clears the packet's extension only when abs-send-time was its last element; otherwise
-        /// the edited extension is not written back here.
+        /// the edited extension is written back.
         /// </summary>
         internal void RemoveAbsSendTime(VALMEBEX.IceLink.Rtp.HeaderExtensionRegistry registry) {
             if (HeaderExtension != null) {
@@ -61,6 +61,9 @@ namespace VALMEBEX.IceLink {
                 headerExtension.AbsSendTime = null;
                 if (headerExtension.ExtensionElementCount == 0) {
                     HeaderExtension = null;
+                }
+                else {
+                    HeaderExtension = headerExtension.GetData();
                 }
             }
         }
@@ -354,7 +357,7 @@ namespace VALMEBEX.IceLink {
                 if (_HeaderExtension == null) {
                     // Returns a view of the extension area, or null when the extension bit is
                     // clear.
-                    _HeaderExtension = Extension ? Buffer.Subset(HeaderExtensionOffset, HeaderExtensionLength) : null;
+                    _HeaderExtension = Extension ? Buffer.Subset(HeaderExtensionOffset, 4 + HeaderExtensionLength) : null;
                 }
                 return _HeaderExtension;
             }
@@ -366,7 +369,7 @@ namespace VALMEBEX.IceLink {
                     else {
                         // The buffer is resized at the extension offset before copying, so payload
                         // bytes shift rather than get overwritten.
-                        ResizeForHeaderExtension(true, value.Length, HeaderExtensionOffset);
+                        ResizeForHeaderExtension(true, value.Length - 4, HeaderExtensionOffset);
                         Buffer.Write(value, HeaderExtensionOffset);
                     }
                     _HeaderExtension = value;
@@ -419,7 +422,7 @@ namespace VALMEBEX.IceLink {
         public DataBuffer Payload {
             get {
                 if (_Payload == null || _Payload.Length != PayloadLength) {
-                    _Payload = Buffer.Subset(PayloadOffset);
+                    _Payload = Buffer.Subset(PayloadOffset, PayloadLength);
                 }
                 return _Payload;
             }
@@ -458,7 +461,7 @@ namespace VALMEBEX.IceLink {
             int oldContributingSourceCount = ContributingSourceCount;
             int newContributingSourcesLength = (newContributingSourceCount * 4);
             int oldContributingSourcesLength = (oldContributingSourceCount * 4);
-            Buffer.Resize(Buffer.Length + newContributingSourcesLength - oldContributingSourcesLength);
+            Buffer.Resize(Buffer.Length + newContributingSourcesLength - oldContributingSourcesLength, ContributingSourcesOffset);
             ContributingSourceCount = newContributingSourceCount;
         }
 
@@ -470,8 +473,8 @@ namespace VALMEBEX.IceLink {
         private void ResizeForHeaderExtension(bool newExtension, int newHeaderExtensionLength, int offset) {
             bool oldExtension = Extension;
             int oldHeaderExtensionLength = HeaderExtensionLength;
-            int newHeaderExtensionLengthActual = newExtension ? newHeaderExtensionLength : 0;
-            int oldHeaderExtensionLengthActual = oldExtension ? oldHeaderExtensionLength : 0;
+            int newHeaderExtensionLengthActual = newExtension ? 4 + newHeaderExtensionLength : 0;
+            int oldHeaderExtensionLengthActual = oldExtension ? 4 + oldHeaderExtensionLength : 0;
             Buffer.Resize(Buffer.Length + newHeaderExtensionLengthActual - oldHeaderExtensionLengthActual, offset);
             Extension = newExtension;
             if (newExtension) {
@@ -511,7 +514,7 @@ namespace VALMEBEX.IceLink {
             // Payload types 72 to 85 are rejected so that packets using these values are not taken
             // as media packets.
             if (packet.PayloadType >= 72 && packet.PayloadType <= 85) { return null; }
-            if (packet.ContributingSourcesLength > buffer.Length) { return null; }
+            if (packet.HeaderExtensionOffset + (packet.Extension ? 4 : 0) > buffer.Length) { return null; }
             // Each length check reads from the buffer, so the earlier checks guard against reading
             // past its end.
             if (packet.HeaderExtensionLength > buffer.Length) { return null; }
