@@ -322,6 +322,13 @@ namespace VALMEBEX.IceLink
                         }
                     }
 
+                    // Stop requested before the wait began.
+                    if (!_Active)
+                    {
+                        _Exited.Resolve(null);
+                        return;
+                    }
+
                     // Wait for it to occur or until we're woken up.
                     if (soonestInterval != Unset)
                     {
@@ -404,7 +411,7 @@ namespace VALMEBEX.IceLink
                                             // Points the next run just past the lifetime end so
                                             // the next pass fails the lifetime check and fires the
                                             // timeout.
-                                            schedItem.NextInvocationTime = schedItem.OriginalInvocationTime + schedItem.InvocationLifetimeLimit + 1;
+                                            schedItem.NextInvocationTime = schedItem.OriginalInvocationTime + schedItem.TotalSuspendedDuration + schedItem.InvocationLifetimeLimit + 1;
                                         }
                                         else if (!countLimitNext)
                                         {
