@@ -210,9 +210,17 @@ namespace VALMEBEX.IceLink.Sctp
 						}
 					}
 				}
-				// A duplicate TSN throws here after the node is already in the list, leaving the
-				// two structures out of step.
-				_TsnDataDictionary.Add(dataChunk.Tsn.ToString(), newNode);
+				// A duplicate TSN throws here after the node is already in the list, so the node
+				// is taken out again before the exception is passed on.
+				try
+				{
+					_TsnDataDictionary.Add(dataChunk.Tsn.ToString(), newNode);
+				}
+				catch
+				{
+					_TsnDataLinkedList.RemoveNode(newNode);
+					throw;
+				}
 			}
 		}
 
