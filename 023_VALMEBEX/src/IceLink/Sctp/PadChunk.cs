@@ -8,8 +8,8 @@ namespace VALMEBEX.IceLink.Sctp
 
         public PadChunk(int length)
         {
-            //PAD chunks must be a minimum of 4 bytes and a multiple of 4 bytes.
-            if ((_length > 3) && (_length < 65536) && ((_length % 4) == 0))
+            //PAD chunks must be a minimum of 4 bytes; GetBytes pads other lengths to a multiple of 4.
+            if ((length > 3) && (length < 65536))
             {
                 _length = length;
             }
