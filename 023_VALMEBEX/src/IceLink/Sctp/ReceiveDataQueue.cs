@@ -144,7 +144,7 @@ namespace VALMEBEX.IceLink.Sctp
                 {
                     // Check the first ack block to see if we aligned with it
                     bool removeFirst = false;
-                    if (_GapAckBlocks[0].AbsoluteGapAckBlockStart == _CumulativeACKPoint + 1)
+                    if (DataChunk.CompareTsns(_GapAckBlocks[0].AbsoluteGapAckBlockStart, DataChunk.IncrementTSN(_CumulativeACKPoint)) == 0)
                     {
                         // We aligned with the first ack block
                         if (_log.IsVerboseEnabled)
@@ -160,7 +160,7 @@ namespace VALMEBEX.IceLink.Sctp
                         _GapAckBlocks.RemoveAt(0);
                     }
                 }
-                else if (!movedCumulative)
+                else if (!movedCumulative && DataChunk.CompareTsns(newTsn, _CumulativeACKPoint) == 1)
                 {
                     // Out-of-order TSN: walk the ordered blocks to find where it belongs. Each
                     // case either inserts a single-TSN block, extends a neighbour, or joins two
