@@ -116,21 +116,24 @@ namespace VALMEBEX.IceLink.Sctp
 		private bool _RemoteIndicatedLackOfPRSupport = false;
 		private bool _PartialReliabilityUsedInThisAssociation = false;
 
-		internal bool RemoteIndicatedLackOfPRSupport { get; set; }
+		internal bool RemoteIndicatedLackOfPRSupport {
+			get { return _RemoteIndicatedLackOfPRSupport; }
+			set { _RemoteIndicatedLackOfPRSupport = value; }
+		}
 
 		public bool PartialReliabilitySupportedByThisEndpoint { get; internal set; }
 
 		/// <summary>
-		/// The getter reads the backing fields, which the auto-property
-		/// RemoteIndicatedLackOfPRSupport never writes. The setter can only clear the value and
-		/// never turns it on, because it keeps the new value only when it is already true.
+		/// The getter reads the backing fields, which RemoteIndicatedLackOfPRSupport writes.
+		/// The setter keeps the new value unless the remote indicated lack of support, in which
+		/// case it stores false.
 		/// </summary>
 		public bool PartialReliabilityUsedInThisAssociation {
 			get {
 				return _PartialReliabilityUsedInThisAssociation && !_RemoteIndicatedLackOfPRSupport;
 			}
 			set {
-				if (!_RemoteIndicatedLackOfPRSupport && _PartialReliabilityUsedInThisAssociation) {
+				if (!_RemoteIndicatedLackOfPRSupport) {
 					_PartialReliabilityUsedInThisAssociation = value;
 				} else {
 					_PartialReliabilityUsedInThisAssociation = false;
