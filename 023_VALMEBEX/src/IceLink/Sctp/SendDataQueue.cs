@@ -540,9 +540,9 @@ namespace VALMEBEX.IceLink.Sctp
                             end = DataChunk.MinTsns (DataChunk.DecrementTSN (gapAcks[0].AbsoluteGapAckBlockStart), end);
                         }
 
-                        // The lower bound is the queue head or cum+1, whichever comes first, so
-                        // chunks already purged are not walked.
-                        long queueMinimum = DataChunk.MinTsns (EarliestTSN, DataChunk.IncrementTSN (cumTsnAck));
+                        // The lower bound is the queue head or cum+1, whichever comes later, so
+                        // chunks already purged or covered by the new cumulative ack are not walked.
+                        long queueMinimum = DataChunk.MaxTsns (EarliestTSN, DataChunk.IncrementTSN (cumTsnAck));
                         if (DataChunk.CompareTsns (queueMinimum, end) != 1)
                         {
                             MarkAs (false, queueMinimum, end);
