@@ -88,8 +88,8 @@ namespace VALMEBEX.IceLink
                     // that no extra word is added.
                     paddingLength = (paddingLength == 4) ? 0 : paddingLength;
 
-                    // Length is only assigned on reaching the terminator. If the loop leaves any
-                    // other way, Length keeps its default of zero.
+                    // Length is assigned here on reaching the terminator. If the loop leaves any
+                    // other way, Length is set after the loop.
                     Length = (offset + paddingLength) - start;
                     break;
                 }
@@ -120,8 +120,13 @@ namespace VALMEBEX.IceLink
                 offset += length;
             }
 
+            // When no terminator was found, the chunk takes the rest of the buffer.
+            if (Length == 0)
+            {
+                Length = buffer.Length - start;
+            }
+
             SourceDescriptionItems = items.ToArray();
-            // When no terminator was found, Length is zero and this subset is empty.
             DataBuffer = buffer.Subset(start, Length);
         }
 
