@@ -139,10 +139,10 @@ namespace VALMEBEX.IceLink.Sdp {
             var formatSpecificParameters = this.FormatSpecificParameters;
             // Null parameters give an empty map.
             if (formatSpecificParameters != null) {
-                // Entries are ';'-separated and trimmed. "a=1; b" gives {a:"1", b:null}. Only the
-                // text between the first and second '=' is kept as the value.
+                // Entries are ';'-separated and trimmed. "a=1; b" gives {a:"1", b:null}. All
+                // text after the first '=' is kept as the value.
                 foreach (var variable in formatSpecificParameters.Split(';')) {
-                    var keyValue = variable.Trim().Split('=');
+                    var keyValue = variable.Trim().Split(new[] { '=' }, 2);
                     if (keyValue.Length == 1) {
                         map[keyValue[0]] = null;
                     } else {
