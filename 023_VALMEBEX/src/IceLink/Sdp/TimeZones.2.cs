@@ -66,12 +66,17 @@ namespace VALMEBEX.IceLink.Sdp
 		{
 			StringBuilder builder = new StringBuilder();
 			builder.Append("z=");
+			bool first = true;
 			foreach (var value in Values)
 			{
-				builder.Append(" ");
+				if (!first)
+				{
+					builder.Append(" ");
+				}
+				first = false;
 				builder.Append(value.ToString());
 			}
-			// Trim removes the space after "z=" when there is at least one value, so one zone
+			// A space is written only between values, so one zone
 			// renders as "z=" followed directly by that zone's text.
 			return builder.ToString().Trim();
 		}
