@@ -318,6 +318,9 @@ namespace VALMEBEX.IceLink.Srtp
 								// sequence state never advances.
 								returnBuffer.Write (_RtpEncryptionCounter.Encrypt (payload, header.SynchronizationSource, GetRtpEncryptionPacketIndex (header.SequenceNumber, out rocToUse)), headerLength);
 							}
+							else {
+								returnBuffer.Write (payload, headerLength);
+							}
 							//Calculate HMAC https://tools.ietf.org/html/rfc3711#section-4.2
 							DataBuffer returnBufferForHmacInput = returnBuffer.Subset (0, rtpLength + tagBytesInLengthOfHMACInput);
 							// The authenticated data is the packet followed by the 4-byte roc,
@@ -411,8 +414,8 @@ namespace VALMEBEX.IceLink.Srtp
 									if (RtpDecryptionTagCheck(tagCheckBuffer, hmacInput, decryptionRocToUse, tagLength, lengthWithRocButNoTag))
 									{
 										// With a null-cipher profile the decryption counter is
-										// null, so this call depends on the counter existing.
-										DataBuffer decryptedBuffer = _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
+										// null, so the payload is returned as received.
+										DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
 
 										return new VALMEBEX.IceLink.Rtp.PacketPair(header, decryptedBuffer);
 									} 
@@ -421,7 +424,7 @@ namespace VALMEBEX.IceLink.Srtp
 										if (RtpDecryptionTagCheck(tagCheckBuffer, hmacInput, decryptionRocToUse - 1, tagLength, lengthWithRocButNoTag))
 										{
 											//in cases where a start packet is dropped and we join an ssrc stream midway through, our roc is zero and we can't calculate the proper roc								
-											DataBuffer decryptedBuffer = _RtpDecryptionCounter.Decrypt (encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
+											DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt (encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
 
 											if (_log.IsDebugEnabled) {
 												_log.Debug (string.Format ("Recovered RTP packet after failed decryption. Original auth check failed for sequence number {0}. Packet Header: {1}; Payload Type: {2}; Tag: {3}", header.SequenceNumber.ToString (), encryptedBuffer.Subset (0, 12).ToHexString (), header.PayloadType.ToString (), tagCheckBuffer.Read32 (0).ToString ()));
@@ -439,7 +442,7 @@ namespace VALMEBEX.IceLink.Srtp
 										//the current roc we have is still often wrong
 										if(header.SequenceNumber >= ((int)2 << 14)) {
 											//just try what we know works on Chrome
-											DataBuffer decryptedBuffer = _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
+											DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
 
 											if (_log.IsDebugEnabled) {
 												_log.Debug(string.Format("Recovered RTP packet after failed decryption due to chrome bug. Original auth check failed for sequence number {0}. Packet Header: {1}; Payload Type: {2}; Tag: {3}", header.SequenceNumber.ToString(), encryptedBuffer.Subset(0, 12).ToHexString(), header.PayloadType.ToString(), tagCheckBuffer.Read32(0).ToString()));
@@ -454,7 +457,7 @@ namespace VALMEBEX.IceLink.Srtp
 										_RtpDecryptionRoc++;
 										encryptedPacketIndex = GetRtpDecryptionPacketIndex(header.SequenceNumber, out decryptionRocToUse);
 
-										DataBuffer decryptedBuffer2 = _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
+										DataBuffer decryptedBuffer2 = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
 
 										return new VALMEBEX.IceLink.Rtp.PacketPair(header, decryptedBuffer2);
 									}
