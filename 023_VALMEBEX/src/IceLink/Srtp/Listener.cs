@@ -145,16 +145,16 @@ namespace VALMEBEX.IceLink.Srtp
         /// <summary>
         /// Starts the listener.
         /// </summary>
-        /// <returns>False if the listener was already started, true otherwise.</returns>
+        /// <returns>False if the listener was already started or has been stopped, true otherwise.</returns>
         public bool Start()
         {
             // The state check, event attach and state change happen under the shared lock, so
             // concurrent Start and Stop calls cannot double-attach handlers.
             lock (_Lock)
             {
-                // Only Started short-circuits here. A stopped listener has null transports, so
-                // restarting it would fail inside AttachTransportEvents.
-                if (_State == MediaTransportState.Started) return false;
+                // A stopped listener has null transports and cannot be restarted, so Started and
+                // Stopped both short-circuit here.
+                if (_State == MediaTransportState.Started || _State == MediaTransportState.Stopped) return false;
                 AttachTransportEvents();
                 _State = MediaTransportState.Started;
                 Action1<Listener> onStateChange = this.OnStateChange;
