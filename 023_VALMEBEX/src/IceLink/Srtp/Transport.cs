@@ -263,7 +263,8 @@ namespace VALMEBEX.IceLink.Srtp {
 		}
 
 		public TFrame GenerateFrame(VALMEBEX.IceLink.Rtp.Packet packet, TFormat packetFormat) {
-			if (this._Context == null) {
+			VALMEBEX.IceLink.Srtp.Context context = this._Context;
+			if (context == null) {
 				return null;
 			}
 			TFrame frame = this.DoCreateFrame(packet, packetFormat);
@@ -273,7 +274,7 @@ namespace VALMEBEX.IceLink.Srtp {
 			frame.RtpTimestamp = packet.Timestamp;
 			frame.Timestamp = GetMediaFrameTimestamp(packet.Timestamp);
 			frame.RtpSequenceNumber = packet.SequenceNumber;
-			frame.SequenceNumber = this._Context.GetRtpDecryptionPacketIndex(packet.SequenceNumber);
+			frame.SequenceNumber = context.GetRtpDecryptionPacketIndex(packet.SequenceNumber);
 			frame.Buffer.SequenceNumber = frame.SequenceNumber;
 			frame.SynchronizationSource = packet.SynchronizationSource;
 			frame.ContributingSources = packet.ContributingSources;
