@@ -879,14 +879,14 @@ namespace VALMEBEX.IceLink.Stun
             // Write integrity attribute.
             if (integrity != null)
             {
-                integrity.MessageBuffer = buffer.Subset(length, offset);
+                integrity.MessageBuffer = buffer.Subset(length, offset - length);
                 integrity.WriteTo(buffer, offset, out offset);
             }
 
             // Write fingerprint attribute.
             if (fingerprint != null)
             {
-                fingerprint.MessageBuffer = buffer.Subset(length, offset);
+                fingerprint.MessageBuffer = buffer.Subset(length, offset - length);
                 fingerprint.WriteTo(buffer, offset, out offset);
             }
         }
@@ -989,7 +989,7 @@ namespace VALMEBEX.IceLink.Stun
             while (offset - start != length
                 && Attribute.NextLength(buffer, offset) != -1) // there must be enough bytes remaining
             {
-                var attribute = Attribute.ReadFrom(buffer, offset, out offset, transactionId, buffer.Subset(start, offset));
+                var attribute = Attribute.ReadFrom(buffer, offset, out offset, transactionId, buffer.Subset(start, offset - start));
                 if (attribute != null) // continue if unknown attribute
                 {
                     message.SetAttribute(attribute);
