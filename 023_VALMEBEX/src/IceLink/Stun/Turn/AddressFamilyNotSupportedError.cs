@@ -38,7 +38,7 @@ namespace VALMEBEX.IceLink.Stun.Turn
 		/// </summary>
 		/// <param name="message">A message to respond with.</param>
         public AddressFamilyNotSupportedError(string message)
-			: base(VALMEBEX.IceLink.ErrorCode.StunUnauthorized, message)
+			: base(VALMEBEX.IceLink.ErrorCode.StunAddressFamilyNotSupported, message)
 		{
 		}
 	}
