@@ -120,6 +120,7 @@ namespace VALMEBEX.IceLink {
                 case LogLevel.Info:
                     return 6;
                 case LogLevel.Debug:
+                case LogLevel.Verbose:
                     return 7; //Debug: debug-level messages
                 default:
                     throw new Exception("Invalid log level");
