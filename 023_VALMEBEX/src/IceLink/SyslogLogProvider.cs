@@ -133,7 +133,7 @@ namespace VALMEBEX.IceLink
 					{
 						try
 						{
-							bodyCharCountToSend = System.Text.Encoding.UTF8.GetCharCount(System.Text.Encoding.UTF8.GetBytes(body), 0, bodyByteCountToSend);
+							bodyCharCountToSend = new System.Text.UTF8Encoding(false, true).GetCharCount(System.Text.Encoding.UTF8.GetBytes(body), 0, bodyByteCountToSend);
 							validStringFound = true;
 						}
 						catch (System.Exception)
