@@ -380,6 +380,7 @@ namespace VALMEBEX.IceLink
                             catch (Exception ex)
                             {
                                 _log.Debug("Could not accept TCP socket.", ex);
+                                accepted.Close();
                             }
                         }
                         catch (Exception ex)
