@@ -259,10 +259,10 @@ namespace VALMEBEX.IceLink
 
 			switch (key)
 			{
-				// The value is read as an integer and widened to long; .Value throws if the JSON
+				// The value is read as a long; .Value throws if the JSON
 				// value is null or not a number.
-				case "bytesSent": BytesSent = VALMEBEX.IceLink.JsonSerializer.DeserializeInteger(valueJson).Value; break;
-				case "bytesReceived": BytesReceived = VALMEBEX.IceLink.JsonSerializer.DeserializeInteger(valueJson).Value; break;
+				case "bytesSent": BytesSent = VALMEBEX.IceLink.JsonSerializer.DeserializeLong(valueJson).Value; break;
+				case "bytesReceived": BytesReceived = VALMEBEX.IceLink.JsonSerializer.DeserializeLong(valueJson).Value; break;
 				// This recurses for the nested RTCP transport object.
 				case "rtcpTransport": RtcpTransport = FromJson(valueJson); break;
 				case "localCandidates": LocalCandidates = CandidateStats.FromJsonArray(valueJson); break;
