@@ -142,9 +142,9 @@ namespace VALMEBEX.IceLink
 			{
 				foreach (var child in children)
 				{
-					// Below the root this calls TreeSearch, so every descendant fires
-					// nodeCallback, not just the leaves.
-					TreeSearch(child, childrenCallback, nodeCallback);
+					// Below the root this recurses, so only the leaves fire
+					// nodeCallback.
+					TreeFindLeaves(child, childrenCallback, nodeCallback);
 				}
 			}
 			else nodeCallback(root);
