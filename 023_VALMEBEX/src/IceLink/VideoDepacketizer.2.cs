@@ -78,7 +78,7 @@ namespace VALMEBEX.IceLink
 
 		    // if we're in the first uninitialized frame and the current frame is not a key frame,
 		    // send a keyframe request
-		    if (LastSequenceNumber == -1 && !IsKeyFrame(depacketized))
+		    if (LastSequenceNumber == -1 && depacketized != null && !IsKeyFrame(depacketized))
 		    {
 		        // The first frame is not a keyframe, so a keyframe is requested immediately rather
 		        // than waiting.
