@@ -181,18 +181,21 @@ namespace VALMEBEX.IceLink
 
                 if (!fragment.First)
                 {
+                    fragment.Buffer.Free();
+                    fragment.Destroy();
                     return;
                 }
             }
 
             LastSequenceNumber = seqNum;
 
-            // A continuation fragment with no frame start is counted as corrupted and ignored. Its
-            // kept buffer is not freed on this path.
+            // A continuation fragment with no frame start is counted as corrupted and ignored.
             if (PendingFragments.Count == 0 && !fragment.First)
             {
                 _FramesCorrupted.Increment();
                 if (_log.IsDebugEnabled) { _log.Debug(String.Format("Video depacketizer is ignoring unrecognized video packet ({0} bytes).", fragment.Buffer.Length.ToString())); }
+                fragment.Buffer.Free();
+                fragment.Destroy();
                 return;
             }
             else if(PendingFragments.Count > 0 && fragment.First)
