@@ -425,7 +425,7 @@ namespace VALMEBEX.IceLink {
             get {
 				Size maxOutputSize = this._MaxOutputSize;
                 foreach (IVideoOutput output in this.Inputs) {
-                    maxOutputSize = ConstraintUtility.Max(maxOutputSize, output.MaxOutputSize);
+                    maxOutputSize = ConstraintUtility.Min(maxOutputSize, output.MaxOutputSize);
                 }
                 return maxOutputSize;
             }
