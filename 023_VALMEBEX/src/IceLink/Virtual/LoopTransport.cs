@@ -18,7 +18,7 @@ namespace VALMEBEX.IceLink.Virtual
         private ManagedCondition _Condition = new ManagedCondition();
         private LinkedList<DataBuffer> _SendBuffer = new LinkedList<DataBuffer>();
         private volatile bool _Active;
-        private volatile bool _Stopped;
+        private volatile bool _Stopped = true;
         private ManagedThread _Thread;
 
         /// <summary>
@@ -27,18 +27,18 @@ namespace VALMEBEX.IceLink.Virtual
         public void Start()
         {
             // Double-checked under the lock so that concurrent Start calls dispatch at most one
-            // setup. _Active is only set inside the dispatched work, though, so a second call made
-            // before that work runs can still pass both checks.
+            // setup. _Active is set under the lock before dispatching, so a second call made
+            // before that work runs fails the checks.
             if (!_Active)
             {
                 lock (_Condition)
                 {
                     if (!_Active)
                     {
+                        _Active = true;
+                        _Stopped = false;
                         ManagedThread.Dispatch(() =>
                         {
-                            _Active = true;
-                            _Stopped = false;
                             _Thread = new ManagedThread(CaptureLoop);
                             _Thread.Start();
                         });
@@ -82,9 +82,12 @@ namespace VALMEBEX.IceLink.Virtual
         /// <param name="buffer">Data to send.</param>
         public override void Send(DataBuffer buffer)
         {
-            // Appended with no lock while CaptureLoop removes from the same list on another
+            // Appended under the same lock CaptureLoop uses to remove from the list on another
             // thread.
-            this._SendBuffer.AddLast(buffer);
+            lock (this._SendBuffer)
+            {
+                this._SendBuffer.AddLast(buffer);
+            }
         }
 
         private void CaptureLoop(ManagedThread thread)
@@ -101,8 +104,16 @@ namespace VALMEBEX.IceLink.Virtual
                     {
                         do
                                 {
-                                    onReceiveBuffer(this._SendBuffer.First.Value);
-                                    this._SendBuffer.RemoveFirst();
+                                    DataBuffer next;
+                                    lock (this._SendBuffer)
+                                    {
+                                        next = this._SendBuffer.First.Value;
+                                    }
+                                    onReceiveBuffer(next);
+                                    lock (this._SendBuffer)
+                                    {
+                                        this._SendBuffer.RemoveFirst();
+                                    }
                         } while (this._SendBuffer.Count > 0);
                     }
                 }
