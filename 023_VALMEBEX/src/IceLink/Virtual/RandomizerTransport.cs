@@ -26,8 +26,8 @@ namespace VALMEBEX.IceLink.Virtual
         private LinkedList<DelayedBuffer> _ReceiveBuffer = new LinkedList<DelayedBuffer>();
         private volatile bool _Sending;
         private volatile bool _Receiving;
-        private volatile bool _SendingStopped;
-        private volatile bool _ReceivingStopped;
+        private volatile bool _SendingStopped = true;
+        private volatile bool _ReceivingStopped = true;
         private ManagedThread _Thread;
 
         /// <summary>
@@ -122,18 +122,18 @@ namespace VALMEBEX.IceLink.Virtual
                 {
                     if (!_Sending && !_Receiving)
                     {
+                        _Sending = true;
+                        _SendingStopped = false;
+                        _Receiving = true;
+                        _ReceivingStopped = false;
                         ManagedThread.Dispatch(() =>
                         {
-                            _Sending = true;
-                            _SendingStopped = false;
                             _Thread = new ManagedThread(SenderLoop);
                             _Thread.Start();
                         });
 
                         ManagedThread.Dispatch(() =>
                         {
-                            _Receiving = true;
-                            _ReceivingStopped = false;
                             _Thread = new ManagedThread(ReceiverLoop);
                             _Thread.Start();
                         });
@@ -190,10 +190,13 @@ namespace VALMEBEX.IceLink.Virtual
                         }
                         else
                         {
-                            // AddFirst puts the newest delayed packet at the head, and
+                            // AddLast puts the newest delayed packet at the tail, and
                             // ReceiverLoop drains from the head. Delayed packets therefore come
-                            // out newest-first and can reorder.
-                            this._ReceiveBuffer.AddFirst(new DelayedBuffer(buffer, time + GetPacketDelay() * Constants.TicksPerMillisecond));
+                            // out oldest-first.
+                            lock (this._ReceiveBuffer)
+                            {
+                                this._ReceiveBuffer.AddLast(new DelayedBuffer(buffer, time + GetPacketDelay() * Constants.TicksPerMillisecond));
+                            }
                         }
                     }
                 }
@@ -230,9 +233,12 @@ namespace VALMEBEX.IceLink.Virtual
                     }
                     else
                     {
-                        // Same head insertion as on receive. SenderLoop stops at the first entry
-                        // that is not ready, so an older entry that is ready can wait behind it.
-                        this._SendBuffer.AddFirst(new DelayedBuffer(buffer, time + GetPacketDelay() * Constants.TicksPerMillisecond));
+                        // Same tail insertion as on receive. SenderLoop stops at the first entry
+                        // that is not ready, so a newer entry that is ready can wait behind it.
+                        lock (this._SendBuffer)
+                        {
+                            this._SendBuffer.AddLast(new DelayedBuffer(buffer, time + GetPacketDelay() * Constants.TicksPerMillisecond));
+                        }
                     }
                 }
                 else
@@ -304,17 +310,20 @@ namespace VALMEBEX.IceLink.Virtual
                     // Stops at the first entry that is not ready. Because Count shrinks as entries
                     // are removed, one pass may send fewer than all the ready entries; the rest go
                     // out on later iterations.
-                    for (int i = 0; i < this._SendBuffer.Count; i++)
+                    lock (this._SendBuffer)
                     {
-                        Int64 time = DateTime.UtcNow.Ticks;
-                        if (!this._SendBuffer.First.Value.IsReady(time))
+                        for (int i = 0; i < this._SendBuffer.Count; i++)
                         {
-                            break;
+                            Int64 time = DateTime.UtcNow.Ticks;
+                            if (!this._SendBuffer.First.Value.IsReady(time))
+                            {
+                                break;
+                            }
+
+                            this.InnerTransport.Send(this._SendBuffer.First.Value.Buffer);
+                            this._SendBuffer.RemoveFirst();
+
                         }
-
-                        this.InnerTransport.Send(this._SendBuffer.First.Value.Buffer);
-                        this._SendBuffer.RemoveFirst();
-
                     }
                 }
                 lock (_Condition)
@@ -343,16 +352,19 @@ namespace VALMEBEX.IceLink.Virtual
                     // discarded.
                     if (onReceiveBuffer != null)
                     {
-                        for (int i = 0; i < this._ReceiveBuffer.Count; i++)
+                        lock (this._ReceiveBuffer)
                         {
-                            Int64 time = DateTime.UtcNow.Ticks;
-                            if (!this._ReceiveBuffer.First.Value.IsReady(time))
+                            for (int i = 0; i < this._ReceiveBuffer.Count; i++)
                             {
-                                break;
-                            }
+                                Int64 time = DateTime.UtcNow.Ticks;
+                                if (!this._ReceiveBuffer.First.Value.IsReady(time))
+                                {
+                                    break;
+                                }
 
-                            onReceiveBuffer(this._ReceiveBuffer.First.Value.Buffer);
-                            this._ReceiveBuffer.RemoveFirst();
+                                onReceiveBuffer(this._ReceiveBuffer.First.Value.Buffer);
+                                this._ReceiveBuffer.RemoveFirst();
+                            }
                         }
                     }
                 }
