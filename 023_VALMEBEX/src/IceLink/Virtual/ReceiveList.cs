@@ -55,10 +55,9 @@ namespace VALMEBEX.IceLink.Virtual
                 // The list is fully resorted on every send. Entries with the same release time
                 // leave in send order.
                 Sort.QuickSort(_Packets, ComparePackets);
-                // Waiters are woken only when the head packet is ready. A delayed packet does not
-                // wake anyone by itself.
-                if (PacketReadyForReceive)
-                    _Condition.Pulse();
+                // Waiters are woken on every packet, so they can wait for a delayed one to become
+                // ready.
+                _Condition.PulseAll();
             }
         }
 
@@ -80,10 +79,34 @@ namespace VALMEBEX.IceLink.Virtual
         {
             lock (_Condition)
             {
+                long start = ManagedStopwatch.GetTimestamp();
+                // After a wake-up, the ready flag is checked again. The wait is cut short when the
+                // packet at the end becomes ready.
+                while (!PacketReadyForReceive)
+                {
+                    long now = ManagedStopwatch.GetTimestamp();
+                    long waitTicks = -1;
+                    if (timeout >= 0)
+                    {
+                        waitTicks = start + (long)timeout * Constants.TicksPerMillisecond - now;
+                        if (waitTicks <= 0)
+                            break;
+                    }
+                    if (_Packets.Count > 0)
+                    {
+                        long readyTicks = _Packets[_Packets.Count - 1].MinReceiveTimestamp - now;
+                        if (waitTicks < 0 || readyTicks < waitTicks)
+                            waitTicks = readyTicks;
+                    }
+                    int waitMs = -1;
+                    if (waitTicks >= 0)
+                    {
+                        long ms = (waitTicks + Constants.TicksPerMillisecond - 1) / Constants.TicksPerMillisecond;
+                        waitMs = ms < 1 ? 1 : (ms > int.MaxValue ? int.MaxValue : (int)ms);
+                    }
+                    _Condition.Halt(waitMs);
+                }
                 if (PacketReadyForReceive)
-                    return GetPacket();
-                // After a wake-up, the packet is taken without checking the ready flag again.
-                if (_Condition.Halt(timeout))
                     return GetPacket();
             }
             // Null means no packet became ready within the timeout.
