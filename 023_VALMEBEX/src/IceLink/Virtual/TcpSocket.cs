@@ -314,10 +314,15 @@ namespace VALMEBEX.IceLink.Virtual
 				{
 					try
 					{
-						// The boolean result is ignored, so a refused or timed-out connect still
-						// reports success.
-						Connect(hostname, ipAddress, port, timeout);
-						RaiseConnectSuccess(onSuccess);
+						// A refused or timed-out connect is reported as a failure.
+						if (Connect(hostname, ipAddress, port, timeout))
+						{
+							RaiseConnectSuccess(onSuccess);
+						}
+						else
+						{
+							RaiseConnectFailure(onFailure, new Exception("Could not connect."), false);
+						}
 					}
 					catch (Exception ex)
 					{
@@ -390,8 +395,14 @@ namespace VALMEBEX.IceLink.Virtual
 				{
 					try
 					{
-						Send(buffer);
-						RaiseSendSuccess(onSuccess);
+						if (Send(buffer, timeout))
+						{
+							RaiseSendSuccess(onSuccess);
+						}
+						else
+						{
+							RaiseSendFailure(onFailure, new Exception("Send failed."), false);
+						}
 					}
 					catch (Exception ex)
 					{
@@ -468,7 +479,10 @@ namespace VALMEBEX.IceLink.Virtual
 
 		public override void Close()
 		{
-			VirtualAdapter.Unbind(ProtocolType.Tcp, _LocalPort);
+			if (_AcceptSocket == null)
+			{
+				VirtualAdapter.Unbind(ProtocolType.Tcp, _LocalPort);
+			}
 			_IsClosed = true;
 		}
 
