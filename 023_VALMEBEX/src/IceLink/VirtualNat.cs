@@ -120,7 +120,10 @@ namespace VALMEBEX.IceLink
         {
             lock (_MappingsLock)
             {
-                _Mappings.Remove(mapping);
+                if (_Mappings.Remove(mapping))
+                {
+                    ReleasePort(mapping.Port);
+                }
             }
         }
 
@@ -175,11 +178,18 @@ namespace VALMEBEX.IceLink
         }
 
         /// <summary>
-        /// Puts the port back in its fixed slot, e.g. port 49200 goes to slot 48.
+        /// Puts the port back in the first empty slot of the pool.
         /// </summary>
         private void ReleasePort(Int32 port)
         {
-            _MappedPorts[port - _MAP_PORT_MIN] = port;
+            for (int x = 0; x < _MappedPorts.Length; x++)
+            {
+                if (_MappedPorts[x] == 0)
+                {
+                    _MappedPorts[x] = port;
+                    return;
+                }
+            }
         }
 
         #endregion
