@@ -159,6 +159,11 @@ namespace VALMEBEX.IceLink
             }
 
             TFragment fragment = DoCreateFragment(inputBuffer.RtpHeader, inputBuffer.DataBuffer);
+            // A malformed packet gives a fragment without a buffer; it is skipped like a lost one.
+            if (fragment.Buffer == null)
+            {
+                return;
+            }
             // Keep holds the fragment buffer until it is freed. Every path that drops a fragment
             // must call Free and then Destroy.
             fragment.Buffer.Keep();

@@ -22,8 +22,12 @@ namespace VALMEBEX.IceLink.Vp8
         /// <param name="dataBuffer">The data buffer.</param>
         public Fragment(RtpPacketHeader header, DataBuffer dataBuffer)
         {
-            // Wrap returns null on malformed input, so this line throws for such packets.
+            // Wrap returns null on malformed input; such packets leave the properties unset.
             var packet = Packet.Wrap(dataBuffer);
+            if (packet == null)
+            {
+                return;
+            }
 
             //set properties
             First = packet.StartOfPartition;
