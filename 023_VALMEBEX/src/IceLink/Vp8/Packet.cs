@@ -229,8 +229,19 @@ namespace VALMEBEX.IceLink.Vp8
                         tl0PicIdOffset++;
                 }
 
-                // Does not set the L flag or grow the buffer, so a byte must already be reserved
-                // at this offset.
+                // Sets the L flag (and X when needed) and inserts a byte at this offset if absent.
+                if (!ExtendedControlBitsPresent)
+                {
+                    ResizeBuffer(Buffer.Length + 2, 1);
+                    Buffer.Write8(0, 1);
+                    ExtendedControlBitsPresent = true;
+                    TemporalLevelZeroIndexPresent = true;
+                }
+                else if (!TemporalLevelZeroIndexPresent)
+                {
+                    ResizeBuffer(Buffer.Length + 1, tl0PicIdOffset);
+                    TemporalLevelZeroIndexPresent = true;
+                }
                 Buffer.Write8(value, tl0PicIdOffset);
             }
         }
@@ -424,15 +435,16 @@ namespace VALMEBEX.IceLink.Vp8
                 }
                 else
                 {
-                    // When only the header remains, the current Payload is null, so Append
-                    // receives null rather than value.
+                    // When only the header remains, the new payload is appended after it.
                     if (Buffer.Length == HeaderLength)
-                        Buffer.Append(Payload);
+                        Buffer.Append(value);
                     else
                     {
                         if (HeaderLength + value.Length > Buffer.Length)
                             Buffer.Resize(HeaderLength + value.Length);
                         Buffer.Write(value, HeaderLength);
+                        if (HeaderLength + value.Length < Buffer.Length)
+                            Buffer = Buffer.Subset(0, HeaderLength + value.Length);
                     }
                 }
             }
