@@ -57,10 +57,14 @@ namespace VALMEBEX.IceLink.Vp9
 		public void Add(Fragment fragment)
 		{
 			// Keeps Fragments sorted by ascending sequence number. A fragment equal to an existing
-			// one is placed after it, so duplicates are kept.
+			// one is dropped, so duplicates are not kept.
 			for (int i = 0; i < Fragments.Count; i++)
 			{
 				Fragment existing = Fragments[i];
+				if (fragment.SequenceNumber == existing.SequenceNumber)
+				{
+					return;
+				}
 				if (fragment.SequenceNumber < existing.SequenceNumber)
 				{
 					Fragments.Insert(i, fragment);
@@ -100,9 +104,9 @@ namespace VALMEBEX.IceLink.Vp9
 				if (!Fragments[0].First) return false;
 				if (!Fragments[Fragments.Count - 1].Last) return false;
 				long lastSequenceNumber = -1;
-				// The loop advances a counter but never compares it with the fragments' sequence
-				// numbers. Completeness therefore depends only on the first and last flags at the
-				// ends.
+				// The loop advances a counter and compares it with each fragment's sequence
+				// number. Completeness therefore also requires the sequence numbers to have no
+				// gaps.
 				foreach (var fragment in Fragments)
 				{
 					if (lastSequenceNumber == -1)
@@ -113,6 +117,7 @@ namespace VALMEBEX.IceLink.Vp9
 					else
 					{
 						lastSequenceNumber += 1;
+						if (fragment.SequenceNumber != lastSequenceNumber) return false;
 					}
 				}
 
