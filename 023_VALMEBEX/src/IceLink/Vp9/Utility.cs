@@ -41,9 +41,9 @@ namespace VALMEBEX.IceLink.Vp9
         {
             if (IsKeyFrame(buffer) && buffer.Length >= 10)
             {
-                var expScale = ((buffer.Read8(offset) >> 6) & 3);
-                var firstByte = (buffer.Read8(offset) & 0x3f);
-                var secondByte = ((buffer.Read8(offset + 1) & 0xff));
+                var expScale = ((buffer.Read8(offset + 1) >> 6) & 3);
+                var firstByte = (buffer.Read8(offset) & 0xff);
+                var secondByte = ((buffer.Read8(offset + 1) & 0x3f));
                 int reportedValue = (secondByte << 8) + firstByte;
                 if (expScale == 0)
                     return reportedValue;
