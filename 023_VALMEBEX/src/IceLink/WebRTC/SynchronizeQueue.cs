@@ -375,7 +375,12 @@ namespace VALMEBEX.IceLink
                 ManagedThread.Sleep(10);
             }
 
-            while (TryDiscardInputFrame()) ;
+            TFrame frame = default(TFrame);
+            while (_InputQueue.TryDequeue(out frame))
+            {
+                _InputQueueFootprint.Subtract(frame.Footprint);
+                frame.Free();
+            }
 
             if (_OutputQueue != null)
             {
