@@ -197,11 +197,11 @@ namespace VALMEBEX.IceLink.Yuv4Mpeg
                     if (lastTimestamp != -1)
                     {
                         var frameCount = _FrameCount;
-                        if (frameCount != 0)
+                        if (frameCount != 0 && lastTimestamp != firstTimestamp)
                         {
                             // Example: 31 frames with timestamps spanning 90000 ticks at a clock
                             // rate of 90000 gives 31 / 1.0, which rounds to 31 fps. With a single
-                            // frame the time difference is zero, so the division is by zero.
+                            // frame the time difference is zero, so the placeholder rate is kept.
                             var timeDifference = (double)(lastTimestamp - firstTimestamp) / (double)_InputFormat.ClockRate;
                             var frameRate = (int)MathAssistant.Round(frameCount / timeDifference);
                             // IntToPaddedString only pads and never truncates, so a rate of 100 or
