@@ -164,6 +164,7 @@ namespace VALMEBEX
             _IsServer = false;
             _IPv6 = (socket.AddressFamily == AddressFamily.InterNetworkV6);
             Socket = socket;
+            SetStream();
         }
 
         public void Bind(string ipAddress, int port, out bool addressInUse)
