@@ -626,6 +626,7 @@ namespace VALMEBEX
 						}
 					}
 
+					longTermKeyBytes = null;
 					return new UnauthorizedStunError();
 				}
 
@@ -900,8 +901,15 @@ namespace VALMEBEX
 
 			private void AllocateUdpSocket(ServerAddress localAddress, EvenPortAttribute evenPort, TransportAddress remoteAddress, out DatagramSocket socket, out DataBuffer reservation)
 			{
-				//continue to attempt to allocate the socket until success
-				while (!this.TryAllocateUdpSocket(localAddress, evenPort, remoteAddress, out socket, out reservation)) { }
+				//continue to attempt to allocate the socket until success or the port range is exhausted
+				int attemptsLeft = this.AllocationPortMax - this.AllocationPortMin + 1;
+				while (!this.TryAllocateUdpSocket(localAddress, evenPort, remoteAddress, out socket, out reservation))
+				{
+					if (--attemptsLeft <= 0)
+					{
+						throw new Exception("Could not allocate UDP socket.");
+					}
+				}
 			}
 
 			private bool TryAllocateUdpSocket(ServerAddress localAddress, EvenPortAttribute evenPort, TransportAddress remoteAddress, out DatagramSocket socket, out DataBuffer reservation)
