@@ -839,12 +839,13 @@ namespace VALMEBEX
 
             if (sendArgs.BinaryMessage != null)
             {
+                byte[] maskedMessage = new byte[sendArgs.BinaryMessage.Length];
                 for (int i = 0; i < sendArgs.BinaryMessage.Length; i++)
                 {
                     int j = (i % 4);
-                    sendArgs.BinaryMessage[i] = Convert.ToByte(sendArgs.BinaryMessage[i] ^ maskingKey[j]);
+                    maskedMessage[i] = Convert.ToByte(sendArgs.BinaryMessage[i] ^ maskingKey[j]);
                 }
-                requestBytes.AddRange(sendArgs.BinaryMessage);
+                requestBytes.AddRange(maskedMessage);
             }
 
             lock (StateLock)
