@@ -55,6 +55,7 @@ namespace UVCPTZProvider
                 try
                 {
                     m_MoveThread = new System.Threading.Thread(_MoveThread);
+                    m_MoveThread.IsBackground = true;
                     m_MoveThread.Start();
                 }
                 finally
@@ -214,10 +215,16 @@ namespace UVCPTZProvider
                             idleCount++;
                             if (idleCount >= 30) /* 3 seconds */
                             {
-                                return;
+                                break;
                             }
                         }
                     }
+                }
+
+                if (!m_MoveThreadExit
+                    && (m_MoveState.PanTilt != PanTiltCommand.Halt || m_MoveState.Zoom != ZoomCommand.Halt))
+                {
+                    _StartMoveThread();
                 }
 
                 return;
@@ -305,6 +312,8 @@ namespace UVCPTZProvider
         {
             if (m_Connected)
             {
+                m_MoveState.PanTilt = PanTiltCommand.Halt;
+                m_MoveState.Zoom = ZoomCommand.Halt;
                 m_Connected = false;
             }
         }
