@@ -383,9 +383,9 @@ namespace PSDImport
         {
             var xMin = 0;
             var yMin = 0;
-            for (int y = h - 1; y >= 0; y -= 1)
+            for (int y = h - 1 - iy; y >= -iy; y -= 1)
             {
-                for (int x = w - 1; x >= 0; x -= 1)
+                for (int x = w - 1 - ix; x >= -ix; x -= 1)
                 {
                     if (!b.GetPixel(x, y).IsTransparent)
                     {
@@ -404,9 +404,9 @@ namespace PSDImport
             // Only columns left of xMin can hold opaque pixels, so this pass starts there; yMin
             // ends as one past the lowest opaque row. Example: opaque pixels only at (3,5) and
             // (7,2) give xMin 8 and yMin 6.
-            for (int x = xMin - 1; x >= 0; x -= 1)
+            for (int x = xMin - 1; x >= -ix; x -= 1)
             {
-                for (int y = h - 1; y >= 0; y -= 1)
+                for (int y = h - 1 - iy; y >= -iy; y -= 1)
                 {
                     if (!b.GetPixel(x, y).IsTransparent)
                     {
@@ -427,7 +427,7 @@ namespace PSDImport
             else
             {
                 // crop it
-                var newBitmap = new bmp(xMin, yMin, Aurigma.GraphicsMill.PixelFormat.Format32bppArgb);
+                var newBitmap = new bmp(xMin + ix, yMin + iy, Aurigma.GraphicsMill.PixelFormat.Format32bppArgb);
                 // Drawing at the negative ix and iy offsets shifts a frame that starts left of or
                 // above the canvas, so its first visible pixel lands at 0,0. Only the top-left
                 // corner is trimmed; the left and top transparent margins stay.
