@@ -38,5 +38,20 @@ namespace UVCPTZProvider.Tests {
             p.PanTilt(PanTiltCommand.Halt, 1, 1);
             Assert.Equal(new[] { 0.5f, 0.5f, 0f }, new[] { p.GetPosition().Pan, p.GetPosition().Tilt, p.GetPosition().Zoom });
         }
+
+        [Fact]
+        public void DisconnectStopsSteppedMove() {
+            var control = new CameraControl();
+            var p = new global::UVCPTZProvider.UVCPTZProvider();
+            p.SetFilter(control);
+            p.Connect("");
+            p.PanTilt(PanTiltCommand.PanLeft, 1, 1);
+            Thread.Sleep(150);
+            p.Disconnect();
+            Thread.Sleep(100);
+            var pan = p.GetPosition().Pan;
+            Thread.Sleep(300);
+            Assert.Equal(pan, p.GetPosition().Pan);
+        }
     }
 }

@@ -78,5 +78,168 @@ namespace VALMEBEX.Tests {
             var e = Assert.ThrowsAny<Exception>(() => new Connection(new Stream[0]));
             Assert.Equal("Invalid license key.", e.Message);
         }
+
+        [Fact]
+        public void BigEndianNarrowReadsDecodeTheBytesRead() {
+            var bytes = new byte[] { 1, 2, 1, 2, 3, 1, 2, 3, 4, 1, 2, 3, 4, 5, 1, 2, 3, 4, 5, 6, 1, 2, 3, 4, 5, 6, 7 };
+            var path = System.IO.Path.GetTempFileName();
+            try {
+                System.IO.File.WriteAllBytes(path, bytes);
+                var file = new VALMEBEX.IceLink.FileStream(path);
+                file.Open(FileStreamAccess.Read);
+                var fs = new VALMEBEX.FileStream(file) { LittleEndian = false };
+                Assert.Equal(0x0102, fs.Read16());
+                Assert.Equal(0x010203, fs.Read24());
+                Assert.Equal(0x01020304L, fs.Read32());
+                Assert.Equal(0x0102030405L, fs.Read40());
+                Assert.Equal(0x010203040506L, fs.Read48());
+                Assert.Equal(0x01020304050607L, fs.Read56());
+                file.Position = 0;
+                var fa = new FileAssistant(file) { LittleEndian = false };
+                Assert.Equal(0x0102, fa.Read16());
+                Assert.Equal(0x010203, fa.Read24());
+                Assert.Equal(0x01020304L, fa.Read32());
+                Assert.Equal(0x0102030405L, fa.Read40());
+                Assert.Equal(0x010203040506L, fa.Read48());
+                Assert.Equal(0x01020304050607L, fa.Read56());
+                file.Close();
+            } finally {
+                System.IO.File.Delete(path);
+            }
+        }
+
+        [Fact]
+        public void CircularBufferAvailableCountsAcrossTheWrap() {
+            var buffer = new CircularBuffer(10, 0);
+            buffer.Write(DataBuffer.Allocate(8));
+            buffer.Read(6);
+            buffer.Write(DataBuffer.Allocate(4));
+            Assert.Equal(6, buffer.Available);
+        }
+
+        [Fact]
+        public void DataBufferCloneKeepsRequestedByteOrderAndEqualityNeedsSameLength() {
+            var buffer = DataBuffer.Wrap(new byte[] { 1, 2 });
+            Assert.Equal(0x0201, buffer.Clone(true).Read16(0));
+            Assert.Equal(0x0102, buffer.Read16(0));
+            var longer = DataBuffer.Wrap(new byte[] { 1, 2, 3 });
+            Assert.False(buffer.SequenceEquals(longer));
+            Assert.False(buffer.SequenceEqualsConstantTime(longer));
+            Assert.True(buffer.SequenceEquals(longer.Subset(0, 2)));
+        }
+
+        [Fact]
+        public void DnsResolvesNameThatIsNoUriHost() {
+            Assert.Contains("::1", VALMEBEX.IceLink.Dns.Resolve("::1").WaitForResult(5000));
+        }
+
+        [Fact]
+        public void BitmapIsCopiedIntoBufferAtItsIndex() {
+            var bitmap = new System.Drawing.Bitmap(2, 1, System.Drawing.Imaging.PixelFormat.Format24bppRgb);
+            bitmap.SetPixel(0, 0, System.Drawing.Color.FromArgb(1, 2, 3));
+            bitmap.SetPixel(1, 0, System.Drawing.Color.FromArgb(4, 5, 6));
+            var data = Enumerable.Repeat((byte)0xEE, 10).ToArray();
+            ImageUtility.BitmapToBuffer(bitmap, new VideoBuffer(2, 1, DataBuffer.Wrap(data, 4, 6), VideoFormat.Bgr) { Stride = 6 });
+            Assert.Equal(new byte[] { 0xEE, 0xEE, 0xEE, 0xEE, 3, 2, 1, 6, 5, 4 }, data);
+        }
+
+        [Fact]
+        public void MatroskaBlockLacingIsTakenFromTheLacingBits() {
+            var bytes = new VALMEBEX.IceLink.Matroska.SimpleBlock { TrackNumber = 1, Flags = VALMEBEX.IceLink.Matroska.SimpleBlockFlags.Discardable, Data = new byte[] { 7, 8, 9 } }.GetBytes();
+            Assert.Equal(new byte[] { 0x81, 0, 0, 1, 7, 8, 9 }, bytes.Skip(bytes.Length - 7).ToArray());
+            // A keyframe with Xiph lacing is not written as if unlaced.
+            Assert.ThrowsAny<Exception>(() => new VALMEBEX.IceLink.Matroska.SimpleBlock { TrackNumber = 1, Flags = 0x82, Data = new byte[] { 1, 7, 8, 9 } }.GetBytes());
+        }
+
+        [Fact]
+        public void MatroskaSignedIntegersRoundTrip() {
+            var group = new IceLink.Matroska.BlockGroup { Block = new IceLink.Matroska.Block { TrackNumber = 1, Data = new byte[] { 9 } }, ReferenceBlocks = new long[] { -1, 40, -200, 0x100000000 }, BlockDuration = 33 };
+            var bytes = group.GetBytes();
+            int offset;
+            IceLink.Matroska.Element.ReadId(bytes, 0, out offset);
+            var back = new IceLink.Matroska.BlockGroup(IceLink.Matroska.Element.ReadValue(bytes, offset, out offset));
+            Assert.Equal(new long[] { -1, 40, -200, 0x100000000 }, back.ReferenceBlocks);
+            Assert.Equal(33, back.BlockDuration);
+        }
+
+        [Fact]
+        public void MatroskaClusterMergeRebasesBlockTimes() {
+            var a = new IceLink.Matroska.Cluster { Timecode = 1000, SimpleBlocks = new[] { new IceLink.Matroska.SimpleBlock { Timecode = 0 }, new IceLink.Matroska.SimpleBlock { Timecode = 60 } },
+                BlockGroups = new[] { new IceLink.Matroska.BlockGroup { Block = new IceLink.Matroska.Block { Timecode = 50 } } } };
+            var b = new IceLink.Matroska.Cluster { Timecode = 1040, SimpleBlocks = new[] { new IceLink.Matroska.SimpleBlock { Timecode = 0 } },
+                BlockGroups = new[] { new IceLink.Matroska.BlockGroup { Block = new IceLink.Matroska.Block { Timecode = 0 } } } };
+            a.Merge(b);
+            Assert.Equal(new[] { 0, 40, 60 }, a.SimpleBlocks.Select(x => x.Timecode).ToArray());
+            Assert.Equal(new[] { 40, 50 }, a.BlockGroups.Select(x => x.Block.Timecode).ToArray());
+        }
+
+        [Fact]
+        public void RtpPacketWrapSeparatesExtensionPayloadAndPadding() {
+            var bytes = new byte[] { 0xB0, 96, 0, 1, 0, 0, 0, 1, 0, 0, 0, 2, 0xBE, 0xDE, 0, 1, 0x10, 0xAA, 0, 0, 1, 2, 3, 0, 2 };
+            var rtp = RtpPacket.Wrap(DataBuffer.Wrap(bytes));
+            Assert.Equal(new byte[] { 0xBE, 0xDE, 0, 1, 0x10, 0xAA, 0, 0 }, rtp.HeaderExtension.ToArray());
+            Assert.Equal(new byte[] { 1, 2, 3 }, rtp.Payload.ToArray());
+            Assert.Null(RtpPacket.Wrap(DataBuffer.Wrap(new byte[] { 0x90, 96, 0, 1, 0, 0, 0, 1, 0, 0, 0, 2, 0xBE, 0xDE })));
+        }
+
+        [Fact]
+        public void RtpPacketEditsKeepPayload() {
+            var rtp = new RtpPacket(DataBuffer.Wrap(new byte[] { 7, 8, 9 }));
+            rtp.ContributingSources = new long[] { 5 };
+            rtp.HeaderExtension = DataBuffer.Wrap(new byte[] { 0xBE, 0xDE, 0, 1, 0x10, 0xAA, 0, 0 });
+            var back = RtpPacket.Wrap(DataBuffer.Wrap(rtp.Buffer.ToArray()));
+            Assert.Equal(new long[] { 5 }, back.ContributingSources);
+            Assert.Equal(new byte[] { 0xBE, 0xDE, 0, 1, 0x10, 0xAA, 0, 0 }, back.HeaderExtension.ToArray());
+            Assert.Equal(new byte[] { 7, 8, 9 }, back.Payload.ToArray());
+        }
+
+        [Fact]
+        public void StunMessageAtOffsetHasSameIntegrityAndFingerprint() {
+            var key = new byte[] { 1, 2, 3, 4 };
+            var req = new Stun.BindingRequest();
+            req.SetUsername(new Stun.UsernameAttribute("abcd:efgh"));
+            req.SetMessageIntegrity(new Stun.MessageIntegrityAttribute(key));
+            req.SetFingerprint(new Stun.FingerprintAttribute());
+            var atStart = DataBuffer.Allocate(req.GetLength());
+            req.WriteTo(atStart);
+            var atOffset = DataBuffer.Allocate(req.GetLength() + 4);
+            req.WriteTo(atOffset, 4);
+            Assert.Equal(atStart.ToArray(), atOffset.Subset(4).ToArray());
+            var read = Stun.Message.ReadFrom(atOffset, 4);
+            Assert.True(read.GetMessageIntegrity().IsValid(key));
+        }
+
+        [Fact]
+        public void FormatParameterValueKeepsEqualsSigns() {
+            var fmtp = new Sdp.FormatParametersAttribute(96, "packetization-mode=1;sprop-parameter-sets=Z0IAHpWoKA9k,aM48gA==");
+            Assert.Equal("Z0IAHpWoKA9k,aM48gA==", fmtp.GetFormatSpecificParameter("sprop-parameter-sets"));
+            fmtp.SetFormatSpecificParameter("packetization-mode", "0");
+            Assert.Equal("packetization-mode=0;sprop-parameter-sets=Z0IAHpWoKA9k,aM48gA==", fmtp.FormatSpecificParameters);
+        }
+
+        [Fact]
+        public void TransportStatsReadsByteCountsAboveInt32() {
+            var stats = TransportStats.FromJson(new TransportStats { BytesSent = 5000000000, BytesReceived = 3000000000 }.ToJson());
+            Assert.Equal(5000000000, stats.BytesSent);
+            Assert.Equal(3000000000, stats.BytesReceived);
+        }
+
+        [Fact]
+        public void TreeFindLeavesReportsOnlyLeaves() {
+            var tree = new System.Collections.Generic.Dictionary<int, int[]> { { 1, new[] { 2, 3 } }, { 2, new[] { 4, 5 } } };
+            var found = new System.Collections.Generic.List<int>();
+            Utility.TreeFindLeaves(1, n => tree.ContainsKey(n) ? tree[n] : null, n => found.Add(n));
+            Assert.Equal(new[] { 4, 5, 3 }, found.ToArray());
+        }
+
+        [Fact]
+        public void Vp8AndVp9KeyFrameDimensionsReadScaleFromHighByte() {
+            // Width 320 (0x0140) unscaled; height 240 (0x00F0) with scale code 1.
+            var frame = DataBuffer.Wrap(new byte[] { 0, 0, 0, 0x9d, 0x01, 0x2a, 0x40, 0x01, 0xF0, 0x40 });
+            Assert.Equal(320, IceLink.Vp8.Utility.DeriveWidth(frame));
+            Assert.Equal(480, IceLink.Vp8.Utility.DeriveHeight(frame));
+            Assert.Equal(320, IceLink.Vp9.Utility.DeriveWidth(frame));
+            Assert.Equal(480, IceLink.Vp9.Utility.DeriveHeight(frame));
+        }
     }
 }
