@@ -689,8 +689,8 @@ namespace VALMEBEX.IceLink
                         });
                         var providerId = 1; // PROV_RSA_FULL
                         var providerName = "Microsoft Strong Cryptographic Provider";
-                        var keyContextrName = Guid.NewGuid().ToString();
-                        var cp = new System.Security.Cryptography.CspParameters(providerId, providerName, keyContextrName);
+                        var keyContainerName = Guid.NewGuid().ToString();
+                        var cp = new System.Security.Cryptography.CspParameters(providerId, providerName, keyContainerName);
                         var rsa2 = new System.Security.Cryptography.RSACryptoServiceProvider(cp);
                         rsa2.ImportCspBlob(rsa.ExportCspBlob(true));
                         cert.PrivateKey = rsa2;
