@@ -18,8 +18,8 @@ namespace VALMEBEX
 		}
 		/// <summary>
 		/// Reads count bytes into a zeroed buffer of length bytes. Little-endian data fills the low
-		/// end, big-endian data the high end, so the unread bytes act as high-order zeros. Example:
-		/// big-endian, length 4, count 3 lands in bytes 1 to 3.
+		/// end, big-endian data the high end, and the readers decode from where the bytes land.
+		/// Example: big-endian, length 4, count 3 lands in bytes 1 to 3.
 		/// </summary>
 		private byte[] GetValue(int length, int count)
 		{

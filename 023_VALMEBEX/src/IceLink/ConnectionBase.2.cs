@@ -638,8 +638,8 @@ namespace VALMEBEX.IceLink {
                         return new Error(ErrorCode.ConnectionStreamArchitectureInvalid, new System.Exception(string.Format("There is a media type mismatch between the local stream at index {0} ({1}) and the media description at index {0} ({2}).", i.ToString(), stream.Type.ToString(), streamSdpMediaType.ToString())));
                     }
 
-                    // Connection-level processing runs before the stream's own, and a stream error
-                    // stops the loop, leaving earlier streams already updated.
+                    // Connection-level processing runs before the stream's own, and an error from
+                    // either stops the loop, leaving earlier streams already updated.
                     var connectionDescriptionError = ProcessSdpMediaDescription(stream, streamSdpMediaDescription, i, isLocalDescription, description.Renegotiation);
                     if (connectionDescriptionError != null) {
                         return connectionDescriptionError;

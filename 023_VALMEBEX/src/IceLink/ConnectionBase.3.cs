@@ -590,9 +590,9 @@ public abstract class ConnectionBase<TConnection> : Dynamic
 			// check after adding to make ConnectionPeer thread synchronization easier
 			if (State != ConnectionState.New && State != ConnectionState.Initializing)
 			{
-				// The state changed between the first check and the Add, so the early list may
-				// already have been drained. This candidate is handled here instead. The clear
-				// also removes any other entries still queued.
+				// State changes also take ConnectionLock, so the state cannot change after the
+				// first check and this is only a safeguard. The candidate is handled here, and the
+				// clear also removes any other entries still queued.
 				EarlyRemoteCandidatePromises.Clear();
 				AddRemoteCandidatePromise(remoteCandidatePromise);
 			}

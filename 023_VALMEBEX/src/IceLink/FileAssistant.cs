@@ -83,14 +83,14 @@ namespace VALMEBEX.IceLink
         /// Reads count bytes into a zeroed buffer of length bytes, aligning them by byte order.
         /// Little endian fills from index 0. Big endian fills the last count bytes. For example, a
         /// big-endian 3-byte read into a 4-byte buffer leaves index 0 at zero and fills indexes 1
-        /// to 3. This lets the fixed-width decoders read shorter values.
+        /// to 3. The readers then decode from the offset where the bytes land.
         /// </summary>
         private byte[] GetValue(int length, int count)
         {
             byte[] value = new byte[length];
             for (int index = 0; index < length; index++)
             {
-                // The padding bytes must be zero, or they would leak into the decoded value.
+                // The padding bytes are zeroed; the readers decode only the bytes read.
                 value[index] = 0;
             }
             int offset;

@@ -733,8 +733,8 @@ namespace VALMEBEX.IceLink
 				InBatch = true;
 				for (var a = 0; a < ids.Length; a++)
 				{
-					// views comes from GetRemoteViews(ids), so it has one entry per id in the same
-					// order.
+					// views has one entry per id in the same order, so views[a] belongs to
+					// ids[a]; an id may repeat when it has several views.
 					RemoveRemoteViewUI(ids[a], views[a]);
 				}
 				InBatch = false;

@@ -1036,7 +1036,7 @@ namespace VALMEBEX.IceLink
 
 				// The stream IDs must be assigned before the lists below are cleared and rebuilt,
 				// because the send and receive encodings carry the IDs used by
-				// ProcessSendEncodings.
+				// ProcessSendEncodings and ProcessReceiveEncodings.
 				error = SetRtpStreamIds(sendEncodings, receiveEncodings, isRenegotiation, isOffer);
 
 				if (error != null)

@@ -364,8 +364,8 @@ namespace VALMEBEX.IceLink
                         {
                             var accepted = socket.EndAccept(result);
                             // Success is raised as soon as EndAccept returns, before the new
-                            // TcpSocket is built. A later setup or TLS failure is only logged and
-                            // never reaches onFailure.
+                            // TcpSocket is built. A later setup or TLS failure is logged and closes
+                            // the accepted socket; it never reaches onFailure.
                             RaiseAcceptSuccess(onSuccess);
                             TuneSocket(accepted);
 

@@ -17,8 +17,8 @@ namespace VALMEBEX.IceLink
         private List<VirtualNatMapping> _Mappings = new List<VirtualNatMapping>();
         private object _MappingsLock = new object();
         /// <summary>
-        /// One slot per port from 49152 to 65535, which is 16384 ports; a zero slot means that port
-        /// is taken.
+        /// One slot per port from 49152 to 65535, which is 16384 ports; a zero slot stands for a port
+        /// that is taken.
         /// </summary>
         private Int32[] _MappedPorts = new Int32[16384];
         private Int32 _MappedPortIndex;

@@ -245,9 +245,9 @@ namespace VALMEBEX.IceLink.Matroska
                     if (codecPrivate == null)
                         throw new Exception("Matroska audio track has no codec-private data.");
 
-                    // The channel count and clock rate here override the track's audio fields only
-                    // for mapping family 1 (byte 8); the rate at offset 12 is the original input
-                    // rate, so the decoder itself is always run at the Opus decode rate of 48 kHz.
+                    // The channel count here overrides the track's audio field only for mapping
+                    // family 1 (byte 8); the rate at offset 12 is the original input rate, so the
+                    // decoder itself is always run at the Opus decode rate of 48 kHz.
                     if (codecPrivate.Length >= 9 && codecPrivate[8] == 0x01)
                     {
                         if (codecPrivate.Length >= 10)

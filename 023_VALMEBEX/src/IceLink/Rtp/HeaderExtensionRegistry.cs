@@ -431,9 +431,10 @@ namespace VALMEBEX.IceLink.Rtp
 
         /// <summary>
         /// Merges another registry into this one by id. An id that is free here is copied over,
-        /// keeping the other id when it is within range. An id held by a different type keeps this
-        /// registry's entry. For the same type, directions are combined like a union, so SendOnly
-        /// plus ReceiveOnly gives SendReceive, and nothing is ever narrowed.
+        /// keeping the other id when it is within range, unless its type is already here. An id
+        /// held by a different type keeps this registry's entry. For the same type, directions are
+        /// combined like a union, so SendOnly plus ReceiveOnly gives SendReceive, and nothing is
+        /// ever narrowed.
         /// </summary>
         internal void Unify(HeaderExtensionRegistry otherRegistry)
         {

@@ -390,8 +390,7 @@ namespace VALMEBEX.IceLink.Rtp
         }
         
         /// <summary>
-        /// Returns -1 when the value is not found or is negative, and removing at -1 returns the
-        /// array unchanged.
+        /// Returns -1 when the value is not found or is negative.
         /// </summary>
         private static int GetLongValueIndex(long[] array, long value)
         {

@@ -298,7 +298,7 @@ namespace VALMEBEX.IceLink
                         MaybeDiscardOldData(frame.Footprint, systemTimestamp);
                         _InputQueueFootprint.Add(frame.Footprint);
                         // Keep holds the frame past the caller's use. The Free in the output
-                        // handler or in TryDiscardInputFrame releases it.
+                        // handler, in TryDiscardInputFrame or in Destroy releases it.
                         _InputQueue.Enqueue(frame.Keep());
                         while (TryRaiseInputFrame(false)) ;
                     }
