@@ -252,8 +252,6 @@ namespace VALMEBEX.IceLink.Matroska
                     {
                         if (codecPrivate.Length >= 10)
                             _ChannelCount = codecPrivate[9];
-                        if (codecPrivate.Length >= 16)
-                            _ClockRate = (int)Binary.FromBytes32(codecPrivate, 12, true);
                     }
                     _ClockRate = 48000;
 
