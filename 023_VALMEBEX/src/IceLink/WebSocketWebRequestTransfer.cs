@@ -1,6 +1,7 @@
 using System;
 using System.Threading;
 using System.Collections.Specialized;
+using System.Collections.Generic;
 
 namespace VALMEBEX
 {
@@ -13,6 +14,8 @@ namespace VALMEBEX
 		private WebSocket WebSocket { get; set; }
 
 		private WebSocketRequest ActiveRequest;
+
+		private readonly List<WebSocketRequest> PendingRequests = new List<WebSocketRequest>();
 
 		/// <summary>
 		/// Creates a new instance of <c>WebSocketWebRequestTransfer</c>.
@@ -33,6 +36,10 @@ namespace VALMEBEX
 			{
 				WebSocket.Close();
 				WebSocket = null;
+			}
+			lock (PendingRequests)
+			{
+				PendingRequests.Clear();
 			}
 			WebSocket = new WebSocket(Url);
 			try
@@ -84,10 +91,19 @@ namespace VALMEBEX
 
 		private void Receive(WebSocketReceiveArgs e)
 		{
-			// Every received message is answered against the most recent request only; a second
-			// SendAsync before a reply overwrites ActiveRequest, so the earlier callback never
-			// fires.
-			ActiveRequest.Callback(new HttpResponseArgs(ActiveRequest.Args) {
+			// Each received message is answered against the oldest pending request, in send order;
+			// with none pending, it goes to the last answered request.
+			WebSocketRequest request;
+			lock (PendingRequests)
+			{
+				if (PendingRequests.Count > 0)
+				{
+					ActiveRequest = PendingRequests[0];
+					PendingRequests.RemoveAt(0);
+				}
+				request = ActiveRequest;
+			}
+			request.Callback(new HttpResponseArgs(request.Args) {
 				TextContent = e.TextMessage,
 				BinaryContent = e.BinaryMessage
 			});
@@ -127,8 +143,22 @@ namespace VALMEBEX
 
 				// The request must be recorded before sending, because a reply may arrive on
 				// Receive before Send returns.
-				ActiveRequest = request;
-				WebSocket.Send(sendArgs);
+				lock (PendingRequests)
+				{
+					PendingRequests.Add(request);
+				}
+				try
+				{
+					WebSocket.Send(sendArgs);
+				}
+				catch
+				{
+					lock (PendingRequests)
+					{
+						PendingRequests.Remove(request);
+					}
+					throw;
+				}
 			}
 			catch (Exception ex)
 			{
