@@ -60,6 +60,29 @@ Class JPEGEncoder
 		' throws.
 		Return CType(bytes(0), Int32) + (CType(bytes(1), Int32) << 8) + (CType(bytes(2), Int32) << 16) + (CType(bytes(3), Int32) << 24)
 	End Function
+	Private Sub _ReleaseSession()
+		SyncLock (m_SessionLock)
+			If m_ChildSessions.Contains(m_Session) Then
+				IntelMediaUnmanaged.MFXClose(m_Session)
+				m_ChildSessions.Remove(m_Session)
+				If m_ParentDisposed And (m_ParentSession <> IntPtr.Zero) And (m_ChildSessions.Count = 0) Then
+					IntelMediaUnmanaged.MFXVideoENCODE_Close(m_ParentSession)
+					IntelMediaUnmanaged.MFXClose(m_ParentSession)
+					m_ParentSession = IntPtr.Zero
+					m_ParentDisposed = False
+				End If
+			ElseIf m_ParentSession = m_Session Then
+				If m_ChildSessions.Count = 0 Then
+					IntelMediaUnmanaged.MFXClose(m_Session)
+					m_ParentSession = IntPtr.Zero
+					m_ParentDisposed = False
+				Else
+					m_ParentDisposed = True
+				End If
+			End If
+		End SyncLock
+		m_Session = IntPtr.Zero
+	End Sub
 #End Region
 
 #Region ":: Public Methods ::"
@@ -155,6 +178,7 @@ Class JPEGEncoder
 
 		res = IntelMediaUnmanaged.MFXVideoENCODE_Init(m_Session, mParam)
 		If res <> MFXERR.MFX_ERR_NONE Then
+			_ReleaseSession()
 			Throw New IntelMediaException(CType(res, MFXERR))
 		End If
 
