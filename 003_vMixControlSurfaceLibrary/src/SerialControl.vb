@@ -323,9 +323,8 @@ Public Class SerialControl
         SyncLock m_WriteBufferSync
             m_WriteBuffer.AppendLine(cmd)
         End SyncLock
-        If Monitor.TryEnter(m_WaitSync) Then
-            Monitor.Exit(m_WaitSync)
-        Else
+        Dim waitFree As Boolean = Monitor.TryEnter(m_WaitSync)
+        Do While Not waitFree
             ' If the stream lock is taken, the worker is reading or writing rather than
             ' waiting, so no cancel is needed.
             If Monitor.TryEnter(m_StreamSync) Then
@@ -336,6 +335,15 @@ Public Class SerialControl
                 End Try
 
             End If
+            ' A cancel issued before the wait has begun does not end it, so it is repeated
+            ' while the worker still holds the wait lock and has queued text it may send.
+            If Not m_ReadReady OrElse m_WriteBuffer.Length = 0 OrElse m_Stream Is Nothing Then
+                Exit Do
+            End If
+            waitFree = Monitor.TryEnter(m_WaitSync, 10)
+        Loop
+        If waitFree Then
+            Monitor.Exit(m_WaitSync)
         End If
     End Sub
 
