@@ -124,7 +124,7 @@ Public Class UIButton
         'If we setup use CompatibleTextRendering of button to true
         'Then we must use textGraphics
         If MyBase.UseCompatibleTextRendering Then
-            Using sf As New StringFormat
+            Using sf As New StringFormat, br As New SolidBrush(Me.ForeColor)
                 Select Case align
                     Case ContentAlignment.BottomCenter, ContentAlignment.MiddleCenter, ContentAlignment.TopCenter
                         sf.Alignment = StringAlignment.Center
@@ -144,7 +144,7 @@ Public Class UIButton
                 End Select
 
                 sf.Trimming = StringTrimming.Word
-                g.DrawString(value, f, Brushes.White, New RectangleF(c.X, c.Y, c.Width, c.Height), sf)
+                g.DrawString(value, f, br, New RectangleF(c.X, c.Y, c.Width, c.Height), sf)
             End Using
         Else
 
