@@ -68,7 +68,7 @@ Class Updater
     End Sub
 
     Public Sub Update()
-        Dim x As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall\{93D664E9-E81E-4277-9E90-6CDABAC7208F}_is1")
+        Using x As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall\{93D664E9-E81E-4277-9E90-6CDABAC7208F}_is1")
 
         If Not (x Is Nothing) Then
 
@@ -91,6 +91,7 @@ Class Updater
 
             Throw New UpdaterException("Could not find vMix installation")
         End If
+        End Using
 
 
         Try
@@ -114,8 +115,10 @@ Class Updater
 
             End If
 
-            Dim g As WebClient = New WebClient
-            Dim s As String = g.DownloadString(url)
+            Dim s As String
+            Using g As WebClient = New WebClient
+                s = g.DownloadString(url)
+            End Using
 
             Dim xml2 As New XmlDocument
             xml2.XmlResolver = Nothing
