@@ -383,8 +383,10 @@ Public Class GraphicsDocumentXML
         s.Indent = True
         s.NewLineHandling = NewLineHandling.Replace
 
-        Using w As XmlWriter = XmlWriter.Create(sb, s)
-            m_Document.Save(w)
+        Using sw As New Utf8StringWriter(sb)
+            Using w As XmlWriter = XmlWriter.Create(sw, s)
+                m_Document.Save(w)
+            End Using
         End Using
 
         Return sb.ToString()
@@ -398,5 +400,19 @@ Public Class GraphicsDocumentXML
         File.WriteAllText(szFilename, strXML, Encoding.UTF8)
 
     End Sub
+
+    Private Class Utf8StringWriter
+        Inherits StringWriter
+
+        Public Sub New(ByVal sb As StringBuilder)
+            MyBase.New(sb)
+        End Sub
+
+        Public Overrides ReadOnly Property Encoding() As System.Text.Encoding
+            Get
+                Return System.Text.Encoding.UTF8
+            End Get
+        End Property
+    End Class
 
 End Class
