@@ -461,6 +461,7 @@ Public Class GraphicsCompositionRenderBase
    ''' the order changes, so only a Composition invalidation is raised.
    ''' </summary>
    Public Sub SetObjectZIndex(ByVal o As GraphicsObject, ByVal index As Integer)
+      SyncLock m_SyncRoot
       Dim l As New List(Of GraphicsObject)
       l.AddRange(m_Objects)
       If l.Contains(o) Then
@@ -473,6 +474,7 @@ Public Class GraphicsCompositionRenderBase
          OnInvalidated(InvalidatedType.Composition)
          m_Device.GetUserInterface.OnObjectsChanged()
       End If
+      End SyncLock
    End Sub
 
    ''' <summary>
@@ -480,6 +482,7 @@ Public Class GraphicsCompositionRenderBase
    ''' raised.
    ''' </summary>
    Public Sub MoveBack(ByVal o As GraphicsObject)
+      SyncLock m_SyncRoot
       Dim l As New List(Of GraphicsObject)
       l.AddRange(m_Objects)
       If l.Contains(o) Then
@@ -497,9 +500,11 @@ Public Class GraphicsCompositionRenderBase
          OnInvalidated(InvalidatedType.Composition)
          m_Device.GetUserInterface.OnObjectsChanged()
       End If
+      End SyncLock
    End Sub
 
    Public Sub MoveToBack(ByVal o As GraphicsObject)
+      SyncLock m_SyncRoot
       Dim l As New List(Of GraphicsObject)
       l.AddRange(m_Objects)
       If l.Contains(o) Then
@@ -509,9 +514,11 @@ Public Class GraphicsCompositionRenderBase
          OnInvalidated(InvalidatedType.Composition)
          m_Device.GetUserInterface.OnObjectsChanged()
       End If
+      End SyncLock
    End Sub
 
    Public Sub MoveToFront(ByVal o As GraphicsObject)
+      SyncLock m_SyncRoot
       Dim l As New List(Of GraphicsObject)
       l.AddRange(m_Objects)
       If l.Contains(o) Then
@@ -521,6 +528,7 @@ Public Class GraphicsCompositionRenderBase
          OnInvalidated(InvalidatedType.Composition)
          m_Device.GetUserInterface.OnObjectsChanged()
       End If
+      End SyncLock
    End Sub
 
    ''' <summary>
@@ -528,6 +536,7 @@ Public Class GraphicsCompositionRenderBase
    ''' still raised.
    ''' </summary>
    Public Sub MoveForward(ByVal o As GraphicsObject)
+      SyncLock m_SyncRoot
       Dim l As New List(Of GraphicsObject)
       l.AddRange(m_Objects)
       If l.Contains(o) Then
@@ -544,6 +553,7 @@ Public Class GraphicsCompositionRenderBase
          OnInvalidated(InvalidatedType.Composition)
          m_Device.GetUserInterface.OnObjectsChanged()
       End If
+      End SyncLock
    End Sub
 
    ''' <summary>
