@@ -154,8 +154,8 @@ Public Class GraphicsDataComposition
                             If m_Composition.TimelineState = GraphicsTimelineState.Running Then
                                 'do nothing, we are already executing, so wait
                                 If m_Composition.TimelineType = GraphicsEventType.DataChangeIn Then
-                                    p.State = PendingUpdateState.InTransitionWait
-                                    Continue While
+                                    m_Composition.AddTask(Me)
+                                    Return
                                 Else
                                     'go straight to out
                                     p.State = PendingUpdateState.OutTransition
