@@ -146,7 +146,7 @@ Public Class GraphicsDataImpl
     ''' SetInitialValue raises no change, and an unknown name is ignored.
     ''' </summary>
     Public Sub UpdateValue(szName As String, value As String)
-        szName = Name & "." & szName
+        If Not String.IsNullOrEmpty(Name) Then szName = Name & "." & szName
         SyncLock m_DataItems
             For Each d In m_DataItems
                 If d.Name = szName Then
