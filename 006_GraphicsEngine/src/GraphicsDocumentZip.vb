@@ -48,7 +48,7 @@ Public Class GraphicsDocumentZip
                                 b.Shared = True
                                 str2.Position = 0
                                 Dim data(str2.Length - 1) As Byte
-                                str2.Read(data, 0, data.Length)
+                                ReadAll(str2, data)
                                 b.SourceData = data
                                 l.Add(b)
                             End Using
@@ -80,7 +80,7 @@ Public Class GraphicsDocumentZip
         If z.PartExists(New Uri(m, UriKind.Relative)) Then
             Using str As IO.Stream = ReadStream(z, m)
                 Dim data(str.Length - 1) As Byte
-                str.Read(data, 0, data.Length)
+                ReadAll(str, data)
                 Return data
             End Using
         Else
@@ -90,13 +90,21 @@ Public Class GraphicsDocumentZip
     Private Function ReadXML(ByVal z As ZipPackage, ByVal url As String) As String
         Using str As IO.Stream = z.GetPart(New Uri(url, UriKind.Relative)).GetStream()
             Dim data(str.Length - 1) As Byte
-            str.Read(data, 0, data.Length)
+            ReadAll(str, data)
             Return Text.Encoding.UTF8.GetString(data)
         End Using
     End Function
     Private Shared Function ReadStream(ByVal z As ZipPackage, ByVal url As String) As IO.Stream
         Return z.GetPart(New Uri(url, UriKind.Relative)).GetStream()
     End Function
+    Private Shared Sub ReadAll(ByVal str As IO.Stream, ByVal data() As Byte)
+        Dim offset As Integer = 0
+        While offset < data.Length
+            Dim n As Integer = str.Read(data, offset, data.Length - offset)
+            If n = 0 Then Exit While
+            offset += n
+        End While
+    End Sub
     Public Overrides Sub Save(szFilename As String)
         Using z As ZipPackage = CType(ZipPackage.Open(szFilename, IO.FileMode.Create), ZipPackage)
             Dim doc As New Xml.XmlDocument
