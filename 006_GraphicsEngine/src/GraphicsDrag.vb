@@ -34,12 +34,12 @@ Public Class GraphicsDrag
 
             ' Deltas are rounded with Math.Round, which rounds halves to even. With the last
             ' position at 10, a move to 10.4 reports 0 and keeps 10, and a move to 10.6 reports 1
-            ' and stores 10.6.
+            ' and stores 11.
             Dim dx As Single = CSng(Math.Round(v.X - m_DragLast.X))
             Dim dy As Single = CSng(Math.Round(v.Y - m_DragLast.Y))
             If dx <> 0 Or dy <> 0 Then
                 m_Moved = True
-                m_DragLast = v
+                m_DragLast = New GraphicsVector2(m_DragLast.X + dx, m_DragLast.Y + dy)
             End If
             Return New GraphicsVector2(dx, dy)
         End If
