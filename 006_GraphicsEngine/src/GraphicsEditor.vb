@@ -162,6 +162,7 @@ Public Class GraphicsEditor
                         ' handed to the root editor and this editor stops here.
                         If (isLayer AndAlso rootTo IsNot colTo) Then
                             ' Pasting layers inside layers is not allowed.
+                            undo.Commit(False)
                             rootTo.Editor.Paste()
                             Return
                         End If
@@ -848,9 +849,10 @@ Public Class GraphicsEditor
 
         If m_PendingObject IsNot Nothing Then
             ' A click with no drag leaves the pending object at its starting 1x1 size. It is
-            ' removed instead of being committed as a new object.
+            ' removed, and the "Create" undo step begun in MouseDown is dropped.
             If m_PendingObject.Dimensions = GraphicsVector.Zero Or m_PendingObject.Dimensions = New GraphicsVector(1, 1, 0) Then
                 ' Delete empty objects
+                GetUndo().Cancel()
                 m_Composition.Remove(m_PendingObject, False, True)
             Else
                 ' A successful create leaves create mode and commits the "Create" undo step begun
@@ -929,11 +931,11 @@ Public Class GraphicsEditor
             Next
         End If
 
-        ' Signals a waiter once all items have rendered, then clears the event so it fires only
+        ' Signals a waiter once all items have rendered, clearing the event so it fires only
         ' once.
-        If m_WaitForRender IsNot Nothing Then
-            m_WaitForRender.Set()
-            m_WaitForRender = Nothing
+        Dim w = Threading.Interlocked.Exchange(m_WaitForRender, Nothing)
+        If w IsNot Nothing Then
+            w.Set()
         End If
     End Sub
 

@@ -116,6 +116,14 @@ Public Class GraphicsEditorUndo
 
     End Sub
 
+    ' Cancel
+    ' Drop the current pending change without recording it
+    '######################################################################################################################
+
+    Public Sub Cancel()
+        m_Change = Nothing
+    End Sub
+
     ' Checkpoint
     ' Set the checkpoint to zero 
     '###########################################################################################################################
