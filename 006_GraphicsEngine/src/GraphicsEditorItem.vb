@@ -364,7 +364,7 @@ Public Class GraphicsEditorItem
     '#######################################################################################################################
 
     Private Function HitRotate(ByVal p As GraphicsVector2) As Boolean
-        If m_Rotate.Bounds.Contains(p) Then
+        If m_Rotate.Visible AndAlso m_Rotate.Bounds.Contains(p) Then
             Return True
         Else
             Return False
