@@ -128,10 +128,10 @@ Public Class GraphicsMemoryDestination
             Throw New GraphicsException("Already locked")
         End If
 
-        If m_ReadQueue.Count = 0 Then
+        While m_ReadQueue.Count = 0
             ' Waits with no timeout, so this call blocks until FrameRendered delivers a frame.
             m_ReadyEvent.WaitOne()
-        End If
+        End While
 
         SyncLock m_ReadQueue
             If m_ReadQueue.Count > 0 Then
