@@ -246,6 +246,7 @@ Public Class GraphicsProperty
             'Switch to dynamic mode
             If ValueEquals(m_DynamicValue, value) = False Then
                 'Set the new value
+                DisposeDynamicValue()
                 m_DynamicValue = value
                 'If we just want static values then change the regular value too
                 If m_StaticOnly = True Then m_Value = m_DynamicValue
@@ -275,7 +276,7 @@ Public Class GraphicsProperty
             ' PreviousValue is B.
             If ValueEquals(m_Value, value) = False Then
                 'Dispose of previous value
-                DisposeValue(m_PreviousValue)
+                If Not (m_PreviousValue Is m_DefaultValue OrElse m_PreviousValue Is m_DynamicValue) Then DisposeValue(m_PreviousValue)
                 'Update previous value
                 m_PreviousValue = m_Value
                 'Set the new value
@@ -411,6 +412,7 @@ Public Class GraphicsProperty
         ' value again.
         If m_ChangeSource.IsActive() = False Then
             'Reset back to static value mode
+            DisposeDynamicValue()
             m_DynamicValue = m_Value
             ' Clearing the WithEvents field also detaches the ActiveChanged handler.
             m_ChangeSource = Nothing
@@ -423,6 +425,8 @@ Public Class GraphicsProperty
     ''' Dispose of internal members
     ''' </summary>
     Protected Overrides Sub DisposeInternal()
+        DisposeDynamicValue()
+        If m_DefaultValue Is m_Value OrElse m_DefaultValue Is m_PreviousValue Then m_DefaultValue = Nothing
         DisposeValue(m_Value)
         DisposeValue(m_PreviousValue)
         DisposeValue(m_DefaultValue)
@@ -442,5 +446,13 @@ Public Class GraphicsProperty
             End If
             v = Nothing
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Dispose the dynamic value unless another field still holds the same instance
+    ''' </summary>
+    Private Sub DisposeDynamicValue()
+        If m_DynamicValue Is m_Value OrElse m_DynamicValue Is m_PreviousValue OrElse m_DynamicValue Is m_DefaultValue Then Exit Sub
+        DisposeValue(m_DynamicValue)
     End Sub
 End Class
