@@ -9,6 +9,8 @@ Public Class GraphicsPropertyReference
 
     Protected m_Property As GraphicsProperty
 
+    Private m_PropertyOwner As Object
+
     Public Sub New(ByVal c As GraphicsCompositionBase)
         MyBase.New(c)
         AddProperty(PROPERTY_PROPERTY, "")
@@ -27,7 +29,7 @@ Public Class GraphicsPropertyReference
         ' The base class is called first so that an Object change has already refreshed m_Object.
         MyBase.OnPropertyChanged(e)
 
-        If e.Property.Name = PROPERTY_PROPERTY Then
+        If e.Property.Name = PROPERTY_PROPERTY OrElse Not Object.ReferenceEquals(m_Object, m_PropertyOwner) Then
             RefreshProperty()
         End If
     End Sub
@@ -38,6 +40,7 @@ Public Class GraphicsPropertyReference
             Dim s As String = [Property]
 
             m_Property = GetSubProperty(m_Object, s)
+            m_PropertyOwner = m_Object
         End If
     End Sub
 
