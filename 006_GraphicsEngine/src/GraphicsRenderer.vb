@@ -37,13 +37,9 @@ Public Class GraphicsRenderer
 
     Public ReadOnly Property FPS() As Integer
         Get
-            Try
-                Return m_FPS
-            Finally
-                ' Reading FPS resets the count, so it reports frames presented since the last
-                ' read.
-                m_FPS = 0
-            End Try
+            ' Reading FPS resets the count, so it reports frames presented since the last
+            ' read.
+            Return Interlocked.Exchange(m_FPS, 0)
         End Get
     End Property
 
@@ -75,7 +71,7 @@ Public Class GraphicsRenderer
 
                 ' A loop counts as a frame only if at least one instance presented.
                 If f Then
-                    m_FPS += 1
+                    Interlocked.Increment(m_FPS)
                 End If
 
                 ' n is the target time in 100 ns ticks. At 25 fps the interval is 400000 ticks,
