@@ -87,8 +87,8 @@ Public MustInherit Class GraphicsText
                 ' Inserts at the caret after any selection is removed. Pasting "XY" into "abc"
                 ' with chars 1 to 1 selected gives "aXYc" with the caret at 3.
                 txt = txt.Insert(m_SelectionStart, text)
-                Me.Text = txt
                 m_SelectionStart += text.Length
+                Me.Text = txt
                 OnTextChangedEvent()
             End If
         End Using
@@ -144,6 +144,9 @@ Public MustInherit Class GraphicsText
                     ' forward delete, unlike Backspace.
                     If m_SelectionLength = 0 Then
                         m_SelectionLength = 1
+                        If m_SelectionStart >= 0 AndAlso m_SelectionStart < m_Text.Length AndAlso Char.IsSurrogatePair(m_Text, m_SelectionStart) Then
+                            m_SelectionLength = 2
+                        End If
                     End If
                     Text = DeleteSelection(m_Text)
                     OnTextChangedEvent()
@@ -209,17 +212,15 @@ Public MustInherit Class GraphicsText
             If m_SelectionStart > 0 Then
                 m_SelectionStart -= 1
                 size = 1
-                If m_SelectionStart > 0 Then
-                    ' A CRLF before the caret is removed as one unit. For "ab" + vbCrLf with
-                    ' the caret at 4, the result is "ab" with the caret at 2.
-                    If t.Length > m_SelectionStart AndAlso
-                        t.Substring(m_SelectionStart - 1, 2) = vbCrLf Then
-                        m_SelectionStart -= 1
-                        size = 2
-                    ElseIf t.Length > m_SelectionStart + 1 AndAlso
-                        t.Substring(m_SelectionStart, 2) = vbCrLf Then
-                        m_SelectionStart -= 1
-                    End If
+                ' A CRLF before the caret is removed as one unit. For "ab" + vbCrLf with
+                ' the caret at 4, the result is "ab" with the caret at 2.
+                If m_SelectionStart > 0 AndAlso t.Length > m_SelectionStart AndAlso
+                    t.Substring(m_SelectionStart - 1, 2) = vbCrLf Then
+                    m_SelectionStart -= 1
+                    size = 2
+                ElseIf t.Length > m_SelectionStart + 1 AndAlso
+                    t.Substring(m_SelectionStart, 2) = vbCrLf Then
+                    size = 2
                 End If
 
             Else
@@ -267,12 +268,10 @@ Public MustInherit Class GraphicsText
             ' Keeps the length non-negative by putting the start on the smaller side of the
             ' anchor.
             If pos < m_InitialPosition Then
-                m_SelectionStart = pos
-                Me.SelectionLength = m_InitialPosition - pos
+                SetSelection(pos, m_InitialPosition - pos)
 
             Else
-                m_SelectionStart = m_InitialPosition
-                Me.SelectionLength = pos - m_SelectionStart
+                SetSelection(m_InitialPosition, pos - m_InitialPosition)
             End If
 
 
