@@ -203,9 +203,9 @@ Public Class GraphicsTimeline
     Public Sub Begin()
         ' The clock is reset before the state change so nothing can tick at a stale time once the
         ' state reads Running.
-        Me.m_ClockTime = 0.0F
-        Me.SetState(GraphicsTimelineState.Running)
         SyncLock Me.m_Lock
+            Me.m_ClockTime = 0.0F
+            Me.SetState(GraphicsTimelineState.Running)
             For i As Integer = 0 To Me.m_Animations.Count - 1
                 Dim anim As GraphicsAnimation = CType(Me.m_Animations.Item(i), GraphicsAnimation)
                 anim.Begin()
