@@ -153,12 +153,12 @@ Public Class LayerObject
             ext.Y = 0
         End If
 
-        Me.X = ext.X
-        Me.Y = ext.Y
+        Me.X += ext.X
+        Me.Y += ext.Y
         Me.Width = ext.Width
         Me.Height = ext.Height
 
-        ' Children are shifted by the same offset that the layer was moved to.
+        ' Children are shifted by the same offset that the layer was moved by.
         For Each c1 As GraphicsObject In m_CompositionRender.Objects
             c1.X -= ext.X
             c1.Y -= ext.Y
