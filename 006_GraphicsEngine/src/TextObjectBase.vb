@@ -140,6 +140,7 @@ Public Class TextObjectBase
                 ' CRLF is replaced before CR, so each pair becomes one space, not two.
                 input = input.Replace(vbCrLf, " ")
                 input = input.Replace(vbCr, " ")
+                input = input.Replace(vbLf, " ")
             End If
             Return input
         Else
