@@ -103,7 +103,7 @@ Public Class TickerObject
 
             'if we have any data && this template doesn't start with '{' - we should resolve any data
             '  {} - wont be used at all
-            If data IsNot Nothing Then sz = GetTextData(data)
+            If data IsNot Nothing AndAlso GetTextData(data) IsNot Nothing Then sz = GetTextData(data)
 
             Return CreateObjectsFromText(sz)
         Else
@@ -506,6 +506,7 @@ Public Class TickerObject
             ' Only the part of each piece lying inside the screen is counted. Example, Left: a
             ' piece 100 wide at X=-30 adds 70.
             For Each g As GraphicsObject In objects
+                l0 = 0
                 Select Case d
                     Case GraphicsTickerDirection.Top
                         If g.Y >= 0 Then
