@@ -120,8 +120,8 @@ Public Class SonyCGIPTZProvider
 
 
     Public Sub Connect(ByVal connection As String) Implements IPTZProvider.Connect
-        ' This only runs while no client exists, so calling it again is a no-op.
-        If m_Client Is Nothing Then
+        ' This only runs while not connected, so calling it again after a successful connect is a no-op.
+        If Not m_Connected Then
             If Not connection.ToLower.StartsWith("http://") Then
                 connection = "http://" & connection
             End If
