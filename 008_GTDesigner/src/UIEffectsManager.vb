@@ -181,8 +181,9 @@ Public Class UIEffectsManager
                 o.Dimensions = New GraphicsVector(s.Width, s.Height, 0)
                 SetShadow(o, i.Tag)
                 Using t As Stream = m_Preview.GetThumbnail(o)
-                    Dim bStr As System.Drawing.Image = Bitmap.FromStream(t)
-                    i.LargeImage = bStr
+                    Using bStr As System.Drawing.Image = Bitmap.FromStream(t)
+                        i.LargeImage = New Bitmap(bStr)
+                    End Using
                 End Using
             End Using
         Next
@@ -218,7 +219,9 @@ Public Class UIEffectsManager
                 SetReflection(o, i.Tag)
 
                 Using t As Stream = m_Preview.GetThumbnail(o)
-                    i.LargeImage = Bitmap.FromStream(t)
+                    Using img As System.Drawing.Image = Bitmap.FromStream(t)
+                        i.LargeImage = New Bitmap(img)
+                    End Using
                 End Using
 
 
