@@ -750,8 +750,8 @@ Partial Public Class frmmain
     End Sub
 
     ''' <summary>
-    ''' Returns False only on Cancel, which callers treat as "stop". No discards changes, and a zero
-    ''' checkpoint count counts as no changes.
+    ''' Returns False on Cancel, or on Yes when no file gets saved, which callers treat as "stop".
+    ''' No discards changes, and a zero checkpoint count counts as no changes.
     ''' </summary>
     Public Function PromptSave() As Boolean
         'Cant save without the instance
@@ -765,7 +765,12 @@ Partial Public Class frmmain
             Case MsgBoxResult.Cancel
                 Return False
             Case MsgBoxResult.Yes
-                SaveDocument()
+                If String.IsNullOrEmpty(m_Filename) Then
+                    SaveDocument()
+                    If String.IsNullOrEmpty(m_Filename) Then Return False
+                Else
+                    SaveDocument(m_Filename)
+                End If
         End Select
 
         Return True
