@@ -108,7 +108,11 @@ Class NDIQueue
 
                         ' Handlers run on this worker thread and must set Result; left False,
                         ' the source is retried later.
-                        RaiseEvent ProcessSource(Me, nea)
+                        Try
+                            RaiseEvent ProcessSource(Me, nea)
+                        Catch ex As Exception
+                            Console.WriteLine("NDIQueueError: " & ex.ToString)
+                        End Try
 
                         SyncLock Me.m_Queue
                             If Not nea.Result Then
@@ -125,8 +129,11 @@ Class NDIQueue
                     End If
                 End While
             End While
+
+            ' Pass the exit signal on so the next waiting worker also wakes.
+            Me.m_Event.Set()
         Catch ex As Exception
-            ' The catch sits outside both loops, so a handler exception ends this worker
+            ' Handler exceptions are caught per source; anything reaching here ends this worker
             ' permanently.
             Console.WriteLine("NDIQueueError: " & ex.ToString)
         End Try
