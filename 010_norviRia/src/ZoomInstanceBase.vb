@@ -224,11 +224,11 @@ Public MustInherit Class ZoomInstanceBase
             End If
             RaiseEvent UserJoined(Me, New ZoomUserEventArgs(u, szUniqueID, szUserName, szAvatar, rej))
         Else
-            ' When every stored field already matches, nothing is updated and UserJoined is
-            ' not raised, so a repeated join notice for a known user is dropped.
-            If (((participant.UserID <> u) Or (participant.UserName <> szUserName) Or (participant.Avatar <> szAvatar) Or (participant.UniqueID <> szUniqueID))) Then
+            ' When every stored field already matches and the user is still present, nothing is
+            ' updated and UserJoined is not raised, so a repeated join notice is dropped.
+            If (((participant.UserID <> u) Or (participant.UserName <> szUserName) Or (participant.Avatar <> szAvatar) Or (participant.UniqueID <> szUniqueID) Or (Not participant.Joined))) Then
                 participant.Update(u, szUniqueID, szUserName, szAvatar)
-                If (participant.Joined) Then '' Rejoining user that already left
+                If (Not participant.Joined) Then '' Rejoining user that already left
                     rej = True '' rejoining user
                 End If
                 participant.Join()
