@@ -10,9 +10,10 @@ Public Class ZoomInstanceServer
 
     ''' <summary>
     ''' This flag is shared, so only the first instance constructed initializes the plugin. Its
-    ''' ui choice sets the initialization flags for every later instance.
+    ''' ui choice sets the initialization flags for every later instance until the last is disposed.
     ''' </summary>
     Private Shared m_Initialized As Boolean = False
+    Private Shared m_InstanceCount As Integer = 0
     ''' <summary>
     ''' The delegate is held in a field because native code keeps only the function pointer.
     ''' GetFunctionPointerForDelegate does not keep the delegate alive, so this object must
@@ -71,6 +72,7 @@ Public Class ZoomInstanceServer
         If res <> vMixZoomPluginUnmanaged.SDKERR.SDKERR_SUCCESS Then
             Throw New ZoomException("AuthenticateError: " & res.ToString(), ZoomExceptionSource.Authentication)
         End If
+        System.Threading.Interlocked.Increment(m_InstanceCount)
     End Sub
 
     ''' <summary>
@@ -356,17 +358,20 @@ Public Class ZoomInstanceServer
     End Function
 
     ''' <summary>
-    ''' The instance is destroyed before Cleanup. Zeroing m_Instance makes a second dispose skip
-    ''' straight to the base class.
+    ''' The instance is destroyed before Cleanup, which runs once the last instance is gone.
+    ''' Zeroing m_Instance makes a second dispose skip straight to the base class.
     ''' </summary>
     Protected Overrides Sub DisposeInternal()
         If m_Instance <> IntPtr.Zero Then
             Dim r As vMixZoomPluginUnmanaged.SDKERR = vMixZoomPluginUnmanaged.SDKERR.SDKERR_SUCCESS
             vMixZoomPluginUnmanaged.ZoomPlugin_DestroyInstance(m_Instance)
             m_Instance = IntPtr.Zero
-            ' The cleanup result is only logged and is never raised as an error.
-            r = vMixZoomPluginUnmanaged.ZoomPlugin_Cleanup()
-            NodeLogging.WriteInfo("ZoomCleanup: " & r.ToString())
+            If System.Threading.Interlocked.Decrement(m_InstanceCount) = 0 Then
+                ' The cleanup result is only logged and is never raised as an error.
+                r = vMixZoomPluginUnmanaged.ZoomPlugin_Cleanup()
+                NodeLogging.WriteInfo("ZoomCleanup: " & r.ToString())
+                m_Initialized = False
+            End If
         End If
         MyBase.DisposeInternal()
     End Sub
