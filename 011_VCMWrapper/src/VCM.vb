@@ -179,9 +179,11 @@ Public Class VCM
                         m_OutputFormat.bmiHeader.biSizeImage = m_InputFormat.bmiHeader.biSizeImage
                     End If
                 Else
+                    Dispose()
                     Throw New VCMException("Could Not Get Codec Format: " & ret & "," & fccIn)
                 End If
             Else
+                Dispose()
                 Throw New VCMException("Input Format Not Supported: " & ret & "," & fccIn)
             End If
         Else
@@ -230,7 +232,7 @@ Public Class VCM
         ' overwrote its image size.
         Kernel32.CopyMemory(m_OutputC, m_Output, m_OutputFormat.bmiHeader.biSize)
 
-        ret = msvfw32.ICCompress(m_Handle, 1, m_OutputC, outBuffer, m_Input, inBuffer, IntPtr.Zero, flags, 1, 0, 0, outputHeader, IntPtr.Zero) 'ICCOMPRESS_KEYFRAME
+        ret = msvfw32.ICCompress(m_Handle, 1, m_OutputC, outBuffer, m_Input, inBuffer, IntPtr.Zero, flags, 1, 0, -1, outputHeader, IntPtr.Zero) 'ICCOMPRESS_KEYFRAME, ICQUALITY_DEFAULT
         If ret = 0 Then
             outputHeader = Marshal.PtrToStructure(m_OutputC, GetType(msvfw32.BITMAPINFOHEADER))
             Return outputHeader.biSizeImage
@@ -242,6 +244,14 @@ Public Class VCM
     ''' Settings changed in this dialog are not written to the registry.
     ''' </summary>
     Public Function ShowDialog(ByVal iDialog As DirectShowLib.VfwCompressDialogs, ByVal hwnd As IntPtr) As Int32
+        Select Case iDialog
+            Case DirectShowLib.VfwCompressDialogs.About
+                Return msvfw32.ICSendMessage(m_Handle, &H500B, hwnd, IntPtr.Zero) 'ICM_ABOUT
+            Case DirectShowLib.VfwCompressDialogs.QueryConfig
+                Return msvfw32.ICSendMessage(m_Handle, &H500A, New IntPtr(-1), New IntPtr(1)) 'ICM_CONFIGURE, ICMF_CONFIGURE_QUERY
+            Case DirectShowLib.VfwCompressDialogs.QueryAbout
+                Return msvfw32.ICSendMessage(m_Handle, &H500B, New IntPtr(-1), New IntPtr(1)) 'ICM_ABOUT, ICMF_ABOUT_QUERY
+        End Select
         Dim ret As Int32 = msvfw32.ICSendMessage(m_Handle, &H500A, hwnd, IntPtr.Zero) 'ICM_CONFIGURE
         Return ret
     End Function
