@@ -167,16 +167,18 @@ Public Class NDIFrame
     Public Function GetFrameXML() As String
         If (type = NDIFrameType.Video AndAlso metadata <> IntPtr.Zero) Then
             Dim bytes As Byte() = New Byte(MAX_METADATA_LENGTH - 1) {}
+            Dim count As Integer = MAX_METADATA_LENGTH
             ' Reading stops after the first zero byte. Without a terminator, exactly
             ' MAX_METADATA_LENGTH bytes are read.
             For i As Integer = 0 To MAX_METADATA_LENGTH - 1
                 bytes(i) = Runtime.InteropServices.Marshal.ReadByte(metadata, i)
                 If (bytes(i) = 0) Then
+                    count = i
                     Exit For
                 End If
             Next
 
-            Return System.Text.Encoding.UTF8.GetString(bytes)
+            Return System.Text.Encoding.UTF8.GetString(bytes, 0, count)
         End If
 
         Return Nothing
