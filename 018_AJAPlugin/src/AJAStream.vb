@@ -449,11 +449,18 @@ Public Class AJAStream
     End Function
 
     Protected Overrides Sub DisposeInternal()
-        ' Routing is released only for a running stream, but the buffers and the registry entry
-        ' are freed in every case. Removing the entry makes the channels free again for
-        ' ChannelInUse and StreamInUse.
-        If (Me.m_Running AndAlso Me.m_Device IsNot Nothing) Then
+        ' Routing is released only for a stream that was registered, but the buffers and the
+        ' registry entry are freed in every case. Removing the entry makes the channels free again
+        ' for ChannelInUse and StreamInUse.
+        Dim registered As Boolean
+        SyncLock m_Streams
+            registered = m_Streams.Contains(Me)
+        End SyncLock
+        If (registered AndAlso Me.m_Device IsNot Nothing) Then
             AJANative.AJAStopAutoCirculate(Me.m_Device.m_Device, Me.ChannelIndex)
+            If Me.m_Running Then
+                AJANative.AJAUnsubscribeInterrupt(Me.m_Device.m_Device, Me.ChannelIndex, Me.m_Output)
+            End If
             If m_Indexes IsNot Nothing Then
                 For Each i As Integer In m_Indexes
                     AJANative.AJAConfigureChannel(m_Device.m_Device, i, False)
