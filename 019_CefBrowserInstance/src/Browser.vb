@@ -351,7 +351,11 @@ Public Class Browser
     Public Sub Close()
         If m_Browser IsNot Nothing Then
             ' True forces the close without waiting for the page's unload handlers.
-            m_IHost.CloseBrowser(True)
+            If m_IHost IsNot Nothing Then
+                m_IHost.CloseBrowser(True)
+            Else
+                m_Browser.Dispose()
+            End If
         End If
     End Sub
 

@@ -13,7 +13,7 @@ Namespace CefSharp.OffScreen
     End Interface
 
     Public Class ChromiumWebBrowser
-        Implements IWebBrowser
+        Implements IWebBrowser, IDisposable
 
         Public Event BrowserInitialized As EventHandler
         Public Event FrameLoadEnd As EventHandler(Of FrameLoadEndEventArgs)
@@ -117,6 +117,10 @@ Namespace CefSharp.OffScreen
                 m_Buffer = IntPtr.Zero
                 m_BufferSize = Size.Empty
             End SyncLock
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
 
         ''' <summary>
