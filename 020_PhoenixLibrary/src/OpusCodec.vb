@@ -132,6 +132,9 @@ Public Class OpusCodec
                 count = opus_decode(m_Decoder, nb, nb.Length, b, m_ClockRate * m_PacketTime / 1000, 0)
             End If
             ' count is samples per channel, so the byte length is count*channels*2.
+            If count < 0 Then
+                Return Nothing
+            End If
             l = count * m_Channels * 2
 
             Return New PCMBuffer(b, l)
@@ -203,12 +206,12 @@ Public Class OpusCodec
     End Sub
 
     Public Sub SetBitrate(ByVal bitRate As Integer)
-        ' Before the encoder exists, the new rate is dropped and creation uses the old m_Bitrate.
-        If m_Encoder <> IntPtr.Zero Then
-            If bitRate <> m_Bitrate Then
+        ' Before the encoder exists, the new rate is stored and used when the encoder is created.
+        If bitRate <> m_Bitrate Then
+            If m_Encoder <> IntPtr.Zero Then
                 Dim r As Integer = opus_encoder_ctl32(m_Encoder, OPUS_SET_BITRATE_REQUEST, bitRate)
-                m_Bitrate = bitRate
             End If
+            m_Bitrate = bitRate
         End If
     End Sub
 
