@@ -274,9 +274,9 @@ Public Class WebRTCSession
     ''' written by WebRTCSource requests one.
     ''' </summary>
     Private Sub m_Instance_LinkUp(sender As Object, e As WebRTCInstanceEventArgs) Handles m_Instance.LinkUp
-        RaiseEvent Connected(Me, EventArgs.Empty)
         m_Connected = True
         m_ForceKeyFrame = True
+        RaiseEvent Connected(Me, EventArgs.Empty)
     End Sub
 
     ''' <summary>

@@ -232,13 +232,13 @@ Public Class WebRTCSession
     End Sub
 
     ''' <summary>
-    ''' Connected is raised before m_Connected is set, so its handlers still see IsConnected as
-    ''' False. The key frame flag makes the first frame after connecting request a key frame.
+    ''' Connected is raised after m_Connected is set, so its handlers see IsConnected as True.
+    ''' The key frame flag makes the first frame after connecting request a key frame.
     ''' </summary>
     Private Sub m_Instance_LinkUp(sender As Object, e As WebRTCInstanceEventArgs) Handles m_Instance.LinkUp
-        RaiseEvent Connected(Me, EventArgs.Empty)
         m_Connected = True
         m_ForceKeyFrame = True
+        RaiseEvent Connected(Me, EventArgs.Empty)
 
     End Sub
     ''' <summary>
