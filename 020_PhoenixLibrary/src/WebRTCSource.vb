@@ -13,6 +13,7 @@ Public Class WebRTCSource
     ''' copy the reference without locking and iterate a fixed snapshot.
     ''' </summary>
     Private m_Sessions() As WebRTCSession = {}
+    Private ReadOnly m_SessionsLock As New Object()
     Private m_Size As Size
     Private m_UYVY As UYVYBuffer
     Private m_Bitrate As Integer
@@ -53,7 +54,7 @@ Public Class WebRTCSource
 
     Public ReadOnly Property SessionCount As Integer
         Get
-            SyncLock m_Sessions
+            SyncLock m_SessionsLock
                 Return m_Sessions.Length
             End SyncLock
         End Get
@@ -64,7 +65,7 @@ Public Class WebRTCSource
     ''' decoding at once.
     ''' </summary>
     Public Sub AddSession(s As WebRTCSession)
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             Dim rs As New List(Of WebRTCSession)
             rs.AddRange(m_Sessions)
             If (rs.Contains(s) = False) Then
@@ -76,7 +77,7 @@ Public Class WebRTCSource
     End Sub
 
     Public Sub RemoveSession(s As WebRTCSession)
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             Dim rs As New List(Of WebRTCSession)
             rs.AddRange(m_Sessions)
             If (rs.Contains(s)) Then
@@ -87,13 +88,13 @@ Public Class WebRTCSource
     End Sub
 
     Public Function GetSessions() As WebRTCSession()
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             Return m_Sessions.ToArray()
         End SyncLock
     End Function
 
     Public Function ContainsSession(s As WebRTCSession) As Boolean
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             If (m_Sessions.Contains(s)) Then
                 Return True
             Else
@@ -173,7 +174,7 @@ Public Class WebRTCSource
             m_VideoCodec = Nothing
         End If
 
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             m_Sessions = {}
         End SyncLock
     End Sub
