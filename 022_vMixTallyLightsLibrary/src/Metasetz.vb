@@ -112,12 +112,13 @@ Friend Class Metasetz
 
     ''' <summary>
     ''' Returns the names of HID raw input devices, which CreateFile accepts as paths. The buffer
-    ''' holds 32 entries, and only the returned count is walked.
+    ''' is sized from a first count query, and only the returned count is walked.
     ''' </summary>
     Private Shared Function GetDevicePaths() As String()
         Dim numDevices As Integer
         Dim lstDevices As New List(Of String)
-        Dim devices(31) As RAWINPUTDEVICELIST
+        GetRawInputDeviceList(Nothing, numDevices, Marshal.SizeOf(GetType(RAWINPUTDEVICELIST)))
+        Dim devices(numDevices - 1) As RAWINPUTDEVICELIST
         numDevices = GetRawInputDeviceList(devices, devices.Length, Marshal.SizeOf(GetType(RAWINPUTDEVICELIST)))
         For i As Integer = 0 To numDevices - 1
             ' Type 2 is a HID device, so mice and keyboards are skipped.
