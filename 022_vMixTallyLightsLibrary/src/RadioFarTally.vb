@@ -50,9 +50,16 @@ Class RadioFarTally
 
     End Sub
 
+    Public Sub Close()
+        m_Client.Close()
+    End Sub
+
     Public Shared Function Create(ByRef t As RadioFarTally) As Boolean
         Dim m = GetFolderPath(SpecialFolder.CommonApplicationData) & "\vMix\radiofartally.txt"
         If (File.Exists(m)) Then
+            If (t IsNot Nothing) Then
+                t.m_Client.Close()
+            End If
             t = New RadioFarTally
             Return True
         End If

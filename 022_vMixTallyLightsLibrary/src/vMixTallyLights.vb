@@ -11,6 +11,11 @@ Public Class vMixTallyLights
     Sub Close() Implements IvMixPlugin.Close
         ' Clearing a WithEvents field also detaches the TallyChanged handler.
         Me.m_API = Nothing
+        ' The driver's socket is released here; Open picks a driver again.
+        If (TypeOf Me.m_Driver Is RadioFarTally) Then
+            CType(Me.m_Driver, RadioFarTally).Close()
+        End If
+        Me.m_Driver = Nothing
     End Sub
 
     Sub Open(api As IvMixAPI) Implements IvMixPlugin.Open
