@@ -13,7 +13,7 @@ Friend Class ConnectionInfo
             If [Connection] IsNot Nothing Then
                 ' Waits synchronously for the stats, so this call blocks its thread.
                 Dim connStats As ConnectionStats = [Connection].GetStats().WaitForResult()
-                If connStats.AudioStream IsNot Nothing AndAlso connStats.AudioStream.Transport IsNot Nothing Then
+                If connStats IsNot Nothing AndAlso connStats.AudioStream IsNot Nothing AndAlso connStats.AudioStream.Transport IsNot Nothing Then
                     Dim candPair As CandidatePairStats = connStats.AudioStream.Transport.ActiveCandidatePair
                     If candPair IsNot Nothing Then
                         Dim remoteCandId As String = candPair.RemoteCandidateId
@@ -21,7 +21,7 @@ Friend Class ConnectionInfo
                         If remoteCand IsNot Nothing Then audioAddress = remoteCand.IPAddress & ":" & remoteCand.Port & ":" & remoteCand.Type.ToString
                     End If
                 End If
-                If connStats.VideoStream IsNot Nothing AndAlso connStats.VideoStream.Transport IsNot Nothing Then
+                If connStats IsNot Nothing AndAlso connStats.VideoStream IsNot Nothing AndAlso connStats.VideoStream.Transport IsNot Nothing Then
                     Dim candPair As CandidatePairStats = connStats.VideoStream.Transport.ActiveCandidatePair
                     If candPair IsNot Nothing Then
                         Dim remoteCandId As String = candPair.RemoteCandidateId
@@ -31,8 +31,8 @@ Friend Class ConnectionInfo
                 End If
             End If
             ' Both entries are added only after all stats are read. An exception anywhere
-            ' above, including a null stats result, yields an empty array rather than two
-            ' entries.
+            ' above yields an empty array rather than two entries; a null stats result
+            ' keeps the default entries.
             connInfo.Add(audioAddress)
             connInfo.Add(videoAddress)
         Catch ex As Exception
