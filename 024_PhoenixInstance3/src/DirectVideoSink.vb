@@ -83,9 +83,12 @@ Friend Class DirectVideoSink
 		Dim ssn As Int64 = v.SequenceNumber
 
 		If m_LastSequenceNumber <> 0 Then
-			' Math.Abs counts any jump, forward or backward, as loss and requests a key frame:
-			' last 50 and now 48 reports 3, and a repeat of 50 reports 1.
-			Dim diff As Integer = CType(Math.Abs(ssn - (m_LastSequenceNumber + 1)), Integer)
+			' A duplicate or reordered packet is not counted as loss and does not move the
+			' last sequence number back; only a forward gap requests a key frame.
+			If ssn <= m_LastSequenceNumber Then
+				Return
+			End If
+			Dim diff As Integer = CType(ssn - (m_LastSequenceNumber + 1), Integer)
 			If diff > 0 Then
 				m_Instance.DoNeedKeyFrame()
 				m_Instance.PacketsLost(diff, True)
