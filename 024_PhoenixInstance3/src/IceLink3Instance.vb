@@ -26,6 +26,10 @@ Public Class IceLink3Instance
 
     Private m_ConnectionSync As Object = New System.Object
 
+    Private m_StateSync As Object = New System.Object
+    Private m_StateSeq As Integer = 0
+    Private m_StateSeqHandled As Integer = 0
+
     Public Const QUEUE_SIZE As Integer = 60
 
     Private m_BWE As New BandwidthEstimator
@@ -493,18 +497,24 @@ Public Class IceLink3Instance
         ' State changes are handled on the thread pool. m_Connected ensures link-up and
         ' link-down each run once per transition, and exceptions are routed to
         ' OnUnhancedException.
+        Dim seq As Integer = Interlocked.Increment(m_StateSeq)
         ThreadPool.QueueUserWorkItem(Sub()
 
                                          Try
-                                             If (connected) Then
-                                                 If Not (m_Connected) Then
-                                                     Call OnLinkUpInternal()
+                                             SyncLock (m_StateSync)
+                                                 If (seq > m_StateSeqHandled) Then
+                                                     m_StateSeqHandled = seq
+                                                     If (connected) Then
+                                                         If Not (m_Connected) Then
+                                                             Call OnLinkUpInternal()
+                                                         End If
+                                                     Else
+                                                         If (m_Connected) Then
+                                                             Call OnLinkDownInternal()
+                                                         End If
+                                                     End If
                                                  End If
-                                             Else
-                                                 If (m_Connected) Then
-                                                     Call OnLinkDownInternal()
-                                                 End If
-                                             End If
+                                             End SyncLock
                                          Catch ex As Exception
                                              Dim instEx As New WebRTCInstanceExceptionArgs
                                              instEx.Exception = ex
