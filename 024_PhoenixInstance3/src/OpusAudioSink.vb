@@ -35,7 +35,7 @@ Friend Class OpusAudioSink
 		' 0 means nothing has been seen yet, so the first packet never reports loss.
 		If m_LastSequenceNumber <> 0 Then
 			' E.g. last 100 and now 104 gives 3 lost. Duplicate or older packets give diff <= 0,
-			' so they are not counted, but they still become the last number.
+			' so they are not counted and do not become the last number.
 			Dim diff As Integer = CType(ssn - (m_LastSequenceNumber + 1), Integer)
 			If diff > 0 Then
 				m_Instance.PacketsLost(diff, False)
@@ -48,7 +48,9 @@ Friend Class OpusAudioSink
 			End If
 		End If
 
-		m_LastSequenceNumber = ssn
+		If m_LastSequenceNumber = 0 OrElse ssn > m_LastSequenceNumber Then
+			m_LastSequenceNumber = ssn
+		End If
 	End Sub
 
 	Private Sub QueueSampleInternal(timestamp As Int64, data As Byte())

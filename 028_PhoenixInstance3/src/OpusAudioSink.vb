@@ -33,8 +33,9 @@ Class OpusAudioSink
 
         ' Zero means no packet seen yet.
         If m_LastSequenceNumber <> 0 Then
-            ' No Math.Abs here, so reordered or repeated packets give diff of 0 or less and
-            ' are not counted. Example: last 50 and seq 53 gives 2 lost.
+            ' No Math.Abs here, so reordered or repeated packets give diff of 0 or less, are
+            ' not counted and do not become the last number. Example: last 50 and seq 53 gives
+            ' 2 lost.
             Dim diff As Int32 = CInt(ssrc - (m_LastSequenceNumber + 1))
             If diff > 0 Then
                 m_Instance.PacketsLost(diff, False)
@@ -46,7 +47,9 @@ Class OpusAudioSink
             End If
 
         End If
-        m_LastSequenceNumber = ssrc
+        If m_LastSequenceNumber = 0 OrElse ssrc > m_LastSequenceNumber Then
+            m_LastSequenceNumber = ssrc
+        End If
 
     End Sub
 
