@@ -59,9 +59,9 @@ Imports System.IO
           For r As Integer = 0 To nMaxCells - 1
             Dim vfred As String = rw.AllocatedCells(r).GetFormattedValue()
             ' Columns grow to the widest row so far; only first-row cells name columns, and later
-            ' extra columns get default names.
+            ' extra columns, and a header text an earlier column already has, get default names.
             If (tbl.Columns.Count <= r) Then
-              If (bFirstRowColumnNames AndAlso bFirst <> 0) Then
+              If (bFirstRowColumnNames AndAlso bFirst <> 0 AndAlso Not (tbl.Columns.Contains(vfred) AndAlso tbl.Columns(vfred).ColumnName = vfred)) Then
                 tbl.Columns.Add(vfred.ToString())
               Else
                 tbl.Columns.Add()

@@ -74,9 +74,10 @@ Public Class ExcelDataSource
                     Dim v As String = r.AllocatedCells.Item(j).GetFormattedValue()
 
                     ' A column is added when a wider row first reaches it, so only columns the
-                    ' first row covers get header names.
+                    ' first row covers get header names. A header text already used by an earlier
+                    ' column gets a default name instead.
                     If (t.Columns.Count <= j) Then
-                        If (fFirstRowColumnNames AndAlso f) Then
+                        If (fFirstRowColumnNames AndAlso f AndAlso Not (t.Columns.Contains(v) AndAlso t.Columns(v).ColumnName = v)) Then
                             t.Columns.Add(v.ToString())
                         Else
                             t.Columns.Add()
