@@ -42,11 +42,11 @@ Public Class MagewellStream
 	Private m_ReadReady As New AutoResetEvent(False)
 
 	Public Overrides Sub StartStream()
-		' Every pair is handed back as free before capture restarts.
+		' Every pair not held by the consumer is handed back as free before capture restarts.
 		m_WriteQueue.Clear()
 		m_ReadQueue.Clear()
 		For Each db As BufferPair In m_Buffer
-			m_WriteQueue.Enqueue(db)
+			If db IsNot m_Current Then m_WriteQueue.Enqueue(db)
 		Next
 		' Capture starts only once. A later StartStream while running only refills the queues and
 		' keeps the existing thread.
@@ -141,7 +141,7 @@ Public Class MagewellStream
 							lv = LibMWCapture.MWCaptureVideoFrameToVirtualAddressEx(m_Handle, binfo.iNewestBufferedFullFrame, bpx.Video.MemoryPtr, bpx.Video.MemorySize, CUInt(bpx.Video.VideoFormat.Stride), 0, Nothing, cx, bpx.Video.VideoFormat.Dimensions.Width, bpx.Video.VideoFormat.Dimensions.Height, 0, 0, Nothing, IntPtr.Zero, 0, 100, 0, 100, 0, LibMWCapture.MWCAP_VIDEO_DEINTERLACE_MODE.MWCAP_VIDEO_DEINTERLACE_WEAVE, LibMWCapture.MWCAP_VIDEO_ASPECT_RATIO_CONVERT_MODE.MWCAP_VIDEO_ASPECT_RATIO_IGNORE, IntPtr.Zero, IntPtr.Zero, 0, 0, LibMWCapture.MWCAP_VIDEO_COLOR_FORMAT.MWCAP_VIDEO_COLOR_FORMAT_UNKNOWN, LibMWCapture.MWCAP_VIDEO_QUANTIZATION_RANGE.MWCAP_VIDEO_QUANTIZATION_UNKNOWN, LibMWCapture.MWCAP_VIDEO_SATURATION_RANGE.MWCAP_VIDEO_SATURATION_UNKNOWN)
 							If lv = LibMWCapture.MWCAP_RETURN_SUCCESS Then
 								' The capture event signals that the copy has finished. Without it
-								' within 200 ms the pair is not queued.
+								' within 200 ms the pair goes back to the free queue.
 								If m_CaptureEvent.WaitOne(TIMEOUT_MS) Then
 									bpx.Video.Timestamp = finfo.allFieldStartTimes1
 									bpx.Video.ValidMemorySize = bpx.Video.MemorySize
@@ -194,7 +194,15 @@ Public Class MagewellStream
 									End SyncLock
 									' Wakes a Receive that is waiting for data.
 									m_ReadReady.Set()
+								Else
+									SyncLock m_WriteQueue
+										m_WriteQueue.Enqueue(bpx)
+									End SyncLock
 								End If
+							Else
+								SyncLock m_WriteQueue
+									m_WriteQueue.Enqueue(bpx)
+								End SyncLock
 							End If
 						End If
 					End If
