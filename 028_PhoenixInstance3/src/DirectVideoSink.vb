@@ -96,10 +96,16 @@ Class DirectVideoSink
 
         Dim seq As Int64 = v.SequenceNumber
 
-        ' Zero means no packet seen yet. Example: last 10 and seq 14 gives |14 - 11| = 3 lost.
-        ' Last 10 and seq 8 also gives 3, and a repeated 10 gives 1.
+        ' Zero means no packet seen yet. Example: last 10 and seq 14 gives 14 - 11 = 3 lost.
+        ' A repeated or older number is not counted and does not become the last number.
         If m_LastSequenceNumber <> 0 Then
-            Dim diff As Int32 = CInt(Math.Abs(seq - (m_LastSequenceNumber + 1)))
+            Dim delta As Int64 = seq - (m_LastSequenceNumber + 1)
+            If delta < -32768 Then delta += 65536
+            If delta > 32768 Then delta -= 65536
+            If delta < 0 Then
+                Return
+            End If
+            Dim diff As Int32 = CInt(delta)
             If diff > 0 Then
                 m_Instance.DoNeedKeyFrame()
                 m_Instance.PacketsLost(diff, True)
