@@ -29,6 +29,10 @@ Friend Class DirectVideoSource
 		Return PromiseBase(Of Object).ResolveNow
 	End Function
 
+	Protected Overrides Sub DoDestroy()
+		m_Codec.Destroy()
+	End Sub
+
 	Public Overrides ReadOnly Property Label As String
 		Get
 			Return "VideoSource"

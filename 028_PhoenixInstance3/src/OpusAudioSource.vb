@@ -35,6 +35,11 @@ Friend Class OpusAudioSource
             m_Codec.Dispose()
             m_Codec = Nothing
         End If
+
+        If (m_Pack IsNot Nothing) Then
+            m_Pack.Destroy()
+            m_Pack = Nothing
+        End If
     End Sub
 
     Protected Overrides Function DoStart() As VALMEBEX.IceLink.Future(Of Object)
