@@ -332,7 +332,7 @@ Public Class IceLink3Instance
       Dim REMB As REMBControlFrame = New REMBControlFrame()
       REMB.Bitrate = CType(bitrate, Integer)
       REMB.NumSSRC = 1
-      REMB.SSRC = m_VideoSink.SSRC
+      REMB.SSRC = videoSink.SSRC
       SendControlFrame(REMB)
       m_VideoReceiveStatistics.EstimatedBitrate = bitrate
     End If
