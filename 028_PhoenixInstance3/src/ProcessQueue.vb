@@ -94,6 +94,7 @@ Friend Class ProcessThread(Of TEntry)
                 ' Waits at most 1000 ms. If a handler is still running, Dispose returns anyway.
                 m_Thread.Join(1000)
                 m_Thread = Nothing
+                m_ThreadSignal.Close()
                 m_ThreadSignal = Nothing
             End If
 
