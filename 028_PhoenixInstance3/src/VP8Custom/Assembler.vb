@@ -72,11 +72,14 @@ Namespace VP8Custom
 
         ''' <summary>
         ''' Insertion keeps the list in ascending order. A fragment whose number equals an existing
-        ''' one goes after it.
+        ''' one is ignored.
         ''' </summary>
         Public Sub Add(fragment As Fragment)
             For i As Integer = 0 To Fragments.Count - 1
                 Dim existingFragment = Fragments(i)
+                If fragment.SequenceNumber = existingFragment.SequenceNumber Then
+                    Return
+                End If
                 If fragment.SequenceNumber < existingFragment.SequenceNumber Then
                     Fragments.Insert(i, fragment)
                     Return
