@@ -44,10 +44,10 @@ Namespace VP8Custom
 
         Public Property PartitionIndex() As Byte
             Get
-                Return CByte(Buffer.Read4(0, 3))
+                Return CByte(Buffer.Read3(0, 5))
             End Get
             Set(value As Byte)
-                Buffer.Write4(value, 0, 3)
+                Buffer.Write3(value, 0, 5)
             End Set
         End Property
 
@@ -123,14 +123,14 @@ Namespace VP8Custom
         Public Property PictureIndex() As Short
             Get
                 If PictureIndexPresent Then
-                    Return CShort(If(PictureIndexExtensionPresent, (Buffer.Read16(2) And 127), Buffer.Read7(2, 1)))
+                    Return CShort(If(PictureIndexExtensionPresent, (Buffer.Read16(2) And 32767), Buffer.Read7(2, 1)))
                 End If
                 Return CShort(0)
             End Get
             Private Set(value As Short)
                 If PictureIndexExtensionPresent Then
                     Buffer.LittleEndian = False
-                    Buffer.Write16(CShort(value + &H100), 2)
+                    Buffer.Write16(CShort(value Or &H8000S), 2)
                 Else
                     Buffer.Write7(value, 2, 1)
                 End If
@@ -141,23 +141,23 @@ Namespace VP8Custom
 
         Public Property TemporalLevelZeroIndex() As Byte
             Get
-                ' Index 4 leaves room for a two-byte picture ID.
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 4, 3)
+                ' The index follows the picture ID, which takes one or two bytes when present.
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0)
                 Return CByte(If(TemporalLevelZeroIndexPresent, Buffer.Read8(byteIndex), 0))
             End Get
             Private Set(value As Byte)
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 4, 3)
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0)
                 Buffer.Write8(value, byteIndex)
             End Set
         End Property
 
         Public Property TemporalLayerIndex() As Byte
             Get
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
-                Return CByte(If(TemporalLevelZeroIndexPresent, Buffer.Read2(byteIndex, 0), 0))
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
+                Return CByte(If(TemporalLayerIndexPresent, Buffer.Read2(byteIndex, 0), 0))
             End Get
             Private Set(value As Byte)
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
                 Buffer.Write2(value, byteIndex, 0)
             End Set
         End Property
@@ -167,25 +167,25 @@ Namespace VP8Custom
         ''' </summary>
         Public Property LayerSync() As Boolean
             Get
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
-                If Not TemporalLevelZeroIndexPresent OrElse Not Buffer.Read1(byteIndex, 2) Then
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
+                If Not TemporalLayerIndexPresent OrElse Not Buffer.Read1(byteIndex, 2) Then
                     Return False
                 End If
                 Return True
             End Get
             Private Set(value As Boolean)
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
                 Buffer.Write1(value, byteIndex, 2)
             End Set
         End Property
 
         Public Property KeyIndex() As Byte
             Get
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
                 Return CByte(If(KeyIndexPresent, Buffer.Read5(byteIndex, 3), 0))
             End Get
             Private Set(value As Byte)
-                Dim byteIndex As Integer = If(PictureIndexExtensionPresent, 5, 4)
+                Dim byteIndex As Integer = 2 + If(PictureIndexPresent, 1, 0) + If(PictureIndexExtensionPresent, 1, 0) + If(TemporalLevelZeroIndexPresent, 1, 0)
                 Buffer.Write5(value, byteIndex, 3)
             End Set
         End Property
