@@ -77,6 +77,7 @@ Public Class IceLink3VP8Packetizer
 
         If (m_Depack IsNot Nothing) Then
             ' After Destroy, Depacketize always returns Nothing.
+            m_Depack.Destroy()
             m_Depack = Nothing
         End If
     End Sub
