@@ -10,8 +10,8 @@ Public Class UIColorDialog
 
     Public Event ColorChanged(sender As Object, e As EventArgs)
     ''' <summary>
-    ''' Nesting counter for BeginUpdate and EndUpdate. Only the hex box handler checks it, so text
-    ''' written by UpdateHTML is not parsed back.
+    ''' Nesting counter for BeginUpdate and EndUpdate. The hex box and HSV slider handlers check it,
+    ''' so text written by UpdateHTML and values written by UpdateHSV are not parsed back.
     ''' </summary>
     Private m_Updating As Integer = 0
 
@@ -212,6 +212,9 @@ Public Class UIColorDialog
     End Function
 
     Private Sub sliderH_ValueChanged(sender As Object, e As EventArgs) Handles sliderH.ValueChanged, sliderV.ValueChanged, sliderS.ValueChanged
+        ' Ignores values written while the controls are being synced.
+        If IsUpdating() Then Exit Sub
+
         ' Starts from the current color so that the alpha is kept.
         Dim ctx As HSVA = HSVA.FromColor(m_Color)
         ctx.H = sliderH.Value
