@@ -22,6 +22,8 @@ Public Class JitterBuffer
     Private Const STARTUP_COUNT As Integer = 50
     Private m_Count As Integer = 0
 
+    Private Declare Function timeEndPeriod Lib "winmm.dll" (ByVal uPeriod As UInteger) As UInteger
+
     Protected Overrides Sub DisposeInternal()
         If m_Queue IsNot Nothing Then
             SyncLock m_Queue
@@ -41,6 +43,7 @@ Public Class JitterBuffer
             m_Ready.Close()
             m_Ready = Nothing
         End If
+        timeEndPeriod(1)
 
         MyBase.DisposeInternal()
     End Sub
