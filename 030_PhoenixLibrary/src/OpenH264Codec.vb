@@ -71,6 +71,7 @@ Public Class OpenH264Codec
 
         ret = Initialize(m_Encoder, param)
         If ret <> 0 Then
+            DestroyEncoder()
             Throw New WebRTCException("Could not initialize H264 Encoder: " & ret)
         End If
 
@@ -118,6 +119,7 @@ Public Class OpenH264Codec
         ret = Initialize(m_Decoder, param)
 
         If ret <> 0 Then
+            DestroyDecoder()
             Throw New WebRTCException("Could not initialize H264 Decoder: " & ret)
         End If
 
@@ -530,6 +532,10 @@ Public Class OpenH264Codec
     Public Overrides Function Encode(ByVal frame As UYVYBuffer) As WebRTCData
         Dim info As SFrameBSInfo
         Dim ret As Integer
+
+        If CLng(frame.Width) * CLng(frame.Height) > CLng(MAX_WIDTH) * CLng(MAX_HEIGHT) Then
+            Return Nothing
+        End If
 
         CreateEncoder(frame.Size)
 
