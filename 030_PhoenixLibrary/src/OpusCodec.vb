@@ -106,6 +106,9 @@ Public Class OpusCodec
                 result = opus_decode(m_Decoder, encodedFrame, encodedFrame.Length, tempBuffer, CInt(m_ClockRate * m_PacketTime / 1000), 0)
             End If
             ' opus_decode returns samples per channel, which are converted to bytes here.
+            If (result < 0) Then
+                Return Nothing
+            End If
             tempBufferSize = (result * m_Channels * 2)
             Return New PCMBuffer(tempBuffer, tempBufferSize)
         End If
@@ -183,12 +186,13 @@ Public Class OpusCodec
         End If
     End Sub
     ''' <summary>
-    ''' Before the encoder exists this does nothing, and the value is not kept for creation.
+    ''' Before the encoder exists the value is kept and used when the encoder is created.
     ''' </summary>
     Public Sub SetBitrate(ByVal bitRate As Integer)
-        If (m_Encoder <> IntPtr.Zero AndAlso bitRate <> m_Bitrate) Then
-
-            Dim err As Integer = opus_encoder_ctl32(m_Encoder, OPUS_SET_BITRATE_REQUEST, bitRate)
+        If (bitRate <> m_Bitrate) Then
+            If (m_Encoder <> IntPtr.Zero) Then
+                Dim err As Integer = opus_encoder_ctl32(m_Encoder, OPUS_SET_BITRATE_REQUEST, bitRate)
+            End If
             m_Bitrate = bitRate
 
         End If
