@@ -272,9 +272,9 @@ Public MustInherit Class WebRTCInstance
     End Sub
 
     Public Sub QueueSamples(d As WebRTCData)
-        ' A missing packet gets a timestamp 48000 / 50 * 2 = 1920 past the previous one.
+        ' A missing packet gets a timestamp 48000 / 50 = 960 past the previous one.
         If d.Data Is Nothing Then
-            d.Timestamp = CLng(m_LastAudioTimestamp + 48000 / 50 * 2)
+            d.Timestamp = CLng(m_LastAudioTimestamp + 48000 / 50)
         End If
 
         ' Updated before mapping, so a dropped packet still advances the next synthetic timestamp.
