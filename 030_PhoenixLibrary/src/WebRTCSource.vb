@@ -13,6 +13,7 @@ Public Class WebRTCSource
     ''' picked up without taking the lock.
     ''' </summary>
     Private m_Sessions() As WebRTCSession = {}
+    Private ReadOnly m_SessionsLock As New Object()
 
     Private m_Size As System.Drawing.Size
     Private m_UYVY As UYVYBuffer
@@ -51,13 +52,13 @@ Public Class WebRTCSource
     End Property
     Public ReadOnly Property SessionCount As Integer
         Get
-            SyncLock m_Sessions
+            SyncLock m_SessionsLock
                 Return m_Sessions.Length
             End SyncLock
         End Get
     End Property
     Public Sub AddSession(ByVal s As WebRTCSession)
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             Dim lst As New List(Of WebRTCSession)
             lst.AddRange(m_Sessions)
             ' Adding a session that is already in the list does nothing.
@@ -68,7 +69,7 @@ Public Class WebRTCSource
         End SyncLock
     End Sub
     Public Sub RemoveSession(ByVal s As WebRTCSession)
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             Dim lst As New List(Of WebRTCSession)
             lst.AddRange(m_Sessions)
             If lst.Contains(s) Then
@@ -78,13 +79,13 @@ Public Class WebRTCSource
         End SyncLock
     End Sub
     Public Function GetSessions() As WebRTCSession()
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             ' Returns a copy; changing it does not affect the sources' sessions.
             Return m_Sessions.ToArray()
         End SyncLock
     End Function
     Public Function ContainsSession(ByVal s As WebRTCSession) As Boolean
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             If m_Sessions.Contains(s) Then
                 Return True
             Else
@@ -154,7 +155,7 @@ Public Class WebRTCSource
             m_VideoCodec.Dispose()
             m_VideoCodec = Nothing
         End If
-        SyncLock m_Sessions
+        SyncLock m_SessionsLock
             m_Sessions = {}
         End SyncLock
     End Sub
