@@ -146,10 +146,11 @@ Public Class NewBluePlugin3
                                 SyncLock m_Variables
                                     m_Variables.Remove(v)
                                 End SyncLock
+                                VariablesChanged = True
                             End If
                         Next
 
-                        ' The flag is set only when a variable is added.
+                        ' The flag is set when a variable is added or removed.
                         If VariablesChanged = True Then
                             m_Host.VariablesChanged()
                         End If
