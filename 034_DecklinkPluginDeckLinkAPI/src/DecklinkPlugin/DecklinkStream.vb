@@ -688,6 +688,14 @@ Partial Public Class DecklinkStream
                 End SyncLock
                 m_AudioQueue = Nothing
             End If
+            If Not m_Packet Is Nothing Then
+                Marshal.ReleaseComObject(m_Packet)
+                m_Packet = Nothing
+            End If
+            If Not m_InputFrame Is Nothing Then
+                Marshal.ReleaseComObject(m_InputFrame)
+                m_InputFrame = Nothing
+            End If
             m_Output = Nothing
             m_Input = Nothing
             _ClearFrames()
