@@ -66,29 +66,29 @@ Public Class DXGICaptureProvider
                             outputIndex += 1
                         End While
 
-
-                        ' A GDI display is added only if no listed display has the same Name. Here
-                        ' add becomes True when a match is found.
-                        Dim disp2 = m_GDICaptureProvider.GetDisplays()
-                        If disp2 IsNot Nothing Then
-                            For Each dd In disp2
-                                Dim add As Boolean = False
-                                For Each d In m_Displays
-                                    If d.Name = dd.Name Then
-                                        add = True
-                                        Exit For
-                                    End If
-                                Next
-                                If Not add Then
-                                    m_Displays.Add(dd)
-                                End If
-                            Next
-                            m_Displays.Sort(New DesktopDisplaySorter)
-                        End If
-
                     End If
                     adapterIndex += 1
                 End While
+
+
+                ' A GDI display is added only if no listed display has the same Name. Here
+                ' add becomes True when a match is found.
+                Dim disp2 = m_GDICaptureProvider.GetDisplays()
+                If disp2 IsNot Nothing Then
+                    For Each dd In disp2
+                        Dim add As Boolean = False
+                        For Each d In m_Displays
+                            If d.Name = dd.Name Then
+                                add = True
+                                Exit For
+                            End If
+                        Next
+                        If Not add Then
+                            m_Displays.Add(dd)
+                        End If
+                    Next
+                    m_Displays.Sort(New DesktopDisplaySorter)
+                End If
 
             Finally
                 Marshal.ReleaseComObject(f)
