@@ -555,6 +555,7 @@ Public Class DesktopCaptureServer
 
                     ' The display rectangle is realigned only when its capture is recreated.
                     If d.Capture.IsInvalid Then
+                        d.Capture.Dispose()
                         d.Capture = capture.Create(d.Display, m_Settings)
                         Dim r As Rectangle = d.Display.GetRectangle
                         d.Rectangle = ModRec(r, r)
