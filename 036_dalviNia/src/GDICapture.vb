@@ -62,6 +62,10 @@ Public Class GDICapture
             Next
             m_DIB = Nothing
         End If
+        If m_Cursor IsNot Nothing Then
+            m_Cursor.Dispose()
+            m_Cursor = Nothing
+        End If
     End Sub
 
 
