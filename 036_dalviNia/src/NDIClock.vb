@@ -19,9 +19,9 @@ Public Class NDIClock
 
         Select Case fps
             Case 60 : m_VideoInterval = 166666
-            Case 59.94 : m_VideoInterval = 166833 'Actually 166833.3333
+            Case 59.94F : m_VideoInterval = 166833 'Actually 166833.3333
             Case 50 : m_VideoInterval = 200000
-            Case 29.97 : m_VideoInterval = 333667 'Actually 333666.6667
+            Case 29.97F : m_VideoInterval = 333667 'Actually 333666.6667
             Case 30 : m_VideoInterval = 333333
             Case 25 : m_VideoInterval = 400000
             Case Else
