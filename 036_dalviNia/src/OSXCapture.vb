@@ -41,6 +41,7 @@ Public Class OSXCapture
     ''' rather than by the callback, since pointers from the old set may still be in use.
     ''' </summary>
     Private m_BufferQueue As Queue(Of BufferSet) = New Queue(Of BufferSet)
+    Private m_DictionaryObjects As List(Of IntPtr) = New List(Of IntPtr)
 
     Public Sub New(d As DesktopDisplay, s As DesktopSettingsBase)
         MyBase.New(d, s)
@@ -106,16 +107,18 @@ Public Class OSXCapture
                 ' A frame whose size does not match the requested region is dropped until the
                 ' restarted stream delivers the new size.
                 If (r.Size = b.Size) Or (r = Rectangle.Empty) Then
-                    d.Stride = b.Stride
-                    d.Data = b.Buffer
-                    d.DataPrev = b.BufferPrev
-                    d.Size = b.Size
-                    ' After the swap, the next frame is copied into the block just returned as
-                    ' DataPrev, and Data serves as the previous frame for the conditional
-                    ' conversion.
-                    Dim ptr As IntPtr = b.BufferPrev
-                    b.BufferPrev = b.Buffer
-                    b.Buffer = ptr
+                    SyncLock b
+                        d.Stride = b.Stride
+                        d.Data = b.Buffer
+                        d.DataPrev = b.BufferPrev
+                        d.Size = b.Size
+                        ' After the swap, the next frame is copied into the block just returned as
+                        ' DataPrev, and Data serves as the previous frame for the conditional
+                        ' conversion.
+                        Dim ptr As IntPtr = b.BufferPrev
+                        b.BufferPrev = b.Buffer
+                        b.Buffer = ptr
+                    End SyncLock
                     Return DesktopCaptureResult.Completed
                 Else
                     Return DesktopCaptureResult.RegionNotReady
@@ -142,6 +145,10 @@ Public Class OSXCapture
         If properties = IntPtr.Zero = False Then
             m_DisplayStream = CG.CGDisplayStreamCreate(displayID, w, h, ARGB, properties, m_Block)
             CG.CFRelease(properties)
+            For Each obj As IntPtr In m_DictionaryObjects
+                CG.CFRelease(obj)
+            Next
+            m_DictionaryObjects.Clear()
             If m_DisplayStream = IntPtr.Zero = False Then
                 ' The source is added to the current thread's run loop, which is the one
                 ' _DisplayStreamThread spins, so this must run on that thread.
@@ -172,24 +179,29 @@ Public Class OSXCapture
             Dim key As IntPtr
             Dim rectDict As IntPtr = CG.CGRectCreateDictionaryRepresentation(rect)
             If rectDict = IntPtr.Zero = False Then
+                m_DictionaryObjects.Add(rectDict)
                 Const KEY_RECT = "kCGDisplayStreamSourceRect"
                 key = CG.CFStringCreateWithCharacters(IntPtr.Zero, KEY_RECT, New IntPtr(KEY_RECT.Length))
                 If key = IntPtr.Zero = False Then
+                    m_DictionaryObjects.Add(key)
                     CG.CFDictionarySetValue(dict, key, rectDict)
                 End If
             End If
             Const KEY_SHOW_CURSOR = "kCGDisplayStreamShowCursor"
             Dim keyShowCursor As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, KEY_SHOW_CURSOR, New IntPtr(KEY_SHOW_CURSOR.Length))
             If keyShowCursor = IntPtr.Zero = False Then
+                m_DictionaryObjects.Add(keyShowCursor)
                 CG.CFDictionarySetValue(dict, keyShowCursor, OSXHelpers.Dlfcn.CFBooleanTrue)
             End If
             Const KEY_MINIMUM_FRAME_TIME = "kCGDisplayStreamMinimumFrameTime"
             Dim key_minimumFrameTime As IntPtr = CG.CFStringCreateWithCharacters(IntPtr.Zero, KEY_MINIMUM_FRAME_TIME, New IntPtr(KEY_MINIMUM_FRAME_TIME.Length))
             If key_minimumFrameTime = IntPtr.Zero = False Then
+                m_DictionaryObjects.Add(key_minimumFrameTime)
                 ' 1/30 s is about 0.0333 s, which caps delivery at 30 frames per second.
                 Dim minimumFrameTime30fps As Single = CSng(1 / 30)
                 Dim minimumFrameTime As IntPtr = CG.CFNumberCreate(IntPtr.Zero, CG.CFNumberType.kCFNumberFloatType, minimumFrameTime30fps)
                 If minimumFrameTime = IntPtr.Zero = False Then
+                    m_DictionaryObjects.Add(minimumFrameTime)
                     CG.CFDictionarySetValue(dict, key_minimumFrameTime, minimumFrameTime)
                 End If
             End If
@@ -259,7 +271,9 @@ create:
                         setExisting = setNew
 
 copy:
-                        LIBC.memcpy(setExisting.Buffer, bufitr, New IntPtr(stride * frameSize.Height))
+                        SyncLock setExisting
+                            LIBC.memcpy(setExisting.Buffer, bufitr, New IntPtr(stride * frameSize.Height))
+                        End SyncLock
                         ' Wakes Capture; an AutoResetEvent lets one waiter through per signal.
                         m_Wait.Set()
                     End If
