@@ -39,6 +39,8 @@ Public Interface IDXGIOutput
     <PreserveSig>
     Function GetDesc(ByRef pDesc As DXGI_OUTPUT_DESC) As Integer
     <PreserveSig>
+    Function GetDisplayModeList() As Integer 'Not implemented
+    <PreserveSig>
     Function FindClosestMatchingMode(ByRef pModeToMatch As DXGI_MODE_DESC, ByRef pClosestMatch As DXGI_MODE_DESC, ByRef pConcernedDevice As IntPtr) As Integer
 
     <PreserveSig>
