@@ -167,7 +167,7 @@ Public Class D2D1Device
             ' Relative paths and file URIs are read from disk; every other scheme is downloaded
             ' with WebClient. Either way the whole content is buffered in memory before decoding.
             If fileUri.IsAbsoluteUri = False OrElse fileUri.Scheme = Uri.UriSchemeFile Then
-                Dim objData As Byte() = IO.File.ReadAllBytes(filename)
+                Dim objData As Byte() = IO.File.ReadAllBytes(If(fileUri.IsAbsoluteUri, fileUri.LocalPath, filename))
                 memStream.Write(objData, 0, objData.Length)
             Else
                 Dim client As New Net.WebClient
