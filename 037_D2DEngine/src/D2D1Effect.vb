@@ -186,6 +186,7 @@ Public Class D2D1Effect
         ' Cleared to transparent so that where the mask is transparent no earlier frame's
         ' pixels remain.
         ctx.Clear(m_ReflectionSurface, GraphicsEngine.ColorF.Transparent)
+        ctx.Clear(m_ReflectionInput, GraphicsEngine.ColorF.Transparent)
         Dim props As New GraphicsEngine.GraphicsDrawEffectProperties()
         props.Surface = m_ReflectionSource
         ctx.BeginRender(m_ReflectionInput)
