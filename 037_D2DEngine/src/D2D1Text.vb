@@ -205,6 +205,7 @@ Public Class D2D1Text
                                               End Sub)
             Return pos
         Else
+            SyncLock m_SyncRoot
             If m_Layout IsNot Nothing Then
                 Dim trailingHit As Boolean = False
                 Dim isInside As Boolean = False
@@ -227,6 +228,7 @@ Public Class D2D1Text
                     Return caret
                 End If
             End If
+            End SyncLock
             Return 0
         End If
     End Function
@@ -295,6 +297,7 @@ Public Class D2D1Text
                                                        MoveUpDown(up)
                                                    End Sub)
         Else
+            SyncLock m_SyncRoot
             Dim t As IDWriteTextLayout = m_Layout
             If t IsNot Nothing Then
                 Dim selStart As Integer = SelectionStart
@@ -321,6 +324,7 @@ Public Class D2D1Text
                     SetSelection(pos, 0)
                 End If
             End If
+            End SyncLock
         End If
     End Sub
 
@@ -343,7 +347,8 @@ Public Class D2D1Text
                 width = Single.MaxValue
                 trimDimension = True
 
-            ElseIf m_Properties.AutoSize = GraphicsAutoSize.Height Or m_Properties.AutoSize = GraphicsAutoSize.Size Then
+            End If
+            If m_Properties.AutoSize = GraphicsAutoSize.Height Or m_Properties.AutoSize = GraphicsAutoSize.Size Then
                 height = Single.MaxValue
                 trimDimension = True
             End If
@@ -385,14 +390,6 @@ Public Class D2D1Text
                     If m_Layout Is Nothing = False Then Marshal.ReleaseComObject(m_Layout)
                     m_Layout = tl
 
-                    ' Recomputed here because the loop runs only in Overflow mode and may have
-                    ' changed the font size.
-                    m_Overhang = CalculateOverhang(tl, m_Properties)
-
-                    If trimDimension Then
-                        m_Dimensions = LimitAndRoundDimensions(CalculateDimensions(m_Layout, False))
-                    End If
-
                     ' The cast requires the layout to support IDWriteTextLayout1. Otherwise it
                     ' throws InvalidCastException.
                     If m_Properties.LetterSpacing <> 0.0F Then
@@ -406,6 +403,14 @@ Public Class D2D1Text
                             maxr += m_Properties.LetterSpacing
                             tl1.SetCharacterSpacing(minr, maxr, mina, dtr)
                         End If
+                    End If
+
+                    ' Recomputed here because the loop runs only in Overflow mode and may have
+                    ' changed the font size.
+                    m_Overhang = CalculateOverhang(tl, m_Properties)
+
+                    If trimDimension Then
+                        m_Dimensions = LimitAndRoundDimensions(CalculateDimensions(m_Layout, False))
                     End If
 
                 End SyncLock
