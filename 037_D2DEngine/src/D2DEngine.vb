@@ -1,12 +1,12 @@
 ''' <summary>
-''' Members of the enums in this file get the values 0, 1, 2 and so on in declaration order.
+''' Unless a value is given, members of the enums in this file get the values 0, 1, 2 and so on in declaration order.
 ''' They reach native calls as 32-bit integers, so reordering or inserting a member changes what
 ''' is sent.
 ''' </summary>
 Public Enum D2D1_FEATURE_LEVEL
     D2D1_FEATURE_LEVEL_DEFAULT
-    D2D1_FEATURE_LEVEL_9
-    D2D1_FEATURE_LEVEL_10
+    D2D1_FEATURE_LEVEL_9 = &H9100
+    D2D1_FEATURE_LEVEL_10 = &HA000
     ''' <summary>
     ''' -1 matches the native sentinel that pins the enum to 32 bits. A VB Integer enum is
     ''' already that size, so this member only has to stay clear of the real values.
