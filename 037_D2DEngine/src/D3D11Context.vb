@@ -145,20 +145,20 @@ Public Class D3D11Context
         AddDisp(m_BlendStatePremultiplied)
 
 
-        ' With One/Zero the output replaces the destination colour and alpha.
+        ' Straight colour is weighted by source alpha, and alpha composites "over" the destination.
         bd.RenderTargets(0).BlendEnable = True
-        bd.RenderTargets(0).SourceBlend = BlendOption.One
-        bd.RenderTargets(0).DestinationBlend = BlendOption.Zero
+        bd.RenderTargets(0).SourceBlend = BlendOption.SourceAlpha
+        bd.RenderTargets(0).DestinationBlend = BlendOption.InverseSourceAlpha
         bd.RenderTargets(0).BlendOperation = BlendOperation.Add
         bd.RenderTargets(0).BlendOperationAlpha = BlendOperation.Add
         bd.RenderTargets(0).SourceBlendAlpha = BlendOption.One
-        bd.RenderTargets(0).DestinationBlendAlpha = BlendOption.Zero
+        bd.RenderTargets(0).DestinationBlendAlpha = BlendOption.InverseSourceAlpha
         bd.RenderTargets(0).RenderTargetWriteMask = ColorWriteMaskFlags.All
         m_BlendStateStraight = BlendState.FromDescription(d.Device, bd)
         AddDisp(m_BlendStateStraight)
 
 
-        ' bd still holds the One/Zero settings from the state above; only blending is switched off
+        ' bd still holds the settings from the state above; only blending is switched off
         ' here.
         bd.RenderTargets(0).BlendEnable = False
         m_BlendStateReplace = BlendState.FromDescription(d.Device, bd)

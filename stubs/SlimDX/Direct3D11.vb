@@ -83,6 +83,7 @@ Namespace SlimDX.Direct3D11
     Public Enum BlendOption
         Zero = 1
         One = 2
+        SourceAlpha = 5
         InverseSourceAlpha = 6
     End Enum
 
@@ -125,7 +126,8 @@ Namespace SlimDX.Direct3D11
     End Enum
 
     Public Enum DepthStencilViewDimension
-        Texture2DMultisampled = 4
+        Texture2D = 3
+        Texture2DMultisampled = 5
     End Enum
 
     Public Enum InputClassification
