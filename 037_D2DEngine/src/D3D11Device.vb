@@ -37,6 +37,7 @@ Public MustInherit Class D3D11Device
     Private Shared m_DeviceCount As Integer = 0
     Private m_Memory As Long = 0
     Private m_InstanceCount As Integer = 0
+    Private m_TimerPeriodSet As Boolean = False
     Public Const MaxWidth = 8192
     Public Const MaxHeight = 8192
 
@@ -100,6 +101,7 @@ Public MustInherit Class D3D11Device
         MyBase.New(fps)
         m_InstanceCount = Interlocked.Increment(m_DeviceCount)
         Winmm.timeBeginPeriod(1)
+        m_TimerPeriodSet = True
         Dim dt = DriverType.Hardware
         If warp Then
 
@@ -113,6 +115,8 @@ Public MustInherit Class D3D11Device
             ' surfaces. Any failure here is reported as the same GraphicsException.
             m_Device = New SlimDX.Direct3D11.Device(dt, DeviceCreationFlags.BgraSupport, New SlimDX.Direct3D11.FeatureLevel() {SlimDX.Direct3D11.FeatureLevel.Level_10_1})
         Catch ex As Exception
+            Winmm.timeEndPeriod(1)
+            m_TimerPeriodSet = False
             Throw New GraphicsException("Graphics Card does not support GT. DirectX 10.1 or higher GPU required.")
         End Try
         ' The DXGI device and adapter wrappers are only used to read the adapter name and are
@@ -207,6 +211,10 @@ Public MustInherit Class D3D11Device
         If m_Device IsNot Nothing Then
             m_Device.Dispose()
             m_Device = Nothing
+        End If
+        If m_TimerPeriodSet Then
+            Winmm.timeEndPeriod(1)
+            m_TimerPeriodSet = False
         End If
 
         MyBase.DisposeInternal()

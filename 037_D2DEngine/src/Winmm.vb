@@ -9,4 +9,11 @@ Friend Class Winmm
     Public Shared Function timeBeginPeriod(ByVal uPeriod As UInteger) As UInteger
     End Function
 
+    ''' <summary>
+    ''' Clears a resolution set by timeBeginPeriod; uPeriod must match that call.
+    ''' </summary>
+    <DllImport("winmm.dll")>
+    Public Shared Function timeEndPeriod(ByVal uPeriod As UInteger) As UInteger
+    End Function
+
 End Class
