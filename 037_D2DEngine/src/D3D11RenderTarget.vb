@@ -108,8 +108,8 @@ Public Class D3D11RenderTarget
             Else
                 dsdesc.SampleDescription = dev.SampleDescriptionFromQuality(dsdesc.Format, q)
             End If
-            ' Example: 1920x1080 with 8 samples counts 1920*1080*4*8 = 66,355,200 bytes.
-            m_DepthMemory = s.Size.Width * s.Size.Height * 4 * dsdesc.SampleDescription.Count
+            ' Example: 1920x1080 with 8 samples counts 1920*1080*2*8 = 33,177,600 bytes.
+            m_DepthMemory = s.Size.Width * s.Size.Height * 2 * dsdesc.SampleDescription.Count
             dsdesc.Usage = ResourceUsage.Default
             dsdesc.BindFlags = BindFlags.DepthStencil
             dsdesc.CpuAccessFlags = CpuAccessFlags.None
@@ -117,7 +117,7 @@ Public Class D3D11RenderTarget
             m_DepthBuffer = New Texture2D(m_Device.Device, dsdesc)
             Dim ddesc = New DepthStencilViewDescription
             ddesc.Format = dsdesc.Format
-            ddesc.Dimension = DepthStencilViewDimension.Texture2DMultisampled
+            ddesc.Dimension = If(dsdesc.SampleDescription.Count > 1, DepthStencilViewDimension.Texture2DMultisampled, DepthStencilViewDimension.Texture2D)
             ddesc.MipSlice = 0
             m_DepthView = New DepthStencilView(m_Device.Device, m_DepthBuffer, ddesc)
             ' Registered so that the base dispose releases them.
