@@ -40,6 +40,8 @@ Public Class D3D11Surface
             texDesc.BindFlags = BindFlags.RenderTarget + BindFlags.ShaderResource
         ElseIf props.Type = GraphicsSurfaceType.ShaderResourceDynamic Then
             texDesc.BindFlags = BindFlags.RenderTarget
+        ElseIf props.Type = GraphicsSurfaceType.ShaderResource Then
+            texDesc.BindFlags = BindFlags.ShaderResource
         Else
             texDesc.BindFlags = 0
         End If
