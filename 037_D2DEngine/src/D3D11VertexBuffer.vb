@@ -48,7 +48,7 @@ Public Class D3D11VertexBuffer
         End With
 
         Using strm As New DataStream(bdesc.SizeInBytes, True, True)
-            For x As Integer = 0 To vert.Length - 1
+            For x As Integer = 0 To verts.Length - 1
                 strm.Write(verts(x))
             Next
 
@@ -70,7 +70,7 @@ Public Class D3D11VertexBuffer
         End With
 
         Using strm As New DataStream(bdesc.SizeInBytes, True, True)
-            For x As Integer = 0 To vert.Length - 1
+            For x As Integer = 0 To verts.Length - 1
                 strm.Write(CType(x, UInt32))
             Next
 
