@@ -86,6 +86,7 @@ Public Class D3D9Preview
         ' The destination is removed first, so no new frames are queued. The loop stops only
         ' when it next checks the flag.
         m_ThreadExit = True
+        m_Thread.Join()
 
         MyBase.DisposeInternal()
 
