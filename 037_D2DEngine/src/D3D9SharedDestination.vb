@@ -125,6 +125,7 @@ Public Class D3D9SharedSurfaceDestination
                         m_Surfaces(x).Surface9.Dispose()
                         m_Surfaces(x).Surface.Dispose()
                         m_Surfaces(x).Staging.Dispose()
+                        m_Surfaces(x) = Nothing
                     End If
                 Next
 
@@ -209,7 +210,10 @@ Public Class D3D9SharedSurfaceDestination
     Public Overrides Sub ReturnFrame(s As GraphicsEngine.GraphicsFrame)
 
         SyncLock m_WriteQueue
-            m_WriteQueue.Enqueue(DirectCast(s, D3D9SharedSurface))
+            ' A frame from a pool that has since been rebuilt is already disposed and is dropped.
+            If Array.IndexOf(m_Surfaces, DirectCast(s, D3D9SharedSurface)) >= 0 Then
+                m_WriteQueue.Enqueue(DirectCast(s, D3D9SharedSurface))
+            End If
         End SyncLock
 
     End Sub
