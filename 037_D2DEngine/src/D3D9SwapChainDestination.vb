@@ -16,6 +16,7 @@ Public Class D3D9SwapChainDestination
     Private m_Device9 As SlimDX.Direct3D9.DeviceEx
     Private m_SwapChain As SwapChain
     Private m_PendingSize As GraphicsEngine.GraphicsSize
+    Private ReadOnly m_SizeLock As New Object()
     Private m_Texture As Texture
     Private m_Surface As Surface
     Private m_TextureHandle As IntPtr
@@ -76,7 +77,9 @@ Public Class D3D9SwapChainDestination
     ''' </summary>
     Private Sub m_Window_ClientSizeChanged(sender As Object, e As EventArgs) Handles m_Window.ClientSizeChanged
 
-        m_PendingSize = m_Window.ClientSize
+        SyncLock m_SizeLock
+            m_PendingSize = m_Window.ClientSize
+        End SyncLock
 
     End Sub
 
@@ -88,9 +91,13 @@ Public Class D3D9SwapChainDestination
 
     Public Overrides Sub FrameRendered(rt As GraphicsEngine.GraphicsRenderTarget)
 
-        If m_PendingSize <> GraphicsEngine.GraphicsSize.Empty Then
-            CreateSwapChain(m_PendingSize)
+        Dim sz As GraphicsEngine.GraphicsSize
+        SyncLock m_SizeLock
+            sz = m_PendingSize
             m_PendingSize = GraphicsEngine.GraphicsSize.Empty
+        End SyncLock
+        If sz <> GraphicsEngine.GraphicsSize.Empty Then
+            CreateSwapChain(sz)
         End If
 
         ' Created once, at the size of the first frame. Passing m_TextureHandle by reference
@@ -142,6 +149,16 @@ Public Class D3D9SwapChainDestination
 
         If m_Texture IsNot Nothing Then
             m_Texture.Dispose()
+
+        End If
+
+        If m_Device9 IsNot Nothing Then
+            m_Device9.Dispose()
+
+        End If
+
+        If m_D3D IsNot Nothing Then
+            m_D3D.Dispose()
 
         End If
 
