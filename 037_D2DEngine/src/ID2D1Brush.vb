@@ -8,9 +8,9 @@ Imports System.Runtime.InteropServices
 ComInterfaceType.InterfaceIsIUnknown), Guid("2cd906a8-12e2-11dc-9fed-001143a055f9")>
 Public Interface ID2D1Brush
     ''' <summary>
-    ''' PreserveSig hands back the HRESULT instead of throwing. A negative value means failure.
+    ''' PreserveSig keeps the native signature. The native method returns no value.
     ''' </summary>
-    <PreserveSig()> Function GetFactory(ByRef factory As ID2D1Factory1) As Integer
+    <PreserveSig()> Sub GetFactory(ByRef factory As ID2D1Factory1)
     <PreserveSig()> Sub SetOpacity(ByVal opacity As Single)
     <PreserveSig()> Sub SetTransform(ByRef transform As D2D1_MATRIX_3X2_F)
     <PreserveSig()> Function GetOpacity() As Single

@@ -7,7 +7,7 @@ Public Interface ID2D1RadialGradientBrush
     ''' This first slot comes from the resource base, and the brush base methods follow. Both must
     ''' stay ahead of the radial methods.
     ''' </summary>
-    <PreserveSig()> Function GetFactory(ByRef factory As ID2D1Factory1) As Int32 'ID2D1Factory1
+    <PreserveSig()> Sub GetFactory(ByRef factory As ID2D1Factory1) 'ID2D1Factory1
 
     <PreserveSig()> Sub SetOpacity(opacity As Single)
     ''' <summary>
