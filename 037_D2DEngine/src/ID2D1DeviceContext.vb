@@ -254,7 +254,7 @@ Public Interface ID2D1DeviceContext
     ''' draw.
     ''' </summary>
     <PreserveSig()> _
-    Function Flush() As Integer
+    Function Flush(Optional ByRef tag1 As UInt64 = 0, Optional ByRef tag2 As UInt64 = 0) As Integer
 
     <PreserveSig()> _
     Sub SaveDrawingState()
