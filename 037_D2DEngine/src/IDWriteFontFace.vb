@@ -8,13 +8,13 @@ Public Interface IDWriteFontFace
     <PreserveSig()> Function GetIndex() As UInt32
     <PreserveSig()> Function GetSimulations() As Int32 ' is enum DWRITE_FONT_SIMULATIONS
     <PreserveSig()> Function IsSymbolFont() As Boolean
-    <PreserveSig()> Sub GetMetrics(ByRef fontFaceMetrix As IntPtr) ' DWRITE_FONT_METRICS
+    <PreserveSig()> Sub GetMetrics(ByVal fontFaceMetrix As IntPtr) ' DWRITE_FONT_METRICS
     ''' <summary>
     ''' The count fits in UInt16, so a face holds at most 65535 glyphs.
     ''' </summary>
     <PreserveSig()> Function GetGlyphCount() As UInt16
-    <PreserveSig()> Function GetDesignGlyphMetrics(ByVal glyphIndices As IntPtr, ByVal glyphMetrics As IntPtr, ByVal isSideways As Boolean) As Int32 ' DWRITE_GLYPH_METRICS
-    Function GetGlyphIndices(ByVal codePoints As IntPtr, ByVal glyphIndices As IntPtr) As Int32
+    <PreserveSig()> Function GetDesignGlyphMetrics(ByVal glyphIndices As IntPtr, ByVal glyphCount As UInt32, ByVal glyphMetrics As IntPtr, ByVal isSideways As Boolean) As Int32 ' DWRITE_GLYPH_METRICS
+    <PreserveSig()> Function GetGlyphIndices(ByVal codePoints As IntPtr, ByVal codePointCount As UInt32, ByVal glyphIndices As IntPtr) As Int32
     <PreserveSig()> Function TryGetFontTable() As Int32
     <PreserveSig()> Sub ReleaseFontTable()
     ''' <summary>
