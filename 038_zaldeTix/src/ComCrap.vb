@@ -192,6 +192,8 @@ Public Interface IMFDXGIDeviceManager
     <PreserveSig>
     Function ResetDevice(ByVal dev As IntPtr, ByVal resetToken As UInteger) As Integer
     <PreserveSig>
+    Function TestDevice(ByVal hDevice As IntPtr) As Integer
+    <PreserveSig>
     Function UnlockDevice(ByVal hDevice As IntPtr, ByVal fSaveState As Integer) As Integer
     
 End Interface
