@@ -184,6 +184,9 @@ Public Interface ID3D11VideoContext
     Function StartSessionKeyRefresh() As Integer
 
     <PreserveSig>
+    Function FinishSessionKeyRefresh() As Integer
+
+    <PreserveSig>
     Function GetEncryptionBltKey() As Integer
 
     <PreserveSig>
