@@ -17,6 +17,16 @@ Public Class MFFileSource
     Const MF_SOURCE_READER_FIRST_AUDIO_STREAM As Integer = &HFFFFFFFD
     Private m_CurrentPosition As Long = 0
     Private m_Streams As VCInfo()
+    Private m_EndedStreams As New HashSet(Of Integer)
+
+    Private Function SelectedStreamCount() As Integer
+        Dim count As Integer = 0
+        For i As Integer = 0 To m_Streams.Length - 1
+            Dim selected As Boolean = False
+            If m_Source.GetStreamSelection(i, selected) = 0 AndAlso selected Then count += 1
+        Next
+        Return count
+    End Function
 
     ''' <summary>
     ''' Media Foundation is started before the reader is created. Failure throws VCException
@@ -29,7 +39,13 @@ Public Class MFFileSource
             Throw New VCException("Could not create File Source for file: " & szFilename & ": " & Hex(hr))
         End If
 
-        GetStreamsInternal()
+        Try
+            GetStreamsInternal()
+        Catch
+            Marshal.ReleaseComObject(m_Source)
+            m_Source = Nothing
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
@@ -146,9 +162,12 @@ Public Class MFFileSource
         End If
 
         ' This is an equality test, so EOF is returned only when EndOfStream is the only flag
-        ' set.
+        ' set, and only once every selected stream has reported its end.
         If dwFlags = MFSourceReaderFlag.EndOfStream Then
-            Return VCSourceStatus.EOF
+            m_EndedStreams.Add(dwStreamIndex)
+            If m_EndedStreams.Count >= SelectedStreamCount() Then
+                Return VCSourceStatus.EOF
+            End If
         End If
 
         Return VCSourceStatus.OK

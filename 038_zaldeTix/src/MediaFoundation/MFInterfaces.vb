@@ -134,7 +134,7 @@ End Interface
 
 <ComImport, Guid("70AE66F2-C809-4E4F-8915-BDCB406B7993"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown), SuppressUnmanagedCodeSecurity>
 Public Interface IMFSourceReader
-    Sub GetStreamSelection()
+    <PreserveSig> Function GetStreamSelection(dwStreamIndex As Integer, <Out, MarshalAs(UnmanagedType.Bool)> ByRef pfSelected As Boolean) As Integer
     Sub SetStreamSelection()
     Sub GetNativeMediaType()
     <PreserveSig> Function GetCurrentMediaType(dwStreamIndex As Integer, <Out, MarshalAs(UnmanagedType.Interface)> ByRef ppMediaType As IMFMediaType) As Integer
