@@ -579,7 +579,12 @@ Public Class SRT
             ' the pointer.
             Dim passPhrasePtr As IntPtr = Runtime.InteropServices.Marshal.StringToHGlobalAnsi(o.Passphrase)
 
-            Dim resultPassPhrase = SRT.srt_setsockflag(sck, SRT.SRT_SOCKOPT.SRTO_PASSPHRASE, passPhrasePtr, o.Passphrase.Length)
+            Dim passPhraseByteCount As Integer = 0
+            Do While Runtime.InteropServices.Marshal.ReadByte(passPhrasePtr, passPhraseByteCount) <> 0
+                passPhraseByteCount += 1
+            Loop
+
+            Dim resultPassPhrase = SRT.srt_setsockflag(sck, SRT.SRT_SOCKOPT.SRTO_PASSPHRASE, passPhrasePtr, passPhraseByteCount)
             Runtime.InteropServices.Marshal.FreeHGlobal(passPhrasePtr)
 
             If resultPassPhrase <> 0 Then
