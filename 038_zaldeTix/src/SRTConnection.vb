@@ -186,8 +186,9 @@ Public Class SRTCaller
     ''' Returns None in send mode and before a link is up.
     ''' </summary>
     Public Overrides Function GetCurrentVideoCodec() As TSCodec
-        If m_Decoder IsNot Nothing Then
-            Return m_Decoder.CurrentVideoCodec
+        Dim decoder = m_Decoder
+        If decoder IsNot Nothing Then
+            Return decoder.CurrentVideoCodec
         Else
             Return TSCodec.None
         End If
@@ -259,9 +260,11 @@ Public Class SRTListener
 
                     VCLogging.WriteInfo("SRT.Listener.New: " + src.ToString)
                 Else
+                    CloseSocket()
                     Throw New VCException("Error listening on SRT socket: " & r)
                 End If
             Else
+                CloseSocket()
                 Throw New VCException("Error binding to SRT socket: " & r)
             End If
         Else
