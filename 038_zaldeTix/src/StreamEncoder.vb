@@ -68,7 +68,7 @@ Public Class StreamEncoder
                 End Try
             End If
 
-            If Not m_AudioStreams Is Nothing Then
+            If Not m_AudioStreams Is Nothing AndAlso m_MuxInitialized Then
                 For Each ta As TSAudioStream In m_AudioStreams
                     sample = ta.AudioEncoder.ReadSamples()
                     If Not sample Is Nothing Then
