@@ -110,6 +110,8 @@ Public Class FAACEncoder
         Dim retConfig As Integer = libfaac.faacEncSetConfiguration(m_Handle, pConfig)
         ' libfaac returns 1 when it accepts the configuration.
         If retConfig <> 1 Then ' Success
+            libfaac.faacEncClose(m_Handle)
+            m_Handle = IntPtr.Zero
             Throw New VCException("FAAC configuration is not supported")
         End If
 

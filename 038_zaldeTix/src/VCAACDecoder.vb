@@ -10,6 +10,8 @@ Public Class VCAACDecoder
 
         Dim hr As Integer = calneRelCodecLibrary.FF_SetAudioCodec(m_Instance, "aac", 0, m_SampleRate, m_Channels, 0, Nothing, 1)
         If hr <> 0 Then
+            calneRelCodecLibrary.FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
             Throw New VCException("Error configuring decoder: " & hr.ToString)
         End If
     End Sub

@@ -40,6 +40,8 @@ Public Class VCAACEncoder
         ' hold the codec frame size here.
         hr = calneRelCodecLibrary.FF_SetAudioCodec(m_Instance, "aac", 0, sampleRate, ch, br, m_FixedSamplesPerChannel, 0)
         If hr <> 0 Then
+            calneRelCodecLibrary.FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
             Throw New VCException("Error configuring audio encoder: " & hr.ToString)
         End If
 
