@@ -28,7 +28,13 @@ Public Class VCClock
             Return m_Rate
         End Get
         Set
-            m_Rate = Value
+            SyncLock m_Lock
+                If (m_Running) Then
+                    m_StartTime += GetTimeInternal()
+                    m_Clock = Stopwatch.StartNew()
+                End If
+                m_Rate = Value
+            End SyncLock
         End Set
     End Property
     Public Sub Start(startTime As Long)
