@@ -353,6 +353,21 @@ Public Class VCMediaFile
 
     Protected Overrides Sub DisposeInternal()
 
+        If (m_Demux IsNot Nothing) Then
+            m_Demux.Dispose()
+            m_Demux = Nothing
+        End If
+
+        If (m_VideoStream IsNot Nothing) Then
+            m_VideoStream.Dispose()
+            m_VideoStream = Nothing
+        End If
+
+        If (m_AudioStream IsNot Nothing) Then
+            m_AudioStream.Dispose()
+            m_AudioStream = Nothing
+        End If
+
         If (m_Instance <> IntPtr.Zero) Then
             FF_DestroyInstance(m_Instance)
             m_Instance = IntPtr.Zero
