@@ -89,6 +89,11 @@ Public Class VCMediaStream
             m_DecodeThread = Nothing
         End If
         If m_PacketQueue IsNot Nothing Then
+            For Each p As DecodePacket In m_PacketQueue
+                If p.Flags = VCMediaPacketFlags.None Then
+                    FF_ReturnPacket(m_Instance, p.Packet)
+                End If
+            Next
             m_PacketQueue.Clear()
         End If
 
@@ -132,10 +137,10 @@ Public Class VCMediaStream
                 If m_PacketQueue.Count > 0 Then
                     pItem = m_PacketQueue.Peek()
                     ' A data packet stays at the head of the queue, and the pass ends, unless the
-                    ' stream is prerolling or its state is Stopped. Control entries are always
+                    ' stream is prerolling or its state is Running. Control entries are always
                     ' taken.
                     If pItem.Flags = VCMediaPacketFlags.None Then
-                        If m_PreRoll = False And m_State <> VCMediaState.Stopped Then
+                        If m_PreRoll = False And m_State <> VCMediaState.Running Then
                             Exit Do
                         End If
                     End If
@@ -210,8 +215,14 @@ Public Class VCMediaStream
                 End If
                 m_FrameConverter = New FFScaler(sz, f.Format, _
                                                 sz, GetFFPixelFormat(m_FramePoolFormat))
+                If m_FramePool IsNot Nothing Then
+                    m_FramePool.Dispose()
+                End If
                 m_FramePool = New FFFramePool(sz, m_FramePoolFormat, m_StreamInfo.FrameRate.ToInterval, 1)
 
+            ElseIf m_FrameConverter IsNot Nothing Then
+                m_FrameConverter.Dispose()
+                m_FrameConverter = Nothing
             End If
             m_FrameSize = sz
             m_FrameFormat = f.Format
@@ -369,7 +380,8 @@ Public Class VCMediaStream
     End Sub
 
     Private Sub m_DecodeThread_ThreadException(sender As Object, e As VCExceptionEventArgs) Handles m_DecodeThread.ThreadException
-
+        OnThreadException(e.Exception, "Stream.DecodeThread")
+        OnCompleted()
     End Sub
 
     ''' <summary>
