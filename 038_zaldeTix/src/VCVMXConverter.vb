@@ -20,6 +20,10 @@ Public Class VCVMXConverter
     ''' increments it and the encode thread decrements it.
     ''' </summary>
     Private m_InTransitVideo As Integer = 0
+    ''' <summary>
+    ''' Set by the encode thread once the Nothing frame has been sent to flush the encoder.
+    ''' </summary>
+    Private m_FlushSent As Boolean = False
     Private m_AudioQueue As Queue(Of VCFrame)
     Private m_SampleRate As Integer = 0
     Private m_Channels As Integer = 0
@@ -196,6 +200,19 @@ Public Class VCVMXConverter
             calneRelCodecLibrary.FF_DestroyInstance(m_Encoder)
             m_Encoder = Nothing
         End If
+
+        If m_EncoderFrameLength > 0 Then
+            Runtime.InteropServices.Marshal.FreeHGlobal(m_EncoderFrame.Data(0))
+            m_EncoderFrameLength = 0
+        End If
+
+        If Not m_AudioQueue Is Nothing Then
+            SyncLock m_AudioQueue
+                While m_AudioQueue.Count > 0
+                    m_AudioQueue.Dequeue().Release()
+                End While
+            End SyncLock
+        End If
         MyBase.DisposeInternal()
     End Sub
     ''' <summary>
@@ -211,6 +228,13 @@ Public Class VCVMXConverter
 
         Dim frm As VCFrame = Nothing
         If Not decoder.ReadFrame(frm) Then
+            If m_FlushSent Then
+                ReadAllPackets()
+            ElseIf m_DemuxThread.IsThreadExited AndAlso Threading.Interlocked.CompareExchange(m_InTransitVideo, 0, 0) = 0 Then
+                calneRelCodecLibrary.FF_EncodeFrame(m_Encoder, 0, Nothing)
+                m_FlushSent = True
+                ReadAllPackets()
+            End If
             Threading.Thread.Sleep(2)
             Return
 
@@ -248,6 +272,7 @@ Public Class VCVMXConverter
                     ' encoded, so the Nothing frame is sent to flush the encoder.
                     If Threading.Interlocked.Decrement(m_InTransitVideo) = 0 And m_DemuxThread.IsThreadExited Then
                         hr = calneRelCodecLibrary.FF_EncodeFrame(m_Encoder, 0, Nothing)
+                        m_FlushSent = True
                     End If
                     ReadAllPackets()
                     Return
