@@ -39,7 +39,7 @@ Public Class VCVMXDecoder
         m_PreviewSize.Height = sz.Height >> 3
         m_PreviewStride = m_PreviewSize.Width * 2
         m_PreviewLength = m_PreviewStride * m_PreviewSize.Height
-        m_PreviewPool = New MFFramePool(m_Length, poolSize, New VCVideoInfo(0, VCVideoFormat.UYVY, m_PreviewSize, interval, New Integer() {m_PreviewStride}, New VCRectangle(0, 0, m_Size)))
+        m_PreviewPool = New MFFramePool(m_Length, poolSize, New VCVideoInfo(0, VCVideoFormat.UYVY, m_PreviewSize, interval, New Integer() {m_PreviewStride}, New VCRectangle(0, 0, m_PreviewSize)))
 
         m_Thread = New VCThread()
         ' The thread starts last, so every field it reads is already set.
@@ -96,7 +96,7 @@ Public Class VCVMXDecoder
                                         ' The output buffer is unlocked even when decoding throws.
                                         b2.UnlockBuffer()
                                     End Try
-                                    b2.SetCurrentLength(m_Length)
+                                    b2.SetCurrentLength(If(preview, m_PreviewLength, m_Length))
                                     f.Timestamp = vmxFrame.Timestamp
                                     f.Duration = vmxFrame.Duration
                                     decodeSuccess = True
@@ -105,6 +105,8 @@ Public Class VCVMXDecoder
                                 End Try
                             End If
                         End If
+                    Catch ex As Exception
+                        ' A frame that cannot be decoded is dropped and decoding continues.
                     Finally
                         ' This releases the reference WriteFrame added, on every path.
                         vmxFrame.Release()
@@ -135,6 +137,16 @@ Public Class VCVMXDecoder
             m_Thread.Dispose()
             m_Thread = Nothing
         End If
+        SyncLock m_DecodeQueue
+            While m_DecodeQueue.Count > 0
+                m_DecodeQueue.Dequeue().Release()
+            End While
+        End SyncLock
+        SyncLock m_ReadQueue
+            While m_ReadQueue.Count > 0
+                m_ReadQueue.Dequeue().Release()
+            End While
+        End SyncLock
         If m_Pool IsNot Nothing Then
             m_Pool.Dispose()
             m_Pool = Nothing
