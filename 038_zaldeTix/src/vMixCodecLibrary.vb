@@ -462,7 +462,7 @@ Public Class vMixCodecLibrary
         Select Case f
             Case FFSampleFormat.S16, FFSampleFormat.S16P
                 Return 2
-            Case FFSampleFormat.F32, FFSampleFormat.F32P
+            Case FFSampleFormat.F32, FFSampleFormat.F32P, FFSampleFormat.S32, FFSampleFormat.S32P
                 Return 4
             Case Else
                 Return 1
