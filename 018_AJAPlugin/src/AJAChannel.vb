@@ -218,12 +218,14 @@ Public Class AJAChannel
 	End Function
 
        ''' <summary>
-       ''' Redetects right away so the reported format follows the new connector. This replaces any
-       ''' format set earlier through SetVideoFormat.
+       ''' On inputs, redetects right away so the reported format follows the new connector. This
+       ''' replaces any format set earlier through SetVideoFormat.
        ''' </summary>
        Public Overrides Sub SetVideoConnector(av As AVVideoConnector)
            m_VideoConnector = av
-           _SignalDetect()
+           If m_Type = AVChannelType.Input Then
+               _SignalDetect()
+           End If
        End Sub
 
        ''' <summary>

@@ -227,11 +227,13 @@ Partial Public Class AJAChannel
         Return m_VideoConnector
     End Function
     ''' <summary>
-    ''' Detection reruns immediately, so GetVideoFormat reflects the signal on the new connector.
+    ''' On inputs, detection reruns immediately, so GetVideoFormat reflects the signal on the new connector.
     ''' </summary>
     Public Overrides Sub SetVideoConnector(ByVal av As AVSDK.AVVideoConnector)
         m_VideoConnector = av
-        _SignalDetect()
+        If m_Type = AVSDK.AVChannelType.Input Then
+            _SignalDetect()
+        End If
     End Sub
     ''' <summary>
     ''' Frame rates must equal these literals exactly. Any other rate, or a field format without a
