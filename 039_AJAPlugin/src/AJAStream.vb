@@ -17,6 +17,7 @@ Public Class AJAStream
     Private m_AudioBuffer As AVSDK.AVBuffer
     Private m_BlockAlign As Integer
     Private m_Running As Boolean
+    Private m_Started As Boolean
     Private m_Frames As Integer = 0
     Private m_Indexes As Integer()
     Private m_Output As Boolean = False
@@ -182,6 +183,7 @@ Public Class AJAStream
         AJANative.AJASubscribeInterrupt(m_Device.m_Device, m_Crosspoint, m_Output)
 
         m_Running = True
+        m_Started = True
     End Sub
 
     Public Overrides Sub StopStream()
@@ -422,9 +424,10 @@ Public Class AJAStream
     ''' freed.
     ''' </summary>
     Protected Overrides Sub DisposeInternal()
-        If m_Running Then
+        If m_Started Then
             If Not m_Device Is Nothing Then
                 AJANative.AJAStopAutoCirculate(m_Device.m_Device, m_Crosspoint)
+                If m_Running Then AJANative.AJAUnsubscribeInterrupt(m_Device.m_Device, m_Crosspoint, m_Output)
                 If Not m_Indexes Is Nothing Then
                     For Each idx As Integer In m_Indexes
                         AJANative.AJAConfigureChannel(m_Device.m_Device, idx, False)
