@@ -41,6 +41,7 @@ Public Class PTZOpticsProvider
             If ptzp Is Nothing Then
                 ptzp = GetPosition()
                 If ptzp Is Nothing Then
+                    m_UDPClient.Close()
                     m_UDPClient = Nothing
                     Throw New PTZException("Could not connect to PTZ")
                 End If
