@@ -67,7 +67,10 @@ Implements IDataSource
     Public Overridable Sub Configure(ByVal xmlState as String) Implements IDataSource.Configure
         If (Not String.IsNullOrEmpty(xmlState)) Then
             ' Replaces every setting. A null or empty string keeps the current state.
-            m_State.LoadXml(xmlState) 
+            Dim doc As New XmlDocument
+            doc.XmlResolver = Nothing
+            doc.LoadXml(xmlState)
+            m_State = doc
 
             Dim szURL As String = GetString("url",Nothing )
             If (Not String.IsNullOrEmpty(szURL) ) Then 
@@ -93,6 +96,7 @@ Implements IDataSource
                 m_Timer = New Threading.Timer(New Threading.TimerCallback(AddressOf TimerTick), Nothing, 1000, Me.m_TimerMilliseconds)
             End If
         Else
+            m_Events = Nothing
             If (m_Timer IsNot Nothing) Then
                 m_Timer.Dispose()
                 m_Timer = Nothing
