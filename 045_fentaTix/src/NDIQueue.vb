@@ -89,7 +89,11 @@ Friend Class NDIQueue
                     args.Source = _s
                     ' Handlers run synchronously here, so a slow handler holds this worker for its
                     ' whole run.
-                    RaiseEvent ProcessSource(Me, args)
+                    Try
+                        RaiseEvent ProcessSource(Me, args)
+                    Catch ex As Exception
+                        Console.WriteLine("NDIQueueError: " + ex.ToString)
+                    End Try
 
                     ' Removed only after the handlers return, so the address stays blocked until
                     ' handling ends.
@@ -100,6 +104,8 @@ Friend Class NDIQueue
                     End SyncLock
                 End While
             End While
+            ' Pass the exit wake-up on to the next waiting worker.
+            m_Event.Set()
         Catch ex As Exception
             Console.WriteLine("NDIQueueError: " + ex.ToString)
         End Try
