@@ -109,4 +109,30 @@ Public Class PhoenixLibraryTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub OpusUsesABitrateSetBeforeTheFirstEncode()
+        Using c As New OpusCodec(48000, 2, 20)
+            c.SetBitrate(12000)
+            Dim pcm(3839) As Byte
+            Dim total As Integer = 0
+            For f As Integer = 0 To 9
+                For s As Integer = 0 To 1919
+                    BitConverter.GetBytes(CShort(8000 * Math.Sin(2 * Math.PI * 1000 * (f * 960 + s \ 2) / 48000))).CopyTo(pcm, s * 2)
+                Next
+                total += c.Encode(pcm, 960).Length
+            Next
+            ' 12 kbit/s is 30 bytes per 20 ms packet; the 64 kbit/s default gives over 100.
+            Assert.InRange(total \ 10, 1, 60)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OpusCorruptPacketDecodesToNothing()
+        Using c As New OpusCodec(48000, 2, 20)
+            ' A code 3 packet (several frames) that says it holds none; the first call only primes.
+            Assert.Null(c.Decode({&H3, &H0}))
+            Assert.Null(c.Decode(Nothing))
+        End Using
+    End Sub
+
 End Class
