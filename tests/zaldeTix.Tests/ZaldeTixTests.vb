@@ -44,6 +44,16 @@ Public Class ZaldeTixTests
     End Sub
 
     <Fact>
+    Public Sub ClockRateChangeKeepsElapsedTime()
+        Dim c As New VCClock
+        c.Start(0)
+        Thread.Sleep(200)
+        Dim before = c.GetTime
+        c.Rate = 10
+        Assert.True(c.GetTime - before < 1000 * VCClock.TICKS_PER_MS)
+    End Sub
+
+    <Fact>
     Public Sub FramePoolHandsOutAndTakesBack()
         Dim pool As New VCFramePool({New VCMemoryFrame(16)})
         Dim f = pool.GetFrame
@@ -93,6 +103,26 @@ Public Class ZaldeTixTests
                 caller.Write(New Byte(1315) {}, 1316)
                 Thread.Sleep(200)
                 Assert.Equal(0L, caller.GetSocket.GetStatistics(False, False).pktSentTotal)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Eight characters of two bytes each in the ANSI code page: the key is set by its byte count.
+    ''' </summary>
+    <Fact>
+    Public Sub SrtConnectsWithMultiBytePassphrase()
+        Dim port = GetFreeUdpPort()
+        Dim ep As New IPEndPoint(IPAddress.Loopback, port)
+        Dim pass = "秘密のパスワード"
+        Using listener = SRT.CreateInstance(SRTConnectionType.Listener, ep, Nothing, 120, pass, 0, Nothing, False, 0, 0)
+            Using caller = SRT.CreateInstance(SRTConnectionType.Caller, New IPEndPoint(IPAddress.Any, 0), ep, 120, pass, 0, Nothing, False, 0, 0)
+                Dim deadline = DateTime.Now.AddSeconds(10)
+                Do Until (caller.IsConnected AndAlso listener.IsConnected) OrElse DateTime.Now > deadline
+                    Thread.Sleep(50)
+                Loop
+                Assert.True(caller.IsConnected)
+                Assert.True(listener.IsConnected)
             End Using
         End Using
     End Sub
