@@ -63,6 +63,17 @@ Public Class NDIInteropNDITests
     End Sub
 
     <Fact>
+    Public Sub FrameXMLReadsBackWithoutPadding()
+        Dim f As New NDIFrame With {.type = NDIFrameType.Video}
+        f.SetFrameXML("<frame n=""2""/>")
+        Try
+            Assert.Equal("<frame n=""2""/>", f.GetFrameXML())
+        Finally
+            f.FreeFrameXML()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReceiverTallyMetadataAndConnectionReachTheSender()
         Using send As New NDISend("Tally"), recv As New NDIReceiveProxy(FindSource("Tally"), False, False)
             Assert.Equal(1, send.Connections())

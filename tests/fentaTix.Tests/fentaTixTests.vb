@@ -86,4 +86,27 @@ Public Class fentaTixTests
             If Directory.Exists(dir) Then Directory.Delete(dir, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub QueueKeepsCheckingAfterAHandlerThrows()
+        Dim done As New ManualResetEvent(False)
+        Using queue As New NDIQueue(1)
+            AddHandler queue.ProcessSource, Sub(s, e)
+                                                If e.Source.IPAddress = "10.0.0.1" Then Throw New InvalidOperationException()
+                                                done.Set()
+                                            End Sub
+            queue.Add(New NDISource With {.IPAddress = "10.0.0.1"})
+            queue.Add(New NDISource With {.IPAddress = "10.0.0.2"})
+            Assert.True(done.WaitOne(5000))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DisposeEndsEveryWorker()
+        Dim queue As New NDIQueue(3)
+        Thread.Sleep(200)
+        queue.Dispose()
+        Dim workers = CType(GetType(NDIQueue).GetField("m_Threads", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(queue), Thread())
+        Assert.All(workers, Sub(w) Assert.True(w.Join(2000)))
+    End Sub
 End Class

@@ -53,10 +53,10 @@ Public Class ParticipantTests
         Assert.Single(joins)
         Assert.False(joins(0).Updated)
 
-        ' The same unique id under a new numeric id updates the entry as a rejoin.
+        ' The same unique id under a new numeric id updates the entry of a user still present.
         z.Join(7, "abc", "Ann")
         Assert.Equal(2, joins.Count)
-        Assert.True(joins(1).Updated)
+        Assert.False(joins(1).Updated)
         Assert.Single(z.GetParticipants())
         Assert.Equal(7UI, z.GetParticipantByUniqueID("abc").UserID)
 
@@ -69,5 +69,23 @@ Public Class ParticipantTests
         z.Join(8, "def", "Bob")
         z.Reset()
         Assert.Empty(z.GetParticipants())
+    End Sub
+
+    <Fact>
+    Public Sub LeftUserRejoinsWithSameDetails()
+        Dim z As New Instance
+        Dim joins As New List(Of ZoomUserEventArgs)
+        Dim leaves As Integer = 0
+        AddHandler z.UserJoined, Sub(s, e) joins.Add(e)
+        AddHandler z.UserLeft, Sub(s, e) leaves += 1
+
+        z.Join(5, "abc", "Ann")
+        z.Leave(5)
+        z.Join(5, "abc", "Ann")
+        Assert.Equal(2, joins.Count)
+        Assert.True(joins(1).Updated)
+        Assert.True(z.GetParticipantByID(5).Joined)
+        z.Leave(5)
+        Assert.Equal(2, leaves)
     End Sub
 End Class
