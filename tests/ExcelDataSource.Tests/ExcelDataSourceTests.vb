@@ -135,6 +135,19 @@ Public Class ExcelDataSourceTests
     End Sub
 
     <Fact>
+    Public Sub RepeatedHeaderStillLoads()
+        Dim szPath As String = Path.Combine(m_Dir, "repeat.csv")
+        File.WriteAllText(szPath, "a,a,A" & vbLf & "1,2,3")
+        Dim s = Start(New Uri(szPath))
+        s.SetProperty("FirstRowColumnNames", "True")
+        Assert.Equal("Sheet1", NextEvent().TableName)
+        Assert.Equal("a", s.GetTable("Sheet1").Columns(0).ColumnName)
+        Assert.Equal("A", s.GetTable("Sheet1").Columns(2).ColumnName)
+        Assert.Equal("1|2|3", Cells(s.GetTable("Sheet1"), 0))
+        s.SetCallback(Nothing)
+    End Sub
+
+    <Fact>
     Public Sub LoadErrorReachesOnUpdateError()
         Dim szPath As String = Path.Combine(m_Dir, "bad.xlsx")
         File.WriteAllText(szPath, "not a spreadsheet")

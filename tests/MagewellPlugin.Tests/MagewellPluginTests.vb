@@ -98,6 +98,32 @@ Public Class MagewellPluginTests
     End Sub
 
     <Fact>
+    Public Sub RestartKeepsTheHeldPairOutOfCapture()
+        Dim ch As AVChannel = OpenInput()
+        ch.SetVideoFormat(New AVVideoFormat With {.Dimensions = New Size(1920, 1080), .FrameRate = 25, .ColorSpace = AVColorSpace.YUV, .Stride = 3840})
+        Using str As AVStream = ch.CreateStream()
+            str.StartStream()
+            Dim held As AVBuffer = Nothing, audio As AVBuffer = Nothing
+            For i As Integer = 1 To 20
+                str.Receive(held, audio)
+                If held IsNot Nothing Then Exit For
+            Next
+            str.StopStream()
+            str.StartStream()
+            ' With frames waiting, each Receive gives the other pair than the one it hands back.
+            For i As Integer = 1 To 6
+                Threading.Thread.Sleep(150)
+                Dim video As AVBuffer = Nothing
+                str.Receive(video, audio)
+                Assert.NotNull(video)
+                Assert.NotSame(held, video)
+                held = video
+            Next
+            str.StopStream()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OnlyOneStreamPerChannel()
         Dim first As AVStream = OpenInput().CreateStream()
         Dim other As AVChannel = OpenInput()

@@ -57,6 +57,8 @@ Public Class NewBluePluginTests
             p.ReceiveMetaData(PLAYLIST.Replace("value=""CEO""", "value=""CFO""").Replace("<variable name=""Home"" value=""1""/>", ""))
             Assert.Equal({"Lower Third.Name", "Lower Third.Role"}, p.GetVariables().Select(Function(v) v.Name).OrderBy(Function(n) n).ToArray())
             Assert.Equal("CFO", Variable(p, "Lower Third.Role").Value)
+            ' The host is told when a variable goes away.
+            Assert.Equal(2, m_VariablesChanged)
 
             Dim sw As Stopwatch = Stopwatch.StartNew()
             While Not m_Sent.Any(Function(x) x.Contains("command=""readPlaylist""")) AndAlso sw.ElapsedMilliseconds < 5000

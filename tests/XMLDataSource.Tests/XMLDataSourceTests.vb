@@ -47,6 +47,14 @@ Public Class XMLDataSourceTests
     End Sub
 
     <Fact>
+    Public Sub MalformedStateKeepsTheSettings()
+        Dim s As New Global.XMLDataSource.XMLDataSource()
+        s.SetProperty("XPath", "//i")
+        Assert.Throws(Of System.Xml.XmlException)(Sub() s.Configure("<xml><XPath>//j"))
+        Assert.Equal("//i", s.GetProperty("XPath"))
+    End Sub
+
+    <Fact>
     Public Sub ChangedFileIsReloadedOnNextTick()
         Dim s = Start("//i")
         Dim szName As String = Nothing
