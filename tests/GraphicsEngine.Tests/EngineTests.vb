@@ -166,4 +166,224 @@ Public Class EngineTests
             Assert.True(r.Location = New GraphicsVector(10, 20, 0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub SavedDocumentLoadsWithAFileXmlReader()
+        Dim xml As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".xml")
+        Try
+            Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+                Layer(c).Add(New TextObject(Layer(c)) With {.Name = "Title1", .Text = "Hello"}, False)
+                c.ToDocument().Save(xml)
+            End Using
+            Dim d As New Xml.XmlDocument()
+            d.Load(xml)
+            Assert.Contains("Hello", d.OuterXml)
+        Finally
+            File.Delete(xml)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DataBatchWaitsForARunningDataChangeIn()
+        Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+            Dim t As New TextObject(Layer(c)) With {.Name = "Title1", .Text = "Old"}
+            Layer(c).Add(t, False)
+            Dim r As New RectangleObject(Layer(c)) With {.Name = "Box1"}
+            Layer(c).Add(r, False)
+            Dim st As GraphicsStoryboard = c.GetStoryboard(GraphicsEventType.DataChangeIn)
+            Dim b As GraphicsAnimationBuilder = st.Create("Fade")
+            b.Object = "Box1"
+            st.Animations.Add(b)
+            c.BeginStoryboard(GraphicsEventType.DataChangeIn)
+            Frames(c, 2)
+            Dim d As IGraphicsData = c.GetData()
+            d.BeginUpdate()
+            d.GetItem("Title1.Text").Value = "New"
+            d.EndUpdate()
+            Frames(c, 200)
+            Assert.Equal("New", t.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DragDeltasAddUpToThePointerMove()
+        Dim g As New GraphicsDrag()
+        g.Begin(New GraphicsVector2(0, 0), False)
+        Dim sum As Single = 0
+        For i As Integer = 1 To 5
+            sum += g.Move(New GraphicsVector2(0.6F * i, 0)).X
+        Next
+        Assert.Equal(3.0F, sum)
+    End Sub
+
+    <Fact>
+    Public Sub ClickInCreateModeLeavesNoUndoStep()
+        Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+            Dim ed As GraphicsEditor = Layer(c).Editor
+            ed.CreateObject = "Rectangle"
+            ed.MouseDown(New GraphicsVector2(10, 10), False, False)
+            ed.MouseUp(False, False)
+            Assert.Equal(0, Layer(c).Count)
+            Assert.Null(c.Undo.Pending)
+            Assert.Empty(c.Undo.GetItems())
+        End Using
+    End Sub
+
+    Private Class Res
+        Implements IDisposable
+        Public Disposed As Integer
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Disposed += 1
+        End Sub
+        Public Shared Operator =(ByVal a As Res, ByVal b As Res) As Boolean
+            Return a Is b
+        End Operator
+        Public Shared Operator <>(ByVal a As Res, ByVal b As Res) As Boolean
+            Return a IsNot b
+        End Operator
+    End Class
+
+    Private Class Source
+        Implements IChangeSource
+        Public Event ActiveChanged(sender As Object, e As EventArgs) Implements IChangeSource.ActiveChanged
+        Public Function IsActive() As Boolean Implements IChangeSource.IsActive
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub PropertyDisposesEachReplacedValueOnce()
+        Dim x As New Res(), a As New Res(), b As New Res(), d1 As New Res(), d2 As New Res()
+        Dim p As New GraphicsProperty(Nothing, "P", x)
+        p.Value = a
+        p.Value = b
+        Assert.Equal(0, x.Disposed)
+        Dim src As New Source()
+        p.SetValue(d1, src)
+        p.SetValue(d2, src)
+        Assert.Equal(1, d1.Disposed)
+        p.Dispose()
+        For Each v As Res In {x, a, b, d1, d2}
+            Assert.Equal(1, v.Disposed)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub PropertyReferenceFollowsANewObject()
+        Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+            Dim r1 As New RectangleObject(Layer(c)) With {.Name = "Box1"}
+            Dim r2 As New RectangleObject(Layer(c)) With {.Name = "Box2"}
+            Layer(c).Add(r1, False)
+            Layer(c).Add(r2, False)
+            Dim a As New GraphicsAnimation(c)
+            a.Object = "Box1"
+            a.Property = "Location"
+            a.Object = "Box2"
+            Assert.Same(r2.GetProperty("Location"), a.CurrentProperty)
+        End Using
+    End Sub
+
+    Private Class ClipUI
+        Inherits GraphicsUserInterface
+        Private m_Clip As String = ""
+        Public Overrides Sub SetCursor(c As GraphicsCursor)
+        End Sub
+        Public Overrides Function GetClipboard() As String
+            Return m_Clip
+        End Function
+        Public Overrides Sub SetClipboard(value As String)
+            m_Clip = value
+        End Sub
+    End Class
+
+    Private Class EditText
+        Inherits GraphicsText
+        Public Changes As Integer
+        Public Sub New(ByVal s As String)
+            MyBase.New(Nothing)
+            Text = s
+            BeginEdit(GraphicsVector2.Zero)
+        End Sub
+        Public Overrides Function GetDimensions() As GraphicsVector2
+            Return GraphicsVector2.Zero
+        End Function
+        Protected Overrides Function HitTestPosition(ByVal v As GraphicsVector2) As Integer
+            Return CInt(v.X)
+        End Function
+        Protected Overrides Sub OnSelectionChanged()
+            Changes += 1
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub TextEditsKeepCaretPairsAndSelection()
+        Dim u As New ClipUI()
+        Dim cp As New GraphicsClipboard()
+        cp.SetText("XY")
+        cp.ToClipboard(u)
+        Dim t As New EditText("abc")
+        t.Paste(u)
+        Assert.Equal("XY", t.Text)
+        Assert.Equal(2, t.SelectionStart)
+
+        t = New EditText("a" & ChrW(&HD83D) & ChrW(&HDE00) & "b")
+        t.SetSelection(1, 0)
+        t.CommandPress(u, GraphicsCommandKey.Delete)
+        Assert.Equal("ab", t.Text)
+
+        For Each s As String In {"ab" & vbCrLf & "cd", vbCrLf & "cd"}
+            t = New EditText(s)
+            t.SetSelection(s.IndexOf(vbLf), 0)
+            t.KeyPress(u, ChrW(8))
+            Assert.Equal(s.Replace(vbCrLf, ""), t.Text)
+        Next
+
+        t = New EditText("abcdef")
+        t.MouseDown(New GraphicsVector2(2, 0))
+        t.MouseMove(New GraphicsVector2(4, 0))
+        Dim n As Integer = t.Changes
+        t.MouseMove(New GraphicsVector2(0, 0))
+        Assert.Equal(0, t.SelectionStart)
+        Assert.Equal(n + 1, t.Changes)
+    End Sub
+
+    <Fact>
+    Public Sub CropKeepsTheLayerContentInPlace()
+        Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+            Dim l As LayerObject = CType(c.Objects(0), LayerObject)
+            l.Locked = False
+            l.X = 100
+            l.Y = 50
+            Dim r As New RectangleObject(l.Composition) With {.Name = "Box1"}
+            r.Location = New GraphicsVector(20, 30, 0)
+            r.Dimensions = New GraphicsVector(60, 40, 0)
+            l.Composition.Add(r, False)
+            l.CropLayer()
+            Assert.Equal(120.0F, l.X)
+            Assert.Equal(80.0F, l.Y)
+            Assert.Equal(0.0F, r.X)
+            Assert.Equal(60.0F, l.Width)
+        End Using
+    End Sub
+    <Fact>
+    Public Sub MemoryDestinationLockWaitsForTheNextFrame()
+        Using f As New DummyFactory(), m As New GraphicsMemoryDestination(f.Device)
+            Dim sp As New GraphicsSurfaceProperties() With {.Size = New GraphicsSize(8, 8)}
+            Using rt As New GraphicsRenderTarget(f.Device.CreateSurface(sp), GraphicsQuality.High, GraphicsAlphaType.Premultiplied)
+                m.FrameRendered(rt)
+                m.FrameRendered(rt)
+                For i As Integer = 1 To 2
+                    m.Lock()
+                    m.Unlock()
+                Next
+                Dim late As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub()
+                                                                                 Threading.Thread.Sleep(200)
+                                                                                 m.FrameRendered(rt)
+                                                                             End Sub)
+                Assert.Equal(New GraphicsSize(8, 8), m.Lock().Size)
+                m.Unlock()
+                late.Wait()
+            End Using
+        End Using
+    End Sub
 End Class
