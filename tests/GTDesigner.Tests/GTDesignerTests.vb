@@ -93,6 +93,37 @@ Public Class GTDesignerTests
     End Sub
 
     <Fact>
+    Public Sub SaveOnPromptUsesTheOpenFileAndACancelledDialogStops()
+        ' Answers Yes to the question and cancels any file dialog.
+        Dim answer As New Timer With {.Interval = 100}
+        AddHandler answer.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                                        If f IsNot m_Form Then f.DialogResult = If(f.GetType().Name = "MessageBoxForm", DialogResult.Yes, DialogResult.Cancel)
+                                    Next
+                                End Sub
+        Dim p As Control = Member("pctPreview")
+        Dim draw = Sub()
+                       DirectCast(Member("toolRectangle"), ToolStripButton).PerformClick()
+                       Mouse(p, "Down", p.Width \ 2 - 40, p.Height \ 2 - 30)
+                       Mouse(p, "Move", p.Width \ 2 + 40, p.Height \ 2 + 30)
+                       Mouse(p, "Up", p.Width \ 2 + 40, p.Height \ 2 + 30)
+                   End Sub
+        answer.Start()
+        Try
+            draw()
+            Assert.False(m_Form.PromptSave())
+            Dim file As String = Path.Combine(m_Dir, "title.gtxml")
+            CallPrivate("SaveDocument", file)
+            IO.File.Delete(file)
+            draw()
+            Assert.True(m_Form.PromptSave())
+            Assert.True(IO.File.Exists(file))
+        Finally
+            answer.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavesAndReopensZipAndXmlAndListsThemAsRecent()
         Dim r As New RectangleObject(Layer().Composition) With {.Name = "Box1"}
         r.Dimensions = New GraphicsVector(200, 100, 0)

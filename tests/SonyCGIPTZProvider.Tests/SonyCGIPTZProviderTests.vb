@@ -29,6 +29,18 @@ Public Class SonyCGIPTZProviderTests
     End Sub
 
     <Fact>
+    Public Sub ConnectAgainAfterAFailedConnectSucceeds()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Dim provider As New Global.SonyCGIPTZProvider.SonyCGIPTZProvider()
+        Assert.ThrowsAny(Of Exception)(Sub() provider.Connect("127.0.0.1:" & port))
+        provider.Connect("127.0.0.1:" & m_Camera.Port)
+        Assert.True(provider.IsConnected())
+    End Sub
+
+    <Fact>
     Public Sub ContinuousMovesStopAndHome()
         m_Provider.PanTilt(PanTiltCommand.Left, 0.5F, 0.5F)
         m_Provider.Zoom(ZoomCommand.ZoomIn, 0.5F)

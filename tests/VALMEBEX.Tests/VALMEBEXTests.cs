@@ -233,6 +233,54 @@ namespace VALMEBEX.Tests {
         }
 
         [Fact]
+        public void WebSocketTransferAnswersEachPendingRequestInSendOrder() {
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            var server = System.Threading.Tasks.Task.Run(() => {
+                using (var client = listener.AcceptTcpClient()) {
+                    var stream = client.GetStream();
+                    var request = "";
+                    while (!request.EndsWith("\r\n\r\n")) request += (char)stream.ReadByte();
+                    var key = System.Text.RegularExpressions.Regex.Match(request, "Sec-WebSocket-Key: *(\\S+)").Groups[1].Value;
+                    var accept = Convert.ToBase64String(System.Security.Cryptography.SHA1.Create().ComputeHash(System.Text.Encoding.ASCII.GetBytes(key + "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")));
+                    var reply = System.Text.Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols\r\nUpgrade: websocket\r\nConnection: Upgrade\r\nSec-WebSocket-Accept: " + accept + "\r\n\r\n");
+                    stream.Write(reply, 0, reply.Length);
+                    var texts = new string[2];
+                    for (var n = 0; n < 2; n++) {
+                        stream.ReadByte();
+                        var length = stream.ReadByte() & 0x7F;
+                        var frame = new byte[4 + length];
+                        for (var read = 0; read < frame.Length; ) read += stream.Read(frame, read, frame.Length - read);
+                        for (var i = 0; i < length; i++) frame[4 + i] ^= frame[i % 4];
+                        texts[n] = System.Text.Encoding.UTF8.GetString(frame, 4, length);
+                    }
+                    foreach (var text in texts) {
+                        var frame = new byte[] { 0x81, (byte)(text.Length + 1) }.Concat(System.Text.Encoding.UTF8.GetBytes(text + "!")).ToArray();
+                        stream.Write(frame, 0, frame.Length);
+                    }
+                    System.Threading.Thread.Sleep(1000);
+                }
+            });
+            try {
+                var transfer = new WebSocketWebRequestTransfer("ws://127.0.0.1:" + ((System.Net.IPEndPoint)listener.LocalEndpoint).Port + "/") { HandshakeTimeout = 5000 };
+                var opened = new System.Threading.ManualResetEvent(false);
+                transfer.OnOpenSuccess = e => opened.Set();
+                transfer.Open(new System.Collections.Specialized.NameValueCollection());
+                Assert.True(opened.WaitOne(5000));
+                var first = new System.Threading.Tasks.TaskCompletionSource<string>();
+                var second = new System.Threading.Tasks.TaskCompletionSource<string>();
+                transfer.SendAsync(new HttpRequestArgs { TextContent = "first", Timeout = 5000 }, r => first.TrySetResult(r.TextContent));
+                transfer.SendAsync(new HttpRequestArgs { TextContent = "second", Timeout = 5000 }, r => second.TrySetResult(r.TextContent));
+                Assert.True(first.Task.Wait(5000));
+                Assert.Equal("first!", first.Task.Result);
+                Assert.True(second.Task.Wait(5000));
+                Assert.Equal("second!", second.Task.Result);
+            } finally {
+                listener.Stop();
+            }
+        }
+
+        [Fact]
         public void Vp8AndVp9KeyFrameDimensionsReadScaleFromHighByte() {
             // Width 320 (0x0140) unscaled; height 240 (0x00F0) with scale code 1.
             var frame = DataBuffer.Wrap(new byte[] { 0, 0, 0, 0x9d, 0x01, 0x2a, 0x40, 0x01, 0xF0, 0x40 });
