@@ -57,17 +57,17 @@ Imports System.IO
           Dim dr As DataRow = tbl.NewRow
           Dim nMaxCells As Integer = rw.AllocatedCells.Count
           For r As Integer = 0 To nMaxCells - 1
-            Dim vfred As String = rw.AllocatedCells(r).GetFormattedValue()
+            Dim szValue As String = rw.AllocatedCells(r).GetFormattedValue()
             ' Columns grow to the widest row so far; only first-row cells name columns, and later
             ' extra columns, and a header text an earlier column already has, get default names.
             If (tbl.Columns.Count <= r) Then
-              If (bFirstRowColumnNames AndAlso bFirst <> 0 AndAlso Not (tbl.Columns.Contains(vfred) AndAlso tbl.Columns(vfred).ColumnName = vfred)) Then
-                tbl.Columns.Add(vfred.ToString())
+              If (bFirstRowColumnNames AndAlso bFirst <> 0 AndAlso Not (tbl.Columns.Contains(szValue) AndAlso tbl.Columns(szValue).ColumnName = szValue)) Then
+                tbl.Columns.Add(szValue.ToString())
               Else
                 tbl.Columns.Add()
               End If
             End If
-            dr.Item(r) = vfred
+            dr.Item(r) = szValue
           Next
           ' When headers are on, the first row only names columns and is not added as data.
           If (Not bFirstRowColumnNames OrElse Not bFirst) Then

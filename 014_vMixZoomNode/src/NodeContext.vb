@@ -66,14 +66,14 @@ Public Class NodeContext
         End If
 
         ' ULong.Parse and CBool throw on malformed text, so a bad argument also ends startup here.
-        Dim userId As ULong = ULong.Parse(My.Application.CommandLineArgs(0))
-        Dim meetingId As String = My.Application.CommandLineArgs(1)
-        Dim password As String = My.Application.CommandLineArgs(2)
-        Dim displayName As String = My.Application.CommandLineArgs(3)
-        Dim boiIdentity As String = My.Application.CommandLineArgs(4)
-        Dim audioDisabled As Boolean = CBool(My.Application.CommandLineArgs(5))
-        Dim monitorDisabled As Boolean = CBool(My.Application.CommandLineArgs(6))
-        Dim gdiDisabled As Boolean = CBool(My.Application.CommandLineArgs(7))
+        Dim meetingNumber As ULong = ULong.Parse(My.Application.CommandLineArgs(0))
+        Dim meetingPassword As String = My.Application.CommandLineArgs(1)
+        Dim displayName As String = My.Application.CommandLineArgs(2)
+        Dim jwt As String = My.Application.CommandLineArgs(3)
+        Dim zak As String = My.Application.CommandLineArgs(4)
+        Dim join As Boolean = CBool(My.Application.CommandLineArgs(5))
+        Dim ui As Boolean = CBool(My.Application.CommandLineArgs(6))
+        Dim streaming As Boolean = CBool(My.Application.CommandLineArgs(7))
         Dim pipeName As String = My.Application.CommandLineArgs(8)
         Dim sdkPath As String = My.Application.CommandLineArgs(9)
 
@@ -115,7 +115,7 @@ Public Class NodeContext
             ' The instance is created last, so every pool and the pipe already exist when its
             ' events start. A ZoomException is reported to the host and then rethrown. Other
             ' exception types are not reported over the pipe.
-            m_Instance = New ZoomInstanceServer(userId, meetingId, password, displayName, boiIdentity, audioDisabled, monitorDisabled, gdiDisabled)
+            m_Instance = New ZoomInstanceServer(meetingNumber, meetingPassword, displayName, jwt, zak, join, ui, streaming)
         Catch ex As ZoomException
             m_Node.SendMessage(New ZoomNodeMessage(ex))
             Throw ex

@@ -48,32 +48,32 @@ Public Class PTZPosition
      ' reading back earlier output.
      Dim node As XmlNode = xmlDoc.CreateElement("PTZPosition")
 
-     Dim nub As XmlNode
+     Dim child As XmlNode
 
      ' CultureInfo("") is the invariant culture, so numbers always use "." as the decimal
      ' mark. Under a culture such as German, 1.5 would otherwise be written "1,5", and FromXML
      ' could not read it back.
      Dim nfi As New System.Globalization.CultureInfo("")
 
-     nub = xmlDoc.CreateElement("Pan")
-     nub.InnerText = m_Pan.ToString(nfi)
-     node.AppendChild(nub)
+     child = xmlDoc.CreateElement("Pan")
+     child.InnerText = m_Pan.ToString(nfi)
+     node.AppendChild(child)
 
-     nub = xmlDoc.CreateElement("Tilt")
-     nub.InnerText = m_Tilt.ToString(nfi)
-     node.AppendChild(nub)
+     child = xmlDoc.CreateElement("Tilt")
+     child.InnerText = m_Tilt.ToString(nfi)
+     node.AppendChild(child)
 
-     nub = xmlDoc.CreateElement("Zoom")
-     nub.InnerText = m_Zoom.ToString(nfi)
-     node.AppendChild(nub)
+     child = xmlDoc.CreateElement("Zoom")
+     child.InnerText = m_Zoom.ToString(nfi)
+     node.AppendChild(child)
 
-     nub = xmlDoc.CreateElement("Iris")
-     nub.InnerText = m_Iris.ToString(nfi)
-     node.AppendChild(nub)
+     child = xmlDoc.CreateElement("Iris")
+     child.InnerText = m_Iris.ToString(nfi)
+     node.AppendChild(child)
 
-     nub = xmlDoc.CreateElement("Focus")
-     nub.InnerText = m_Focus.ToString(nfi)
-     node.AppendChild(nub)
+     child = xmlDoc.CreateElement("Focus")
+     child.InnerText = m_Focus.ToString(nfi)
+     node.AppendChild(child)
 
      xmlDoc.AppendChild(node)
 
@@ -109,34 +109,34 @@ Public Class PTZPosition
      If Not node Is Nothing Then
         Dim result As PTZPosition = New PTZPosition()
 
-        Dim nub As XmlNode
+        Dim child As XmlNode
 
         ' Only a direct child of the root matches. A missing element leaves that value at its
         ' default of 0.
-        nub = node.SelectSingleNode("Pan")
-        If Not nub Is Nothing Then
+        child = node.SelectSingleNode("Pan")
+        If Not child Is Nothing Then
            ' Single.Parse throws on empty or non-numeric text instead of skipping the field.
-           result.Pan = Single.Parse(nub.InnerText, nfi)
+           result.Pan = Single.Parse(child.InnerText, nfi)
         End If
 
-        nub = node.SelectSingleNode("Tilt")
-        If Not nub Is Nothing Then
-           result.Tilt = Single.Parse(nub.InnerText, nfi)
+        child = node.SelectSingleNode("Tilt")
+        If Not child Is Nothing Then
+           result.Tilt = Single.Parse(child.InnerText, nfi)
         End If
 
-        nub = node.SelectSingleNode("Zoom")
-        If Not nub Is Nothing Then
-           result.Zoom = Single.Parse(nub.InnerText, nfi)
+        child = node.SelectSingleNode("Zoom")
+        If Not child Is Nothing Then
+           result.Zoom = Single.Parse(child.InnerText, nfi)
         End If
 
-        nub = node.SelectSingleNode("Iris")
-        If Not nub Is Nothing Then
-           result.Iris = Single.Parse(nub.InnerText, nfi)
+        child = node.SelectSingleNode("Iris")
+        If Not child Is Nothing Then
+           result.Iris = Single.Parse(child.InnerText, nfi)
         End If
 
-        nub = node.SelectSingleNode("Focus")
-        If Not nub Is Nothing Then
-           result.Focus = Single.Parse(nub.InnerText, nfi)
+        child = node.SelectSingleNode("Focus")
+        If Not child Is Nothing Then
+           result.Focus = Single.Parse(child.InnerText, nfi)
         End If
 
         Return result
