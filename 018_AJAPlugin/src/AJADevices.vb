@@ -19,7 +19,6 @@ Public Class AJADevices
        ''' Asked from the driver on every call, so the count follows the cards present.
        ''' </summary>
        Public Overrides Function GetDeviceCount() As Integer
-           Dim i As Integer = AJANative.AJAGetNumDevices()
-           Return i
+           Return AJANative.AJAGetNumDevices()
        End Function
 End Class

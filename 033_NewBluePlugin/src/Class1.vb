@@ -224,8 +224,7 @@ Public Class NewBluePlugin3
                 xml.AppendLine("</newblue_ext>")
 
                 If (count > 0) Then
-                    Dim xmlstr As String = xml.ToString
-                    m_Host.SendMetaData(xmlstr)
+                    m_Host.SendMetaData(xml.ToString)
                 End If
             Next
         End If
