@@ -550,9 +550,9 @@ Public Class TickerObject
     Private Function GetObjectLength(ByVal o As GraphicsObject) As Single
         Select Case Direction
             Case GraphicsTickerDirection.Bottom, GraphicsTickerDirection.Top
-                Return CType(o.Height, Single)
+                Return o.Height
             Case Else
-                Return CType(o.Width, Single)
+                Return o.Width
         End Select
     End Function
 

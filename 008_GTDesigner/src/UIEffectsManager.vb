@@ -261,7 +261,7 @@ Public Class UIEffectsManager
                 ' to visit.
                 For i As Integer = o.Effects.Count - 1 To 0 Step -1
                     Dim ef As GraphicsEffect = CType(o.Effects(i), GraphicsEffect)
-                    If CBool(ef.Type = t) And CBool(ef.Mode = m) Then
+                    If ef.Type = t And ef.Mode = m Then
                         If e Is Nothing Then
                             e = ef
                         Else
@@ -283,7 +283,7 @@ Public Class UIEffectsManager
             SyncLock o.Effects.SyncRoot
                 For i As Integer = o.Effects.Count - 1 To 0 Step -1
                     Dim ef As GraphicsEffect = CType(o.Effects(i), GraphicsEffect)
-                    If CBool(ef.Type = t) And CBool(ef.Mode = m) Then
+                    If ef.Type = t And ef.Mode = m Then
                         o.Effects.Remove(ef)
                     End If
                 Next
@@ -492,7 +492,7 @@ Public Class UIEffectsManager
 
                         Dim e0 As GraphicsEffect = GetEffect(oo, ef)
                         ' A skew of 0, 0 removes the effect rather than keeping an identity skew.
-                        If CBool(ef.Angle.X = 0) And CBool(ef.Angle.Y = 0) Then
+                        If ef.Angle.X = 0 And ef.Angle.Y = 0 Then
                             If e0 IsNot Nothing Then
                                 oo.Effects.Remove(e0)
                             End If

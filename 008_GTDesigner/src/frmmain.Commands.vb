@@ -42,7 +42,7 @@ Partial Public Class frmmain
         frm.Text = "Resize"
 
         If frm.ShowDialog() = DialogResult.OK Then
-          format = CType(UIHelper.GetEnumFromCombo(frm.cboFormat, format), GraphicsFormat)
+          format = UIHelper.GetEnumFromCombo(frm.cboFormat, format)
           Dim size As GraphicsSize = GraphicsHelper.GetSizeFromFormat(format)
 
           Dim doc As GraphicsDocumentXML = Me.m_Instance.Composition.ToDocument
