@@ -86,8 +86,7 @@ Public Class GraphicsBrush
             ElseIf Type = GraphicsBrushType.Bitmap AndAlso Me.Bitmap.GetResource() Is Nothing Then
                 Return Nothing
             Else
-                Dim brush As GraphicsBrushResource = m_Composition.Device.CreateBrush(props)
-                Return brush
+                Return m_Composition.Device.CreateBrush(props)
             End If
         Catch ex As Exception
             Return Nothing

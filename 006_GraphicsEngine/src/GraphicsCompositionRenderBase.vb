@@ -135,8 +135,7 @@ Public Class GraphicsCompositionRenderBase
    Public Sub New(ByVal c As GraphicsCompositionBase)
       Me.New(c.Device)
       If TypeOf c Is GraphicsCompositionRenderBase Then
-         Dim cc As GraphicsCompositionRenderBase = c
-         m_Parent = cc
+         m_Parent = c
       End If
    End Sub
 

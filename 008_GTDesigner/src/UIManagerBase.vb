@@ -228,8 +228,7 @@ Public Class UIManagerBase
     End Sub
     Protected Function GetFirstObject() As GraphicsEngine.GraphicsObject
         If Me.m_Objects Is Nothing = False AndAlso Me.m_Objects.Length > 0 Then
-            Dim o As GraphicsEngine.GraphicsObject = Me.m_Objects(0)
-            Return o
+            Return Me.m_Objects(0)
         End If
         Return Nothing
     End Function
@@ -278,26 +277,22 @@ Public Class UIManagerBase
     Public Function CreateUndoMulti(ByVal szDescription As String) As GTC.GraphicsEditorUndoMonitorMulti
         Dim u As GTC.GraphicsEditorUndo = Me.GetEditorUndo()
         Dim m As GTC.GraphicsObject() = Me.GetAllObjects()
-        Dim a As New GTC.GraphicsEditorUndoMonitorMulti(u, szDescription, m, False)
-        Return a
+        Return New GTC.GraphicsEditorUndoMonitorMulti(u, szDescription, m, False)
     End Function
     Public Function CreateUndo(ByVal szDescription As String) As GTC.GraphicsEditorUndoMonitor
         Dim u As GTC.GraphicsEditorUndo = Me.GetEditorUndo()
         Dim m As GTC.GraphicsObject = Me.GetFirstObject()
-        Dim a As New GTC.GraphicsEditorUndoMonitor(u, szDescription, m, False)
-        Return a
+        Return New GTC.GraphicsEditorUndoMonitor(u, szDescription, m, False)
     End Function
     Public Function CreateUndoXML(ByVal szDescription As String) As GTC.GraphicsEditorUndoMonitor
         Dim u As GTC.GraphicsEditorUndo = Me.GetEditorUndo()
         Dim m As GTC.GraphicsObject = Me.GetFirstObject()
-        Dim a As New GTC.GraphicsEditorUndoMonitor(u, szDescription, m, True)
-        Return a
+        Return New GTC.GraphicsEditorUndoMonitor(u, szDescription, m, True)
     End Function
     Public Function CreateUndoXMLMulti(ByVal szDescription As String) As GTC.GraphicsEditorUndoMonitorMulti
         Dim u As GTC.GraphicsEditorUndo = Me.GetEditorUndo()
         Dim m As GTC.GraphicsObject() = Me.GetAllObjects()
-        Dim a As New GTC.GraphicsEditorUndoMonitorMulti(u, szDescription, m, True)
-        Return a
+        Return New GTC.GraphicsEditorUndoMonitorMulti(u, szDescription, m, True)
     End Function
 
 

@@ -92,8 +92,7 @@ Public Class D2D1Device
     End Sub
 
     Public Overrides Function CreateSurface(ByVal props As GraphicsEngine.GraphicsSurfaceProperties) As GraphicsEngine.GraphicsSurface
-        Dim s As GraphicsEngine.GraphicsSurface = CreateSurfaceInternal(props, True)
-        Return s
+        Return CreateSurfaceInternal(props, True)
     End Function
 
     Public Overrides Function CreateSurfaceInternal(ByVal props As GraphicsSurfaceProperties, ByVal proxy As Boolean) As GraphicsSurface
@@ -488,8 +487,7 @@ Public Class D2D1Device
 
     Public Overrides Function CreateBitmap(ByVal s As GraphicsEngine.GraphicsSurface) As GraphicsEngine.GraphicsBitmapResource
         Dim surface As D2D1Surface = CType(s, D2D1Surface)
-        Dim b As New D2D1Bitmap(s.Size, Nothing, surface, False)
-        Return b
+        Return New D2D1Bitmap(s.Size, Nothing, surface, False)
     End Function
 
     Public Overrides Function CreateEffectsSurface(ByVal s As GraphicsEngine.GraphicsSurface) As GraphicsEngine.GraphicsEffectSurface

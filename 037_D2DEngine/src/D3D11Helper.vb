@@ -10,8 +10,7 @@ Public Class D3D11Helper
     ''' tan(pi/8) = 0.4142, so the distance is about -2.414.
     ''' </summary>
     Public Shared Function CreateProjectionDistance(ByVal degrees As Single) As Single
-        Dim m = -(1 / Math.Tan(degrees / 2))
-        Return m
+        Return -(1 / Math.Tan(degrees / 2))
     End Function
     ''' <summary>
     ''' ar is ignored; the field of view is always 45 degrees, in radians.
