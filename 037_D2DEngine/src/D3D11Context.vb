@@ -201,8 +201,8 @@ Public Class D3D11Context
         elems(2).Classification = InputClassification.PerVertexData
         elems(2).AlignedByteOffset = InputElement.AppendAligned
 
-        Dim m_code As ShaderBytecode = DirectCast(m_VS.Tag, ShaderBytecode)
-        Dim layout As New SlimDX.Direct3D11.InputLayout(d.Device, m_code, elems)
+        Dim bytecode As ShaderBytecode = DirectCast(m_VS.Tag, ShaderBytecode)
+        Dim layout As New SlimDX.Direct3D11.InputLayout(d.Device, bytecode, elems)
         AddDisp(layout)
 
         m_Context.InputAssembler.InputLayout = layout
