@@ -345,7 +345,7 @@ Public Class GraphicsComposition
 
                 ' Check storyboard type
 
-                If ss.Type <> 0 Then
+                If ss.Type <> GraphicsEventType.None Then
 
                     ' Check that if this is a data storyboard the variable actually exists
 

@@ -80,7 +80,7 @@ Public Class GraphicsFontBase
     Public Shared Function GetDisplayName(ByVal szFamilyName As String, ByVal iStretch As GraphicsFontStretch) As String
         ' Normal and 0 both leave the family name unchanged. Any other stretch appends the enum
         ' member name after a space. An undefined value appends its number.
-        If iStretch <> GraphicsFontStretch.Normal And iStretch <> 0 Then
+        If iStretch <> GraphicsFontStretch.Normal And iStretch <> GraphicsFontStretch.Undefined Then
             Return szFamilyName & " " & iStretch.ToString
         Else
             Return szFamilyName

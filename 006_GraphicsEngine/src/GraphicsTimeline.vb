@@ -237,7 +237,7 @@ Public Class GraphicsTimeline
                 anim.Render(Me, Me.m_ClockTime)
                 ' An animation whose StopPosition is exactly 1000 keeps the timeline Running at
                 ' any clock time.
-                If (anim.StopPosition > Me.m_ClockTime) Or anim.StopPosition = 1000.0F Then
+                If (anim.StopPosition > Me.m_ClockTime) Or anim.StopPosition = GraphicsAnimation.INFINITE_DURATION Then
                     newState = GraphicsTimelineState.Running
                 ElseIf anim.IsActive Then
                     If newState = GraphicsTimelineState.Stopped Then newState = GraphicsTimelineState.Holding

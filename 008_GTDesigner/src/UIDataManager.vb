@@ -83,7 +83,7 @@ Public Class UIDataManager
             ' The four boxes rebuild the whole value, and the loop overwrites DataFlags with it.
             ' For example, Hidden and Visible checked gives Hidden Or Visible and clears NoEvents
             ' and TextColor on every object.
-            Dim Flags As GraphicsDataFlags = 0
+            Dim Flags As GraphicsDataFlags = GraphicsDataFlags.None
             If m_Hidden.Checked Then Flags = Flags Or GraphicsDataFlags.Hidden
             If m_NoEvents.Checked Then Flags = Flags Or GraphicsDataFlags.NoEvents
             If m_Visible.Checked Then Flags = Flags Or GraphicsDataFlags.Visible

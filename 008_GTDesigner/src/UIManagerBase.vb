@@ -200,8 +200,8 @@ Public Class UIManagerBase
     Protected Function GetColorUI() As GraphicsEngine.ColorF
         Dim col As GraphicsEngine.ColorF = D2DEngine.GDIHelper.FromColor(Me.m_ColorPicker.Color)
         ' VB "/" is floating division, so trackbar 75 gives A = 0.75. The trackbar's range is
-        ' 0..ALPHA_MAX, and ALPHA_MAX must stay 100 to match this scale.
-        col.A = Me.m_ColorPickerAlpha.Value / 100
+        ' 0..ALPHA_MAX.
+        col.A = Me.m_ColorPickerAlpha.Value / ALPHA_MAX
         Return col
     End Function
 
@@ -211,7 +211,7 @@ Public Class UIManagerBase
         Me.BeginUpdate()
         ' A = 0.5 puts 50 on the trackbar. The pickers then get the color fully opaque, so
         ' transparency is shown only by the trackbar.
-        Me.m_ColorPickerAlpha.Value = c.A * 100
+        Me.m_ColorPickerAlpha.Value = c.A * ALPHA_MAX
         c.A = 1
         Me.m_ColorPicker.Color = D2DEngine.GDIHelper.ToColor(c)
         Me.m_ColorPickerRecent.Color = D2DEngine.GDIHelper.ToColor(c)

@@ -308,7 +308,7 @@ Public Class UITextManager  : Inherits UIManagerBase
         m_LineHeightValue.Label = "Line Spacing %"
         ' Slider units are percent, so 1..200 means 0.01..2.0 line spacing.
         m_LineHeightValue.Minimum = 1
-        m_LineHeightValue.Maximum = 200
+        m_LineHeightValue.Maximum = LINEHEIGHT_MAX
         mnuTextLineHeight.Items.Add(m_LineHeightHost)
 
         m_LetterSpacingHost = New UITrackBarControlHost()

@@ -43,7 +43,7 @@ Public Class D3D9Preview
 
         AddDisp(m_Dev9)
 
-        m_Destination = New D3D9SharedSurfaceDestination(1, m_Instance.Composition, m_Dev9, False, 6)
+        m_Destination = New D3D9SharedSurfaceDestination(1, m_Instance.Composition, m_Dev9, False, D3D9SharedSurfaceDestination.DEFAULT_SURFACE_COUNT)
         AddDisp(m_Destination)
 
         m_Instance.AddDestination(m_Destination)
