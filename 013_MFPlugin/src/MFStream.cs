@@ -52,9 +52,9 @@ namespace MFPlugin
                         if (sample.GetBufferByIndex(0, out mb) == 0)
                         {
                             // Video data is in the first buffer of the sample
-                            int lcloen = 0;
+                            int currentLength = 0;
 
-                            if (mb.GetCurrentLength(out lcloen) == 0)
+                            if (mb.GetCurrentLength(out currentLength) == 0)
                             {
                                 try
                                 {
@@ -63,16 +63,16 @@ namespace MFPlugin
                                     m_LockedBuffer = (IMF2DBuffer)mb;
 
                                     IntPtr ptr = IntPtr.Zero;
-                                    int ptrSz = 0;
-                                    if (m_LockedBuffer.Lock2D(out ptr, out ptrSz) == 0)
+                                    int pitch = 0;
+                                    if (m_LockedBuffer.Lock2D(out ptr, out pitch) == 0)
                                     {
                                         m_Buffer.MemoryPtr = ptr;
                                         // The size comes from the buffer's current length, while
                                         // the stride comes from Lock2D. The stride can be negative
                                         // for bottom-up images.
-                                        m_Buffer.MemorySize = lcloen;
-                                        m_Buffer.ValidMemorySize = lcloen;
-                                        m_Buffer.VideoFormat.Stride = ptrSz;
+                                        m_Buffer.MemorySize = currentLength;
+                                        m_Buffer.ValidMemorySize = currentLength;
+                                        m_Buffer.VideoFormat.Stride = pitch;
                                         // The timestamp is in the reader's 100-nanosecond units.
                                         m_Buffer.Timestamp = time;
                                         video = m_Buffer;

@@ -9,7 +9,7 @@ namespace UVCPTZProvider
         public static void Invoke(WaitCallback callback)
         {
             Exception e = null;
-            AutoResetEvent getone = new AutoResetEvent(false);
+            AutoResetEvent done = new AutoResetEvent(false);
             // Pool threads run in the MTA, which is why work queued here escapes the caller's STA
             // apartment.
             ThreadPool.QueueUserWorkItem((state) =>
@@ -27,14 +27,14 @@ namespace UVCPTZProvider
                  }
                  finally
                  {
-                     getone.Set();
+                     done.Set();
                  }
              }
          );
             // Blocks the caller until the pool thread signals in its finally block, so the event
             // is set even when the callback throws.
-            getone.WaitOne();
-            getone.Close();
+            done.WaitOne();
+            done.Close();
             if (e != null)
             {
                 // Rethrows on the caller's thread; the original exception is kept as

@@ -129,7 +129,7 @@ namespace UVCPTZProvider
             {
                 lock (this.m_MoveRunning)
                 {
-                    int prevPanPosition = int.MaxValue;
+                    int tiltPosition = int.MaxValue;
                     int panPosition = int.MaxValue;
                     int zoomPosition = int.MaxValue;
                     int idleCount = 0;
@@ -169,16 +169,15 @@ namespace UVCPTZProvider
                                         case PanTiltCommand.TiltUp:
                                         case PanTiltCommand.TiltRightUp:
                                             {
-                                                // Tilt keeps its cached position in prevPanPosition.
                                                 // Up is the negative direction.
-                                                _MoveProperty(CameraControlProperty.Tilt, m_TiltRange, ref prevPanPosition, m_MoveState.TiltSpeed, true);
+                                                _MoveProperty(CameraControlProperty.Tilt, m_TiltRange, ref tiltPosition, m_MoveState.TiltSpeed, true);
                                                 break;
                                             }
                                         case PanTiltCommand.TiltLeftDown:
                                         case PanTiltCommand.TiltDown:
                                         case PanTiltCommand.TiltRightDown:
                                             {
-                                                _MoveProperty(CameraControlProperty.Tilt, m_TiltRange, ref prevPanPosition, m_MoveState.TiltSpeed, false);
+                                                _MoveProperty(CameraControlProperty.Tilt, m_TiltRange, ref tiltPosition, m_MoveState.TiltSpeed, false);
                                                 break;
                                             }
                                     }
