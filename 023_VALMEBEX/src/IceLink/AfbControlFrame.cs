@@ -29,10 +29,10 @@ namespace VALMEBEX.IceLink
 		/// <summary>
 		/// Creates an instance of <c>AfbControlFrame</c>.
 		/// </summary>
-		/// <param name="senderSyncronizationSource">The sender synchronization source.</param>
+		/// <param name="senderSynchronizationSource">The sender synchronization source.</param>
 		/// <param name="mediaSynchronizationSource">The media synchronization source.</param>
-		public AfbControlFrame(long senderSyncronizationSource, long mediaSynchronizationSource)
-			: base(RegisteredFeedbackMessageType, senderSyncronizationSource, mediaSynchronizationSource)
+		public AfbControlFrame(long senderSynchronizationSource, long mediaSynchronizationSource)
+			: base(RegisteredFeedbackMessageType, senderSynchronizationSource, mediaSynchronizationSource)
 		{
 			// With no control information the payload is just the fixed feedback header.
 			PayloadLengthWithPadding = FeedbackControlFrame.FixedPayloadHeaderLength;
@@ -41,11 +41,11 @@ namespace VALMEBEX.IceLink
 		/// <summary>
 		/// Creates an instance of <c>AfbControlFrame</c>.
 		/// </summary>
-		/// <param name="senderSyncronizationSource">The sender synchronization source.</param>
+		/// <param name="senderSynchronizationSource">The sender synchronization source.</param>
 		/// <param name="mediaSynchronizationSource">The media synchronization source.</param>
 		/// <param name="feedbackControlInformation">Feedback control information, must be a multiple of 32 bits.</param>
-		public AfbControlFrame(long senderSyncronizationSource, long mediaSynchronizationSource, DataBuffer feedbackControlInformation)
-			: base(RegisteredFeedbackMessageType, senderSyncronizationSource, mediaSynchronizationSource, feedbackControlInformation)
+		public AfbControlFrame(long senderSynchronizationSource, long mediaSynchronizationSource, DataBuffer feedbackControlInformation)
+			: base(RegisteredFeedbackMessageType, senderSynchronizationSource, mediaSynchronizationSource, feedbackControlInformation)
 		{
 			// Checked after the base constructor has already copied the data, so an unaligned
 			// buffer throws only once the base frame exists.

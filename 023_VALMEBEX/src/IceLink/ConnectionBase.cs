@@ -1159,14 +1159,14 @@ namespace VALMEBEX.IceLink {
 				var remoteSessionId = RemoteDescription.SessionId;
 				var newSessionId = remoteDescription.SessionId;
 
-				var remoteSessionVesion = RemoteDescription.SessionVersion;
+				var remoteSessionVersion = RemoteDescription.SessionVersion;
 				var newSessionVersion = remoteDescription.SessionVersion;
 
 				if (remoteSessionId != newSessionId) {
-					throw new Exception(String.Format("Received new remote description with session id {0} and session version {1}, but current remote description has id {2} and version {3}. Cannot set remote description.", newSessionId, newSessionVersion, remoteSessionId, remoteSessionVesion));
+					throw new Exception(String.Format("Received new remote description with session id {0} and session version {1}, but current remote description has id {2} and version {3}. Cannot set remote description.", newSessionId, newSessionVersion, remoteSessionId, remoteSessionVersion));
 				}
-				else if (remoteSessionVesion >= newSessionVersion) {
-					throw new Exception(String.Format("Received new remote description with session id {0} and session version {1}, but current remote description has id {2} and version {3}. Cannot set remote description.", newSessionId, newSessionVersion, remoteSessionId, remoteSessionVesion));
+				else if (remoteSessionVersion >= newSessionVersion) {
+					throw new Exception(String.Format("Received new remote description with session id {0} and session version {1}, but current remote description has id {2} and version {3}. Cannot set remote description.", newSessionId, newSessionVersion, remoteSessionId, remoteSessionVersion));
 				}
 			}
 		}

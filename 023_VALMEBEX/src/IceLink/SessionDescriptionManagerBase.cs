@@ -152,7 +152,7 @@ namespace VALMEBEX.IceLink
         /// </summary>
         internal Pair<StreamDescription[], object[]> ParseSessionDescriptionForStreamChangesAndUpdateMids(SessionDescription newRemoteDescription, TStream[] existingAudioStreams, TStream[] existingVideoStreams, TStream[] existingDataStreams)
         {
-            var isRenenogiation = newRemoteDescription.Renegotiation;
+            var isRenegotiation = newRemoteDescription.Renegotiation;
             var mLines = newRemoteDescription.SdpMessage.MediaDescriptions;
 
             var existingStreamsByMid = new Dictionary<string, TStream>();
@@ -214,7 +214,7 @@ namespace VALMEBEX.IceLink
                         msid = "audio" + audioTypeC.ToString();
                     }
 
-                    if (isRenenogiation)
+                    if (isRenegotiation)
                     {
                         ProcessMSection(existingStreamsFound, newStreamsFound, existingStreamsByMid, mLine, msid);
                     }
@@ -234,7 +234,7 @@ namespace VALMEBEX.IceLink
                         msid = "video" + videoTypeC.ToString();
                     }
 
-                    if (isRenenogiation)
+                    if (isRenegotiation)
                     {
                         ProcessMSection(existingStreamsFound, newStreamsFound, existingStreamsByMid, mLine, msid);
                     }
@@ -252,7 +252,7 @@ namespace VALMEBEX.IceLink
                         msid = "application" + dataTypeC.ToString();
                     }
 
-                    if (isRenenogiation)
+                    if (isRenegotiation)
                     {
                         ProcessMSection(existingStreamsFound, newStreamsFound, existingStreamsByMid, mLine, msid);
                     }

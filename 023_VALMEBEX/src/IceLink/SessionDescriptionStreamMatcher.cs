@@ -73,13 +73,13 @@ namespace VALMEBEX.IceLink
 		/// <summary>
 		/// Gets the internal stream index for a given offerer (remote) index.
 		/// </summary>
-		/// <param name="oferrerStreamIndex">Offerer (remote) index to get internal index for.</param>
+		/// <param name="offererStreamIndex">Offerer (remote) index to get internal index for.</param>
 		/// <returns>The internal stream index, or -1 if none exists.</returns>
-		public int GetInternalStreamIndexFor(int oferrerStreamIndex)
+		public int GetInternalStreamIndexFor(int offererStreamIndex)
 		{
-			if (_InternalStreamIndexByOfferIndex.Length > oferrerStreamIndex)
+			if (_InternalStreamIndexByOfferIndex.Length > offererStreamIndex)
 			{
-				return _InternalStreamIndexByOfferIndex[oferrerStreamIndex];
+				return _InternalStreamIndexByOfferIndex[offererStreamIndex];
 			}
 			return -1;
 		}

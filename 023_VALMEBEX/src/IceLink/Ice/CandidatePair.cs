@@ -886,7 +886,7 @@ namespace VALMEBEX.IceLink.Ice
                     }
 
                     ScheduledItem originalItem = e.Item;
-                    SendMessageArgs orginalSendMessageArgs = (SendMessageArgs)originalItem.State;
+                    SendMessageArgs originalSendMessageArgs = (SendMessageArgs)originalItem.State;
 
                     long timestamp = Scheduler.GetCurrentTime();
                     // The time left in this item's overall lifetime, used to decide whether a
@@ -894,7 +894,7 @@ namespace VALMEBEX.IceLink.Ice
                     // now at 4000, leaves 7000 ms.
                     int remainingTime = (int)(originalItem.InvocationLifetimeLimit + originalItem.OriginalInvocationTime - timestamp);
 
-                    Error validationError = DatagramSocketManager.ValidateResponse(orginalSendMessageArgs, e.Response, e.RemoteAddress);
+                    Error validationError = DatagramSocketManager.ValidateResponse(originalSendMessageArgs, e.Response, e.RemoteAddress);
                     _TransactionManager.Remove(_RelayPermissionsRefreshScheduledItem, this);
 
                     // Calculate the RTT and update it in the related Relay Server Candidate

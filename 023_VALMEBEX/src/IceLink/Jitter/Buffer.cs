@@ -55,7 +55,7 @@ namespace VALMEBEX.IceLink.Jitter
             Length = 100;
             GetSystemTimestamp = ManagedStopwatch.GetTimestamp;
 
-            _FrameQueue = new PriorityQueue<TFrame>(CompareBySeqeunceNumber);
+            _FrameQueue = new PriorityQueue<TFrame>(CompareBySequenceNumber);
             _FrameQueueLock = new object();
             _StartSystemTimestamp = -1;
             _StartTimestamp = -1;
@@ -175,7 +175,7 @@ namespace VALMEBEX.IceLink.Jitter
             }
         }
 
-        private CompareResult CompareBySeqeunceNumber(TFrame frame1, TFrame frame2)
+        private CompareResult CompareBySequenceNumber(TFrame frame1, TFrame frame2)
         {
             long frame1SequenceNumber = frame1.SequenceNumber;
             if (frame1SequenceNumber == -1)

@@ -128,10 +128,10 @@ namespace VALMEBEX.IceLink.Rtp
 
             if (Type == StreamType.Audio)
             {
-                AudioFormat currentAudioFormst = currentFormat as AudioFormat;
-                if (currentAudioFormst != null)
+                AudioFormat currentAudioFormat = currentFormat as AudioFormat;
+                if (currentAudioFormat != null)
                 {
-                    codecStats.ChannelCount = currentAudioFormst.ChannelCount;
+                    codecStats.ChannelCount = currentAudioFormat.ChannelCount;
                 }
             }
 

@@ -182,15 +182,15 @@ namespace VALMEBEX.IceLink.Sdp.Rtp
 		/// <summary>
 		/// Gets the payload types within a given RTP media description.
 		/// </summary>
-		/// <param name="formatDesciption">The media format description.</param>
+		/// <param name="formatDescription">The media format description.</param>
 		/// <returns>An array of payload type as integers.</returns>
-		public static int[] GetPayloadTypes(string formatDesciption)
+		public static int[] GetPayloadTypes(string formatDescription)
 		{
 			// Null or empty text gives an empty array. The text is trimmed first, but inner spaces
 			// are not collapsed, so a doubled space gives an empty token for ParseIntegerValue.
-			if (formatDesciption != null && formatDesciption.Length > 0)
+			if (formatDescription != null && formatDescription.Length > 0)
 			{
-				var parts = formatDesciption.Trim().Split(' ');
+				var parts = formatDescription.Trim().Split(' ');
 				var result = new int[parts.Length];
 
 				for (int ind = 0; ind < parts.Length; ind++)
