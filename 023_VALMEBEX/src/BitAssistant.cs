@@ -333,11 +333,11 @@ namespace VALMEBEX
 		}
 		public static long ToLongFromIntegerNetwork(byte[] value, int startIndex)
 		{
-			return (long)Binary.FromBytes32(value, startIndex, false);
+			return Binary.FromBytes32(value, startIndex, false);
 		}
 		public static long ToLongNetwork(byte[] value, int startIndex)
 		{
-			return (long)Binary.FromBytes64(value, startIndex, false);
+			return Binary.FromBytes64(value, startIndex, false);
 		}
 	}
 }

@@ -601,7 +601,7 @@ namespace VALMEBEX
 				}
 
 				//check to see if the nonce is valid and current
-				NonceAttribute nonce = (NonceAttribute)request.GetNonce();
+				NonceAttribute nonce = request.GetNonce();
 				if (nonce == null)
 				{
 					missingNonce = true;
@@ -636,9 +636,9 @@ namespace VALMEBEX
 			internal bool TryAuthenticate(Message request, TurnAuthOperation operation, out bool missingCredentials, out byte[] longTermKeyBytes)
 			{
 				//extract credentials from request
-				UsernameAttribute username = (UsernameAttribute)request.GetUsername();
-				RealmAttribute realm = (RealmAttribute)request.GetRealm();
-				MessageIntegrityAttribute messageIntegrity = (MessageIntegrityAttribute)request.GetMessageIntegrity();
+				UsernameAttribute username = request.GetUsername();
+				RealmAttribute realm = request.GetRealm();
+				MessageIntegrityAttribute messageIntegrity = request.GetMessageIntegrity();
 
 				// A request missing USERNAME, REALM or MESSAGE-INTEGRITY is treated as a first
 				// challenge. It gets 401 without a warning log.
@@ -687,9 +687,9 @@ namespace VALMEBEX
 			private bool Authorize(Allocation allocation, Message request)
 			{
 				//extract credentials from request
-				UsernameAttribute username = (UsernameAttribute)request.GetUsername();
-				RealmAttribute realm = (RealmAttribute)request.GetRealm();
-				MessageIntegrityAttribute messageIntegrity = (MessageIntegrityAttribute)request.GetMessageIntegrity();
+				UsernameAttribute username = request.GetUsername();
+				RealmAttribute realm = request.GetRealm();
+				MessageIntegrityAttribute messageIntegrity = request.GetMessageIntegrity();
 
 				if (username == null || realm == null || messageIntegrity == null)
 				{
@@ -745,13 +745,13 @@ namespace VALMEBEX
 				}
 
 				//extract request attributes
-				RequestedTransportAttribute requestedTransport = (RequestedTransportAttribute)request.GetRequestedTransport();
-				ReservationTokenAttribute tokenReservation = (ReservationTokenAttribute)request.GetReservationToken();
-				EvenPortAttribute evenPort = (EvenPortAttribute)request.GetEvenPort();
-				LifetimeAttribute lifetime = (LifetimeAttribute)request.GetLifetime();
-				UsernameAttribute username = (UsernameAttribute)request.GetUsername();
-				RealmAttribute realm = (RealmAttribute)request.GetRealm();
-				MessageIntegrityAttribute messageIntegrity = (MessageIntegrityAttribute)request.GetMessageIntegrity();
+				RequestedTransportAttribute requestedTransport = request.GetRequestedTransport();
+				ReservationTokenAttribute tokenReservation = request.GetReservationToken();
+				EvenPortAttribute evenPort = request.GetEvenPort();
+				LifetimeAttribute lifetime = request.GetLifetime();
+				UsernameAttribute username = request.GetUsername();
+				RealmAttribute realm = request.GetRealm();
+				MessageIntegrityAttribute messageIntegrity = request.GetMessageIntegrity();
 
 				lock (this.AllocationsLock)
 				{
@@ -1213,7 +1213,7 @@ namespace VALMEBEX
 				}
 
 				//extract lifetime request attribute
-				LifetimeAttribute lifetime = (LifetimeAttribute)request.GetLifetime();
+				LifetimeAttribute lifetime = request.GetLifetime();
 				// LIFETIME 0 means the client is deallocating, not refreshing. A missing
 				// allocation then gives an error without a debug log.
 				bool deallocate = (lifetime != null && lifetime.Lifetime == 0);
@@ -1418,7 +1418,7 @@ namespace VALMEBEX
 				}
 
 				//verify peer address
-				XorPeerAddressAttribute peerAddressAttribute = (XorPeerAddressAttribute)request.GetXorPeerAddress();
+				XorPeerAddressAttribute peerAddressAttribute = request.GetXorPeerAddress();
 				if (peerAddressAttribute == null)
 				{
 					if (this.Log.IsDebugEnabled)
@@ -1429,7 +1429,7 @@ namespace VALMEBEX
 				}
 
 				//verify channel number
-				ChannelNumberAttribute channelNumberAttribute = (ChannelNumberAttribute)request.GetChannelNumber();
+				ChannelNumberAttribute channelNumberAttribute = request.GetChannelNumber();
 				if (channelNumberAttribute == null)
 				{
 					if (this.Log.IsDebugEnabled)
@@ -1500,8 +1500,8 @@ namespace VALMEBEX
 			{
 				Allocation allocation = null;
 
-				XorPeerAddressAttribute peerAddressAttribute = (XorPeerAddressAttribute)indication.GetXorPeerAddress();
-				DataAttribute dataAttribute = (DataAttribute)indication.GetData();
+				XorPeerAddressAttribute peerAddressAttribute = indication.GetXorPeerAddress();
+				DataAttribute dataAttribute = indication.GetData();
 
 				if (peerAddressAttribute != null && dataAttribute != null)
 				{

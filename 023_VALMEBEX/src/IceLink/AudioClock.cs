@@ -120,7 +120,7 @@ namespace VALMEBEX.IceLink
                 {
                     if (strictDuration && duration >= StrictDuration)
                     {
-                        int count = (int)(duration / StrictDuration);
+                        int count = duration / StrictDuration;
 
                         int length = (ClockRate * ChannelCount * BytesPerSample * StrictDuration / 1000 + BlockAlign - 1) / BlockAlign * BlockAlign;
 

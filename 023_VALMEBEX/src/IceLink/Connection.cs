@@ -3648,7 +3648,7 @@ namespace VALMEBEX.IceLink
         {
             lock (this.ConnectionLock)
             {
-                IceGatheringState state = (gatherer == null) ? IceGatheringState.Closed : (IceGatheringState)gatherer.State;
+                IceGatheringState state = (gatherer == null) ? IceGatheringState.Closed : gatherer.State;
                 if (state == IceGatheringState.Failed || state == IceGatheringState.Closing || state == IceGatheringState.Closed)
                 {
                     if (this.State != ConnectionState.Closing &&

@@ -1652,7 +1652,7 @@ namespace VALMEBEX.IceLink
                 {
                     // A clone is stored so that later changes to the input's format object do not
                     // change this pipe's input format.
-                    InputFormat = (TFormat)input.OutputFormat.Clone();
+                    InputFormat = input.OutputFormat.Clone();
                 }
 
                 if (!input.OutputFormat.IsCompatible(InputFormat))

@@ -872,7 +872,7 @@ namespace VALMEBEX.IceLink {
 
 				// set input format if null
 				if (InputFormat == null) {
-					InputFormat = (TFormat)input.OutputFormat.Clone();
+					InputFormat = input.OutputFormat.Clone();
 				}
 
 				// check format

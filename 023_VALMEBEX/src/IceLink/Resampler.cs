@@ -153,7 +153,7 @@ namespace VALMEBEX.IceLink
             InputOffset = (int)MathAssistant.Max(sampleCountMinFactor, sampleCountMaxFactor);
             // At least Npc samples, so small filters still accept sizeable batches before
             // shifting.
-            InputSize = (int)MathAssistant.Max(2 * InputOffset + 10, Npc);
+            InputSize = MathAssistant.Max(2 * InputOffset + 10, Npc);
             // Extra InputOffset samples leave room for the zero padding written after the last
             // batch.
             Input = new byte[(InputSize + InputOffset) * SAMPLE_LENGTH];

@@ -772,11 +772,11 @@ namespace VALMEBEX.IceLink
 			{
 				// -1 means there is no description yet, so the first remote description is always
 				// accepted.
-				long existingSessionId = _RemoteDescription == null ? -1 : (long)_RemoteDescription.SessionId;
-				long newSessionId = description.SdpMessage == null ? -1 : (long)description.SessionId;
+				long existingSessionId = _RemoteDescription == null ? -1 : _RemoteDescription.SessionId;
+				long newSessionId = description.SdpMessage == null ? -1 : description.SessionId;
 
-				long newSessionVersion = description.SdpMessage == null ? -1 : (long)description.SessionVersion;
-				long existingSessionVersion = _RemoteDescription == null ? -1 : (long)_RemoteDescription.SessionVersion;
+				long newSessionVersion = description.SdpMessage == null ? -1 : description.SessionVersion;
+				long existingSessionVersion = _RemoteDescription == null ? -1 : _RemoteDescription.SessionVersion;
 				// A changed session id is refused. It is logged and not stored, and the method
 				// returns false.
 				if ((existingSessionId != -1) && (existingSessionId != newSessionId))

@@ -162,7 +162,7 @@ namespace VALMEBEX.IceLink.Ice
 						foreach (ScheduledItem item in scheduledItemCollectionForCaller)
 						{
 							_Scheduler.Remove(item);
-							string itemTransactionKey = Base64.EncodeBuffer(((Stun.Message)((SendMessageArgs)item.State).Message).TransactionId);
+							string itemTransactionKey = Base64.EncodeBuffer(((SendMessageArgs)item.State).Message.TransactionId);
 							this._ScheduledItemsByTransactionKey.Remove(itemTransactionKey);
 						}
 					}

@@ -966,7 +966,7 @@ namespace VALMEBEX.IceLink.Ice
                                 //updated role. The new request will contain either ICE-CONTROLLING 
                                 //or ICE-CONTROLLED, as appropriate for the new role.
                                 
-                                IceRole newRole = (IceRole)(req.Message.GetIceControlled() == null ? IceRole.Controlled : IceRole.Controlling);
+                                IceRole newRole = (req.Message.GetIceControlled() == null ? IceRole.Controlled : IceRole.Controlling);
                                 _log.Debug(String.Format("The remote peer reports ICE Role Conflict. Changing local ICE Role to {3}. Will retry check from {0} to {1}. {2}",
                                     candidatePair.Local.TransportAddress.ToString(),
                                     candidatePair.Remote.TransportAddress.ToString(),

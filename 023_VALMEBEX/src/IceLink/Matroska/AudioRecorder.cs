@@ -98,7 +98,7 @@ namespace VALMEBEX.IceLink.Matroska
 					}
 					else if (frameCountCode == 3 && dataBuffer.Length > 1)
 					{
-						frameCount = (int)(dataBuffer.Read8(1) & 0x3F);
+						frameCount = dataBuffer.Read8(1) & 0x3F;
 					}
 
 					// For example, at a 48000 clock with 20 ms and one frame, this gives

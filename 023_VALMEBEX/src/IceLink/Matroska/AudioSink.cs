@@ -26,7 +26,7 @@ namespace VALMEBEX.IceLink.Matroska
 		{
 			get
 			{
-				var recorder = (_Recorder as AudioRecorder);
+				var recorder = _Recorder;
 				return (recorder == null) ? null : recorder.OpenPath;
 			}
 		}

@@ -52,7 +52,7 @@ namespace VALMEBEX.IceLink.Sctp
             }
 
 			var dataBuffer = DataBufferPool.Instance.Take(length);
-			dataBuffer.Write8((byte)chunk.Type, 0);
+			dataBuffer.Write8(chunk.Type, 0);
 			dataBuffer.Write8(0, 1);
 			dataBuffer.Write16(length, 2);
 			dataBuffer.Write32(chunk.NewCumulativeTsnAck, 4);

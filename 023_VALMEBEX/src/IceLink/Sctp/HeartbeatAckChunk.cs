@@ -28,7 +28,7 @@ namespace VALMEBEX.IceLink.Sctp
 		{
 			var bytes = new ByteCollection();
 
-			bytes.Add((byte)chunk.Type);
+			bytes.Add(chunk.Type);
 			bytes.Add(0); // Flags ignored
 
 			var heartbeatParameter = chunk.HeartbeatInfo;

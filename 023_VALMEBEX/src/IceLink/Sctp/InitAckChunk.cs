@@ -53,7 +53,7 @@ namespace VALMEBEX.IceLink.Sctp
         {
             var bytes = new ByteCollection();
 
-            bytes.Add((byte)chunk.Type);
+            bytes.Add(chunk.Type);
             bytes.Add(0); // Extra bits are ignored
 
 			// Parameters

@@ -70,7 +70,7 @@ namespace VALMEBEX.IceLink.Sctp
         {
             ByteCollection sb = new ByteCollection();
 
-            sb.Add((byte)chunk.Type);
+            sb.Add(chunk.Type);
             sb.Add(0); //flags
             //value will be filled in below
             sb.AddRange(Binary.ToBytes32(chunk.InitiateTag, false));

@@ -29,7 +29,7 @@ namespace VALMEBEX.IceLink.Sctp
         public static byte[] GetBytes(PadChunk chunk)
         {
             ByteCollection sb = new ByteCollection();
-            sb.Add((byte)chunk.Type);
+            sb.Add(chunk.Type);
             sb.Add(0); //flags
             sb.AddRange(Binary.ToBytes16(chunk._length, false)); //length
             // Writes zeros four at a time. A length of 10 writes 6 bytes of padding rounded up to

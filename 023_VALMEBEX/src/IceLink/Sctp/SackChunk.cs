@@ -146,7 +146,7 @@ namespace VALMEBEX.IceLink.Sctp
 
             VALMEBEX.ByteCollection chunkBytes = new VALMEBEX.ByteCollection();
             
-            chunkBytes.Add((byte)chunk.Type);
+            chunkBytes.Add(chunk.Type);
             chunkBytes.Add(0); // No flags are used
 
             // The Gap Ack Blocks and Duplicate TSNs must get iterated through twice while converting to bytes

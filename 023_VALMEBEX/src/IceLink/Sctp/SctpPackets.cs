@@ -42,7 +42,7 @@ namespace VALMEBEX.IceLink.Sctp
 
 		public static byte[] GetBytes(AbortChunk chunk) {
 			ByteCollection payload = new ByteCollection();
-			payload.Add((byte)chunk.Type);
+			payload.Add(chunk.Type);
 			payload.Add((byte)(chunk.VerificationTagReflected ? 0x01 : 0x00));
 
 			// The length starts at 4 for the type, flags and length fields, and each error cause

@@ -47,7 +47,7 @@ namespace VALMEBEX.IceLink.Sctp
         {
             // Fixed 4 bytes with no body: type, flags of zero, and a length of 4.
             var data = new ByteCollection ();
-            data.Add ((byte)chunk.Type);
+            data.Add (chunk.Type);
             data.Add ((byte)0); // chunk flags
             // Inserting at index 2 after two bytes amounts to appending the length.
             data.InsertRange (2, Binary.ToBytes16 (4, false));

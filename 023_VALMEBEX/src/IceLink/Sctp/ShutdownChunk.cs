@@ -64,7 +64,7 @@ namespace VALMEBEX.IceLink.Sctp
         public static byte[] GetBytes (ShutdownChunk chunk)
         {
             var data = new ByteCollection ();
-            data.Add ((byte)chunk.Type);
+            data.Add (chunk.Type);
             data.Add ((byte)0); // chunk flags
             // The length is fixed at 8: a 4-byte header followed by the 32-bit cumulative TSN ack.
             data.AddRange (Binary.ToBytes16 (8, false));

@@ -61,7 +61,7 @@ namespace VALMEBEX.IceLink.Sctp
         public static byte[] GetBytes (ShutdownCompleteChunk chunk)
         {
             var data = new ByteCollection ();
-            data.Add ((byte)chunk.Type);
+            data.Add (chunk.Type);
             // Flag bit 0 carries VerificationTagReflected.
             data.Add ((byte)(chunk.VerificationTagReflected ? 1 : 0));
             data.InsertRange (2, Binary.ToBytes16 (4, false));

@@ -101,67 +101,67 @@ namespace VALMEBEX.IceLink.Sctp
             }
 
             // Heartbeat Info (1)
-            if (type == (int)TlvParameterType.HeartbeatInfo)
+            if (type == TlvParameterType.HeartbeatInfo)
             {
                 return HeartbeatInfoChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // IPv4 (5)
-            else if (type == (int)TlvParameterType.Ipv4)
+            else if (type == TlvParameterType.Ipv4)
             {
                 return IPv4ChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Cookie Preservative (9)
-            else if (type == (int)TlvParameterType.CookiePreservative)
+            else if (type == TlvParameterType.CookiePreservative)
             {
                 return CookiePreservativeChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Unrecognized Parameter (8)
-            else if (type == (int)TlvParameterType.UnrecognizedParameter)
+            else if (type == TlvParameterType.UnrecognizedParameter)
             {
                 return UnrecognizedParameterChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // State Cookie (7)
-            else if (type == (int)TlvParameterType.Cookie)
+            else if (type == TlvParameterType.Cookie)
             {
                 return StateCookieChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Host Name Address (11)
-            else if (type == (int)TlvParameterType.HostName)
+            else if (type == TlvParameterType.HostName)
             {
                 return HostNameAddressChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Supported Address Types (12)
-            else if (type == (int)TlvParameterType.AddrTypes)
+            else if (type == TlvParameterType.AddrTypes)
             {
                 return SupportedAddressTypesChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Pad (32773)
-            else if (type == (int)TlvParameterType.Pad)
+            else if (type == TlvParameterType.Pad)
             {
                 return PadChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Forward TSN-Supported (49152)
-            else if (type == (int)TlvParameterType.ForwardTsnSupported)
+            else if (type == TlvParameterType.ForwardTsnSupported)
             {
                 return ForwardTsnSupportedChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Supported Extensions (32776)
-            else if (type == (int)TlvParameterType.SupportedExtensions)
+            else if (type == TlvParameterType.SupportedExtensions)
             {
                 return SupportedExtensionsChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Random (32770)
-            else if (type == (int)TlvParameterType.Random)
+            else if (type == TlvParameterType.Random)
             {
                 return RandomChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Requested HMAC-SHA Algorithm (32772)
-            else if (type == (int)TlvParameterType.RequestedHmacAlgorithm)
+            else if (type == TlvParameterType.RequestedHmacAlgorithm)
             {
                 return RequestedHmacAlgorithmChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
             // Chunk List (32771)
-            else if (type == (int)TlvParameterType.ChunkList)
+            else if (type == TlvParameterType.ChunkList)
             {
                 return ChunkListChunkParameter.ParseBytes(bytes, out offsetPlus);
             }
@@ -187,7 +187,7 @@ namespace VALMEBEX.IceLink.Sctp
         public static bool IsInManualListOfUnrecognizedChunkParameterThatMustBeReported(int parameter)
         {
             // Forward TSN Supported Parameter
-            if (parameter == (int)TlvParameterType.ForwardTsnSupported)
+            if (parameter == TlvParameterType.ForwardTsnSupported)
             {
                 return true;
             }

@@ -252,7 +252,7 @@ namespace VALMEBEX.IceLink.Srtp
 					}
 				}
 				else {
-					if((_RtpDecryptionHighestSequenceNumber - ((int)2 << 14)) > sequenceNumber) {
+					if((_RtpDecryptionHighestSequenceNumber - (2 << 14)) > sequenceNumber) {
 						decryptionRocToUse = (_RtpDecryptionRoc + 1) % ((long)2 << 31);
 						_RtpDecryptionHighestSequenceNumber = sequenceNumber;
 						_RtpDecryptionRoc = decryptionRocToUse;
@@ -419,7 +419,7 @@ namespace VALMEBEX.IceLink.Srtp
 
 										return new VALMEBEX.IceLink.Rtp.PacketPair(header, decryptedBuffer);
 									} 
-									else if(header.SequenceNumber < ((int)2 << 14) && decryptionRocToUse > 0) 
+									else if(header.SequenceNumber < (2 << 14) && decryptionRocToUse > 0) 
 									{
 										if (RtpDecryptionTagCheck(tagCheckBuffer, hmacInput, decryptionRocToUse - 1, tagLength, lengthWithRocButNoTag))
 										{
@@ -440,7 +440,7 @@ namespace VALMEBEX.IceLink.Srtp
 									else if (RtpDecryptionTagCheck (tagCheckBuffer, hmacInput, decryptionRocToUse + 1, tagLength, lengthWithRocButNoTag)) 
 									{
 										//the current roc we have is still often wrong
-										if(header.SequenceNumber >= ((int)2 << 14)) {
+										if(header.SequenceNumber >= (2 << 14)) {
 											//just try what we know works on Chrome
 											DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt(encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
 
