@@ -82,7 +82,7 @@ End Class
 ''' </summary>
 Public Class WrapAroundHelper
     Private m_Last As Long = -1
-    Private m_WOC As Integer = 0
+    Private m_WrapCount As Integer = 0
     Private m_WrapValue As Long
 
     Public Function GetNext(ByVal i As Long) As Long
@@ -90,11 +90,11 @@ Public Class WrapAroundHelper
             m_Last = i
         End If
         If (i < (m_Last - (m_WrapValue >> 1))) Then
-            m_WOC += 1
+            m_WrapCount += 1
         ElseIf (i > (m_Last + (m_WrapValue >> 1))) Then
-            m_WOC -= 1
+            m_WrapCount -= 1
         End If
-        Dim l As Long = (m_WOC * m_WrapValue) + i
+        Dim l As Long = (m_WrapCount * m_WrapValue) + i
         m_Last = i
         Return l
     End Function

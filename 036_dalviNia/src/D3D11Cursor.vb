@@ -31,10 +31,10 @@ Public Class D3D11Cursor
     End Sub
 
     Public Sub Draw(src As ID3D11Texture2D, dst As ID3D11Texture2D, rgn As Rectangle)
-        Dim gdict As GDICursor.GDICursorState = m_Cursor.BeginDraw(rgn)
-        If gdict Is Nothing = False Then
+        Dim cursorState As GDICursor.GDICursorState = m_Cursor.BeginDraw(rgn)
+        If cursorState Is Nothing = False Then
             Dim box As New D3D11_BOX
-            Dim sp As Point = gdict.Location, ss As Size = gdict.DrawSize
+            Dim sp As Point = cursorState.Location, ss As Size = cursorState.DrawSize
             box.left = sp.X
             box.top = sp.Y
             box.right = ss.Width + box.left
@@ -42,15 +42,15 @@ Public Class D3D11Cursor
             ' back must be 1, with front at 0, to cover the single depth slice of a 2D texture.
             box.back = 1
             m_Context.CopySubresourceRegion(m_Staging, 0, 0, 0, 0, src, 0, box)
-            Dim rect As New D3D11_MAPPED_SUBRESOURCE
-            Dim err1 As Integer = m_Context.Map(m_Staging, 0, D3D11_MAP.D3D11_MAP_READ_WRITE, 0, rect)
+            Dim mapped As New D3D11_MAPPED_SUBRESOURCE
+            Dim err1 As Integer = m_Context.Map(m_Staging, 0, D3D11_MAP.D3D11_MAP_READ_WRITE, 0, mapped)
             If err1 = 0 Then
                 Try
                     ' The staging copy starts at the cursor location, so the cursor is drawn at
                     ' offset 0 within it; negative offsets are kept as they are.
-                    If gdict.Location.X > 0 Then gdict.Location.X = 0
-                    If gdict.Location.Y > 0 Then gdict.Location.Y = 0
-                    m_Cursor.EndDraw(gdict, rect.pData, rect.RowPitch)
+                    If cursorState.Location.X > 0 Then cursorState.Location.X = 0
+                    If cursorState.Location.Y > 0 Then cursorState.Location.Y = 0
+                    m_Cursor.EndDraw(cursorState, mapped.pData, mapped.RowPitch)
                 Finally
                     m_Context.Unmap(m_Staging, 0)
                 End Try

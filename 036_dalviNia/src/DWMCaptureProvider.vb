@@ -14,9 +14,9 @@ Public Class DWMCaptureProvider
     ''' in that list.
     ''' </summary>
     Public Overrides Function GetDisplays() As DesktopDisplay()
-        Dim wee() = GDIHelper.GetWindows()
+        Dim windows() = GDIHelper.GetWindows()
         Dim gdList As New List(Of DWMDisplay)
-        For Each w In wee
+        For Each w In windows
             Dim gd = New DWMDisplay(gdList.Count, w)
             gdList.Add(gd)
         Next

@@ -150,27 +150,27 @@ Public Class DXGICapture
             m_Output.GetDesc(dm)
             ' A zero width means no usable mode, so no textures are created.
             If dm.ModeDesc.Width > 0 Then
-                Dim grdc As New D3D11_TEXTURE2D_DESC
-                grdc.Width = dm.ModeDesc.Width
-                grdc.Height = dm.ModeDesc.Height
-                grdc.MipLevels = 1
-                grdc.ArraySize = 1
-                grdc.Format = DXGI_FORMAT.DXGI_FORMAT_B8G8R8A8_UNORM
-                grdc.SampleDesc = New DXGI_SAMPLE_DESC With {.Count = 1}
-                grdc.BindFlags = 0
+                Dim desc As New D3D11_TEXTURE2D_DESC
+                desc.Width = dm.ModeDesc.Width
+                desc.Height = dm.ModeDesc.Height
+                desc.MipLevels = 1
+                desc.ArraySize = 1
+                desc.Format = DXGI_FORMAT.DXGI_FORMAT_B8G8R8A8_UNORM
+                desc.SampleDesc = New DXGI_SAMPLE_DESC With {.Count = 1}
+                desc.BindFlags = 0
 
                 ' With gpuCopy the copy texture stays GPU-only. Otherwise it is a staging texture
                 ' with CPU read access so frames can be mapped.
                 If gpuCopy Then
-                    grdc.Usage = D3D11_USAGE.D3D11_USAGE_DEFAULT
-                    grdc.CPUAccessFlags = 0
+                    desc.Usage = D3D11_USAGE.D3D11_USAGE_DEFAULT
+                    desc.CPUAccessFlags = 0
                 Else
-                    grdc.Usage = D3D11_USAGE.D3D11_USAGE_STAGING
-                    grdc.CPUAccessFlags = D3D11_CPU_ACCESS_FLAG.D3D11_CPU_ACCESS_READ
+                    desc.Usage = D3D11_USAGE.D3D11_USAGE_STAGING
+                    desc.CPUAccessFlags = D3D11_CPU_ACCESS_FLAG.D3D11_CPU_ACCESS_READ
                 End If
-                grdc.MiscFlags = 0
+                desc.MiscFlags = 0
 
-                ret = m_Device.CreateTexture2D(grdc, Nothing, m_Staging)
+                ret = m_Device.CreateTexture2D(desc, Nothing, m_Staging)
                 If ret = 0 Then
                     ' The box covers the whole output, for example right 1920 and bottom 1080 on a
                     ' 1920x1080 mode. A 2D texture is one slice deep, so front 0 and back 1.
@@ -182,22 +182,22 @@ Public Class DXGICapture
                     m_Rectangle = s.GetRectangle()
 
                     If gpuCopy Then
-                        grdc.Usage = D3D11_USAGE.D3D11_USAGE_DEFAULT
-                        grdc.BindFlags = D3D11_BIND_FLAG.D3D11_BIND_RENDER_TARGET Or D3D11_BIND_FLAG.D3D11_BIND_SHADER_RESOURCE
-                        grdc.CPUAccessFlags = 0
+                        desc.Usage = D3D11_USAGE.D3D11_USAGE_DEFAULT
+                        desc.BindFlags = D3D11_BIND_FLAG.D3D11_BIND_RENDER_TARGET Or D3D11_BIND_FLAG.D3D11_BIND_SHADER_RESOURCE
+                        desc.CPUAccessFlags = 0
 
                         ' The shared flag is what lets GetSharedHandle below return a handle that
                         ' another device can open.
-                        grdc.MiscFlags = D3D11_RESOURCE_MISC_FLAG.D3D11_RESOURCE_MISC_SHARED
+                        desc.MiscFlags = D3D11_RESOURCE_MISC_FLAG.D3D11_RESOURCE_MISC_SHARED
 
-                        ret = m_Device.CreateTexture2D(grdc, Nothing, m_RenderTarget)
+                        ret = m_Device.CreateTexture2D(desc, Nothing, m_RenderTarget)
                         If ret = 0 Then
                             ' Assigning the texture to IDXGIResource queries that interface on the
                             ' COM object.
                             Dim sr As IDXGIResource = m_RenderTarget
                             If sr.GetSharedHandle(m_SharedHandle) = 0 Then
                                 m_GPUCursor = New D3D11Cursor(m_Device, m_Context)
-                                ret = m_Device.CreateTexture2D(grdc, Nothing, m_RenderTargetCursor)
+                                ret = m_Device.CreateTexture2D(desc, Nothing, m_RenderTargetCursor)
                             End If
                         End If
                     End If

@@ -239,8 +239,8 @@ Public Class OSXCapture
             If frameSurface = IntPtr.Zero = False Then
                 Dim err As Integer = CG.IOSurfaceLock(frameSurface, 1, IntPtr.Zero)
                 If err = 0 Then
-                    Dim bufitr As IntPtr = CG.IOSurfaceGetBaseAddress(frameSurface)
-                    If bufitr = IntPtr.Zero = False Then
+                    Dim baseAddress As IntPtr = CG.IOSurfaceGetBaseAddress(frameSurface)
+                    If baseAddress = IntPtr.Zero = False Then
                         Dim stride As Integer = CG.IOSurfaceGetBytesPerRow(frameSurface)
                         Dim frameSize As New Size(CG.IOSurfaceGetWidth(frameSurface).ToInt32, CG.IOSurfaceGetHeight(frameSurface).ToInt32)
                         Dim setExisting As BufferSet = m_BufferSet
@@ -272,7 +272,7 @@ create:
 
 copy:
                         SyncLock setExisting
-                            LIBC.memcpy(setExisting.Buffer, bufitr, New IntPtr(stride * frameSize.Height))
+                            LIBC.memcpy(setExisting.Buffer, baseAddress, New IntPtr(stride * frameSize.Height))
                         End SyncLock
                         ' Wakes Capture; an AutoResetEvent lets one waiter through per signal.
                         m_Wait.Set()

@@ -5,11 +5,11 @@ Public Class OSXWindow
         ' An ID of zero means no window. Nothing yields an empty Rectangle, which is also returned
         ' when the window is gone or has zero size.
         If m_UniqueID <> 0 Then
-            Dim wx() As CG.CGWindow = CG.GetWindowList(CG.CGWindowSelectors.Number Or CG.CGWindowSelectors.Bounds)
-            For Each wz In wx
-                If wz.ID = m_UniqueID Then
-                    If wz.Bounds.Width > 0 AndAlso wz.Bounds.Height > 0 Then
-                        Return New Rectangle(wz.Bounds.X, wz.Bounds.Y, wz.Bounds.Width, wz.Bounds.Height)
+            Dim windows() As CG.CGWindow = CG.GetWindowList(CG.CGWindowSelectors.Number Or CG.CGWindowSelectors.Bounds)
+            For Each w In windows
+                If w.ID = m_UniqueID Then
+                    If w.Bounds.Width > 0 AndAlso w.Bounds.Height > 0 Then
+                        Return New Rectangle(w.Bounds.X, w.Bounds.Y, w.Bounds.Width, w.Bounds.Height)
                     End If
                     Exit For
                 End If

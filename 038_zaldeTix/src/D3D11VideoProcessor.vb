@@ -71,15 +71,15 @@ Public Class D3D11VideoProcessor
         End If
         ' By input height: below 720 gives BT601, 720 to 2159 gives BT709, and 2160 or more
         ' gives BT2020.
-        Dim tstate = VCColorSpace.BT601
+        Dim colorSpace = VCColorSpace.BT601
         If inputSize.Height >= 720 Then
-            tstate = VCColorSpace.BT709
+            colorSpace = VCColorSpace.BT709
             If inputSize.Height >= 2160 Then
-                tstate = VCColorSpace.BT2020
+                colorSpace = VCColorSpace.BT2020
             End If
         End If
         Dim bt2020 As UInteger = 0
-        If tstate = VCColorSpace.BT709 OrElse tstate = VCColorSpace.BT2020 Then
+        If colorSpace = VCColorSpace.BT709 OrElse colorSpace = VCColorSpace.BT2020 Then
             bt2020 = 1
         End If
         m_ColorSpace = New D3D11_VIDEO_PROCESSOR_COLOR_SPACE(0, 0, bt2020, 0, 0)

@@ -158,7 +158,7 @@ Public Class SRT
         Dim byteRcvBuf As Integer
         Dim msRcvBuf As Integer
         Dim msRcvTsbPdDelay As Integer
-        Dim pktSndFilterExtraTool As Integer
+        Dim pktSndFilterExtraTotal As Integer
         Dim pktRcvFilterExtraTotal As Integer
         Dim pktRcvFilterSupplyTotal As Integer
         Dim pktRcvFilterLossTotal As Integer

@@ -15,8 +15,8 @@ Public Class VCLogging
         End If
     End Sub
     Public Shared Sub Write(ByVal s As VCLoggingSeverity, ByVal message As String)
-        Dim mnew As String = Now.ToString() + " [" + s.ToString() + "] " + message
-        WriteLogFile(mnew)
+        Dim line As String = Now.ToString() + " [" + s.ToString() + "] " + message
+        WriteLogFile(line)
     End Sub
     Public Shared Sub WriteInfo(ByVal message As String)
         Write(VCLoggingSeverity.Info, message)
