@@ -26,8 +26,7 @@ Public Class VCM
     Public Shared Function FourCCToGUID(ByVal value As Int32) As Guid
         ' FourCC-based media subtype GUIDs carry the code in their first 32-bit field on this
         ' fixed base.
-        Dim guid As New Guid(Hex(FourCCToUpper(value)).PadLeft(8, "0"c) & "-0000-0010-8000-00AA00389B71")
-        Return guid
+        Return New Guid(Hex(FourCCToUpper(value)).PadLeft(8, "0"c) & "-0000-0010-8000-00AA00389B71")
     End Function
 
     Public Shared Function FourCCToUpper(ByVal value As Int32) As Int32
@@ -252,8 +251,7 @@ Public Class VCM
             Case DirectShowLib.VfwCompressDialogs.QueryAbout
                 Return msvfw32.ICSendMessage(m_Handle, &H500B, New IntPtr(-1), New IntPtr(1)) 'ICM_ABOUT, ICMF_ABOUT_QUERY
         End Select
-        Dim ret As Int32 = msvfw32.ICSendMessage(m_Handle, &H500A, hwnd, IntPtr.Zero) 'ICM_CONFIGURE
-        Return ret
+        Return msvfw32.ICSendMessage(m_Handle, &H500A, hwnd, IntPtr.Zero) 'ICM_CONFIGURE
     End Function
 
     ''' <summary>
@@ -274,8 +272,7 @@ Public Class VCM
     End Function
 
     Public Shared Function SetQuality(ByVal h As IntPtr, ByVal q As UInt32) As Int32
-        Dim ret As Int32 = msvfw32.ICSendMessage2(h, &H5020, q, IntPtr.Zero) 'ICM_SETQUALITY
-        Return ret
+        Return msvfw32.ICSendMessage2(h, &H5020, q, IntPtr.Zero) 'ICM_SETQUALITY
     End Function
 
     ''' <summary>

@@ -60,8 +60,7 @@ Friend Class IceLink3H264Packetizer
             ' Only a buffer that is no longer packetized, meaning a completed frame, is
             ' returned. In every other case, including after Destroy, the result is Nothing.
             If lastBuf IsNot Nothing AndAlso Not lastBuf.Format.IsPacketized Then
-                Dim dataBuf As DataBuffer = lastBuf.DataBuffer
-                Return dataBuf
+                Return lastBuf.DataBuffer
             End If
         End If
         Return Nothing

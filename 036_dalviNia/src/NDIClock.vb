@@ -75,8 +75,7 @@ Public Class NDIClock
 
     Public Function GetVideoTimestamp() As Long
 
-        Dim nextVideo As Long = GetNextTimestamp(m_LastVideo, m_VideoInterval, 2)
-        Return nextVideo
+        Return GetNextTimestamp(m_LastVideo, m_VideoInterval, 2)
     End Function
 
     Public Function GetAudioTimestamp(sampleRate As Integer, samples As Integer) As Long
@@ -88,7 +87,6 @@ Public Class NDIClock
         ' "/" divides as Double, and the result rounds to Long. For example, 1600 samples at 48000
         ' Hz give 333333.33, stored as 333333.
         interval = (interval * TimeSpan.TicksPerSecond) / sampleRate
-        Dim nextAudio As Long = GetNextTimestamp(m_LastAudio, interval, 6)
-        Return nextAudio
+        Return GetNextTimestamp(m_LastAudio, interval, 6)
     End Function
 End Class

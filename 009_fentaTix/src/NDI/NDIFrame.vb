@@ -158,8 +158,7 @@ Public Class NDIFrame
             ' length includes terminating zero
             Dim utf8 As Byte() = New Byte(length - 2) {}
             Marshal.Copy(data, utf8, 0, utf8.Length)
-            Dim r As String = System.Text.Encoding.UTF8.GetString(utf8)
-            Return r
+            Return System.Text.Encoding.UTF8.GetString(utf8)
         End If
         Return Nothing
     End Function
