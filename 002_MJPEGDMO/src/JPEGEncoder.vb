@@ -166,7 +166,7 @@ Class JPEGEncoder
 			mParam.mfx.FrameInfo.PicStruct = CType(IntelMediaUnmanaged.mfxPicStruct.MFX_PICSTRUCT_FIELD_BFF, UInt16)
 		End If
 
-		mParam.mfx.FrameInfo.PicStruct = 4
+		mParam.mfx.FrameInfo.PicStruct = CType(IntelMediaUnmanaged.mfxPicStruct.MFX_PICSTRUCT_FIELD_BFF, UInt16)
 		mParam.mfx.FrameInfo.CropW = sz.Width
 		mParam.mfx.FrameInfo.CropH = sz.Height
 

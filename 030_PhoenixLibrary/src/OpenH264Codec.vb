@@ -93,7 +93,7 @@ Public Class OpenH264Codec
         For i As Integer = 0 To 2
             ' Each plane gets 1920*1080 bytes (MAX_WIDTH*MAX_HEIGHT). Width*Height of an encoded
             ' frame must fit in that.
-            m_SP.pData(i) = Marshal.AllocHGlobal(1920 * 1080)
+            m_SP.pData(i) = Marshal.AllocHGlobal(MAX_WIDTH * MAX_HEIGHT)
         Next
     End Sub
 

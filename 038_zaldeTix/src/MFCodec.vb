@@ -486,7 +486,7 @@ Public Class MFCodec
         If UnlockAsyncMFT(m_Codec) = 0 Then
             m_Async = True
         End If
-        m_OutputSampleCount = 5
+        m_OutputSampleCount = DEFAULT_SAMPLE_COUNT
     End Sub
 
     ''' <summary>
