@@ -172,9 +172,10 @@ Public Class OSXCapture
     End Sub
 
     Private Function _CreateDisplayStreamDictionary(display As System.UInt32, rect As CGRect) As IntPtr
-        ' Keys and values are added without callbacks, so the dictionary neither retains nor
-        ' releases them.
-        Dim dict As IntPtr = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        ' With the CF type callbacks, keys match by string value and the dictionary retains
+        ' keys and values until it is released.
+        Const CORE_FOUNDATION = "/System/Library/Frameworks/CoreFoundation.framework/CoreFoundation"
+        Dim dict As IntPtr = CG.CFDictionaryCreateMutable(IntPtr.Zero, 0, OSXHelpers.Dlfcn.GetSymbol(CORE_FOUNDATION, "kCFTypeDictionaryKeyCallBacks"), OSXHelpers.Dlfcn.GetSymbol(CORE_FOUNDATION, "kCFTypeDictionaryValueCallBacks"))
         If dict = IntPtr.Zero = False Then
             Dim key As IntPtr
             Dim rectDict As IntPtr = CG.CGRectCreateDictionaryRepresentation(rect)
