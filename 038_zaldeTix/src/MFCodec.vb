@@ -425,6 +425,11 @@ Public Class MFCodec
                 Throw New VCException("Requested codec is not currently available on this PC: " & MFHelper.GetVCVideoFormatFromSubType(subType).ToString)
             End If
         End If
+        ' An async transform must be unlocked before any message is sent to it. A non-zero result
+        ' means it is driven synchronously by polling.
+        If UnlockAsyncMFT(m_Codec) = 0 Then
+            m_Async = True
+        End If
         ' ICodecAPI is kept for forced key frames and other properties. Without it,
         ' SetCodecAPIPropertyUINT32 returns non-zero and changes nothing.
         If TypeOf (m_Codec) Is ICodecAPI Then
@@ -481,11 +486,6 @@ Public Class MFCodec
             Marshal.ReleaseComObject(att)
         End If
 
-        ' An async transform must be unlocked before any message is sent to it. A non-zero result
-        ' means it is driven synchronously by polling.
-        If UnlockAsyncMFT(m_Codec) = 0 Then
-            m_Async = True
-        End If
         m_OutputSampleCount = DEFAULT_SAMPLE_COUNT
     End Sub
 
