@@ -13,7 +13,7 @@ Public Interface ID3D11DeviceContext
     ''' context's own methods.
     ''' </summary>
     <PreserveSig>
-    Function GetDevice(ByRef ppDevice As IntPtr) As Integer
+    Sub GetDevice(ByRef ppDevice As IntPtr)
 
     <PreserveSig>
     Function GetPrivateData() As Integer

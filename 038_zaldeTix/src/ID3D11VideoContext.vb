@@ -10,7 +10,7 @@ Public Interface ID3D11VideoContext
     ''' These first four slots come from the base device-child interface.
     ''' </summary>
     <PreserveSig>
-    Function GetDevice(ByRef ppDevice As IntPtr) As Integer
+    Sub GetDevice(ByRef ppDevice As IntPtr)
 
     <PreserveSig>
     Function GetPrivateData() As Integer

@@ -72,7 +72,7 @@ Public Interface ID3D11DeviceChild
     ''' <summary>
     ''' ppDevice receives a raw pointer that carries a reference, not a managed wrapper.
     ''' </summary>
-    <System.Runtime.InteropServices.PreserveSig()> Function GetDevice(ByRef ppDevice As IntPtr) As Integer
+    <System.Runtime.InteropServices.PreserveSig()> Sub GetDevice(ByRef ppDevice As IntPtr)
     <System.Runtime.InteropServices.PreserveSig()> Function GetPrivateData() As Integer
     <System.Runtime.InteropServices.PreserveSig()> Function SetPrivateData() As Integer
     <System.Runtime.InteropServices.PreserveSig()> Function SetPrivateDataInterface() As Integer
