@@ -571,19 +571,20 @@ Public Class MJPEGDMO
                     ' OK, good - we can accept this now.
                     Dim videoInfo As VideoInfoHeader = CType(Marshal.PtrToStructure(pmt.formatPtr, GetType(VideoInfoHeader)), VideoInfoHeader)
                     Try
-                        ' This also runs for TestOnly, so a test query disposes the live
-                        ' encoder and its queued frames. Only the stored type and format are
-                        ' left unchanged.
-                        _ClearMJPEG()
-                        m_MJPEG = New JPEGEncoder(New Size(videoInfo.BmiHeader.Width, _
-                        videoInfo.BmiHeader.Height), _
-                        CInt(videoInfo.AvgTimePerFrame), _
-                        CInt(Me.m_Quality * 100))
+                        ' A TestOnly query only opens and closes an encoder for the type; the
+                        ' live encoder, its queued frames and the error flag stay as they are.
                         If (dwFlags <> DMOSetType.TestOnly) Then
+                            _ClearMJPEG()
+                            m_MJPEG = New JPEGEncoder(New Size(videoInfo.BmiHeader.Width, _
+                            videoInfo.BmiHeader.Height), _
+                            CInt(videoInfo.AvgTimePerFrame), _
+                            CInt(Me.m_Quality * 100))
                             m_InputType = pmt.subType
                             m_InputFormat = videoInfo
+                            m_ErrorState = False
+                        Else
+                            Call New JPEGEncoder(New Size(videoInfo.BmiHeader.Width, videoInfo.BmiHeader.Height), CInt(videoInfo.AvgTimePerFrame), CInt(Me.m_Quality * 100)).Dispose()
                         End If
-                        m_ErrorState = False
                         hr = S_OK
                     Catch ex As Exception
                         hr = DMO_E_TYPE_NOT_ACCEPTED
