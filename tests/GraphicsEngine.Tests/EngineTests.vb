@@ -347,6 +347,28 @@ Public Class EngineTests
         Assert.Equal(n + 1, t.Changes)
     End Sub
 
+    Private Class LayoutText
+        Inherits TextObject
+        Public Resets As Integer
+        Public Sub New(ByVal c As GraphicsCompositionBase)
+            MyBase.New(c)
+        End Sub
+        Protected Overrides Sub ResetText()
+            Resets += 1
+            MyBase.ResetText()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub IgnoreOverhangRebuildsTheText()
+        Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
+            Dim t As New LayoutText(Layer(c))
+            Dim n As Integer = t.Resets
+            t.IgnoreOverhang = True
+            Assert.Equal(n + 1, t.Resets)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CropKeepsTheLayerContentInPlace()
         Using f As New DummyFactory(), c As New GraphicsComposition(f.Device, New GraphicsDocument(1920, 1080))
