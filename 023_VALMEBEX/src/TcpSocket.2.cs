@@ -116,6 +116,8 @@ namespace VALMEBEX
             }
         }
 
+        public string ServerName { get; set; }
+
         public bool IsClosed
         {
             get
@@ -316,11 +318,11 @@ namespace VALMEBEX
                     SslStream sslStream = new SslStream(Stream, false, new RemoteCertificateValidationCallback(
                         (sender, certificate, chain, sslPolicyErrors) =>
                         {
-                            // The host is addressed by IP, so only a name mismatch is tolerated.
-                            return (sslPolicyErrors & ~SslPolicyErrors.RemoteCertificateNameMismatch) == SslPolicyErrors.None;
+                            // The certificate must be valid and issued for the host that was asked for.
+                            return sslPolicyErrors == SslPolicyErrors.None;
                         }
                         ));
-                    sslStream.AuthenticateAsClient(RemoteIPAddress);
+                    sslStream.AuthenticateAsClient(ServerName ?? RemoteIPAddress);
                     Stream = sslStream;
                 }
             }

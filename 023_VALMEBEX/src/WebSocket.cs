@@ -183,7 +183,7 @@ namespace VALMEBEX
 
             Log.Info(String.Format("WebSocket address resolved to {0}.", remoteEndPoint));
 
-            Socket = new TcpSocket(false, false, Secure);
+            Socket = new TcpSocket(false, false, Secure) { ServerName = RequestUri.DnsSafeHost };
             ReceiveBuffer = new ByteCollection();
             SendQueue = new List<WebSocketSendState>();
             OpenArgs = openArgs;
