@@ -542,7 +542,7 @@ namespace VALMEBEX
 				planarFirstIndex = outputStart;
 				planarSecondIndex = outputStart + planarOffset;
 			}
-			for (int index=inputStart; index<outputEnd; index+=2) {
+			for (int index=inputStart; index<inputStart+length; index+=2) {
 				outputFrame[planarFirstIndex++] = inputFrame[index];
 				outputFrame[planarSecondIndex++] = inputFrame[index+1];
 			}
