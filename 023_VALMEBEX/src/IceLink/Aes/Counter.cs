@@ -14,8 +14,7 @@ namespace VALMEBEX.IceLink.Aes
         private DataBuffer Key;
         private DataBuffer Salt;
         /// <summary>
-        /// Built lazily on the first Encrypt; bytes 4 to 7 then hold salt XOR SSRC and are not
-        /// rebuilt, so later calls with a different ssrc reuse the first one.
+        /// Built lazily on the first Encrypt; bytes 4 to 7 hold salt XOR the SSRC of each call.
         /// </summary>
         private byte[] CounterData;
         private byte[] Offset;
@@ -189,12 +188,12 @@ namespace VALMEBEX.IceLink.Aes
                 {
                     CounterData[i] = Offset[i];
                 }
+            }
 
-                Binary.ToBytes32(ssrc, false, SSRCBytes, 0);
-                for (int i = 0, j = 4; i < SSRCBytes.Length; ++i, ++j)
-                {
-                    CounterData[j] = (byte)((Offset[j]) ^ (SSRCBytes[i]));
-                }
+            Binary.ToBytes32(ssrc, false, SSRCBytes, 0);
+            for (int i = 0, j = 4; i < SSRCBytes.Length; ++i, ++j)
+            {
+                CounterData[j] = (byte)((Offset[j]) ^ (SSRCBytes[i]));
             }
             // Only the low 48 bits of packetIndex are used, big-endian in bytes 8 to 13; e.g.
             // index 0x0102 XORs 0x01 into byte 12 and 0x02 into byte 13.
