@@ -81,7 +81,7 @@ namespace VALMEBEX.IceLink
             if (length <= 0) { throw new Exception("Cannot create a circular buffer with no length."); }
             _Buffer = DataBuffer.Allocate(length, littleEndian);
             ReadOffset = 0;
-            WriteOffset = Latency;
+            WriteOffset = latency;
             Latency = latency;
             LittleEndian = littleEndian;
         }
