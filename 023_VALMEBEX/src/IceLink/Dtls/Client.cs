@@ -392,7 +392,7 @@ namespace VALMEBEX.IceLink.Dtls {
 		/// list.
 		/// </summary>
 		private static int ConvertCipherSuite(DtlsCipherSuite cipherSuite) {
-			if (cipherSuite == DtlsCipherSuite.Aes128Sha) {
+			if (cipherSuite == DtlsCipherSuite.Aes128Sha || cipherSuite == DtlsCipherSuite.RsaAes128Sha) {
 				return CipherSuite.TLS_RSA_WITH_AES_128_CBC_SHA;
 			}
 			else if (cipherSuite == DtlsCipherSuite.DhRsaAes128Sha) {
@@ -410,7 +410,7 @@ namespace VALMEBEX.IceLink.Dtls {
 			else if (cipherSuite == DtlsCipherSuite.EcdheEcdsaAes128Sha) {
 				return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_CBC_SHA;
 			}
-			else if (cipherSuite == DtlsCipherSuite.Aes128GcmSha256) {
+			else if (cipherSuite == DtlsCipherSuite.Aes128GcmSha256 || cipherSuite == DtlsCipherSuite.RsaAes128GcmSha256) {
 				return CipherSuite.TLS_RSA_WITH_AES_128_GCM_SHA256;
 			}
 			else if (cipherSuite == DtlsCipherSuite.DhRsaAes128GcmSha256) {
@@ -427,6 +427,15 @@ namespace VALMEBEX.IceLink.Dtls {
 			}
 			else if (cipherSuite == DtlsCipherSuite.EcdheEcdsaAes128GcmSha256) {
 				return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_GCM_SHA256;
+			}
+			else if (cipherSuite == DtlsCipherSuite.RsaAes128CbcSha256) {
+				return CipherSuite.TLS_RSA_WITH_AES_128_CBC_SHA256;
+			}
+			else if (cipherSuite == DtlsCipherSuite.EcdheRsaAes128CbcSha256) {
+				return CipherSuite.TLS_ECDHE_RSA_WITH_AES_128_CBC_SHA256;
+			}
+			else if (cipherSuite == DtlsCipherSuite.EcdheEcdsaAes128CbcSha256) {
+				return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_CBC_SHA256;
 			}
 			else {
 				return -1;

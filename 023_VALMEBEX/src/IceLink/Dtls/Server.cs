@@ -552,7 +552,7 @@ namespace VALMEBEX.IceLink.Dtls
 
         private static int ConvertCipherSuite(DtlsCipherSuite cipherSuite)
         {
-            if (cipherSuite == DtlsCipherSuite.Aes128Sha)
+            if (cipherSuite == DtlsCipherSuite.Aes128Sha || cipherSuite == DtlsCipherSuite.RsaAes128Sha)
             {
                 return CipherSuite.TLS_RSA_WITH_AES_128_CBC_SHA;
             }
@@ -576,7 +576,7 @@ namespace VALMEBEX.IceLink.Dtls
             {
                 return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_CBC_SHA;
             }
-            else if (cipherSuite == DtlsCipherSuite.Aes128GcmSha256)
+            else if (cipherSuite == DtlsCipherSuite.Aes128GcmSha256 || cipherSuite == DtlsCipherSuite.RsaAes128GcmSha256)
             {
                 return CipherSuite.TLS_RSA_WITH_AES_128_GCM_SHA256;
             }
@@ -599,6 +599,18 @@ namespace VALMEBEX.IceLink.Dtls
             else if (cipherSuite == DtlsCipherSuite.EcdheEcdsaAes128GcmSha256)
             {
                 return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_GCM_SHA256;
+            }
+            else if (cipherSuite == DtlsCipherSuite.RsaAes128CbcSha256)
+            {
+                return CipherSuite.TLS_RSA_WITH_AES_128_CBC_SHA256;
+            }
+            else if (cipherSuite == DtlsCipherSuite.EcdheRsaAes128CbcSha256)
+            {
+                return CipherSuite.TLS_ECDHE_RSA_WITH_AES_128_CBC_SHA256;
+            }
+            else if (cipherSuite == DtlsCipherSuite.EcdheEcdsaAes128CbcSha256)
+            {
+                return CipherSuite.TLS_ECDHE_ECDSA_WITH_AES_128_CBC_SHA256;
             }
             return -1;
         }
