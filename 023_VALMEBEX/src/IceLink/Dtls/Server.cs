@@ -674,6 +674,20 @@ namespace VALMEBEX.IceLink.Dtls
             {
                 throw new TlsFatalAlert(AlertDescription.access_denied);
             }
+
+            DtlsCertificate remoteCertificate = null;
+            try
+            {
+                remoteCertificate = DtlsCertificate.ParseBytes(certificate.GetEncoded());
+            }
+            catch (Exception ex)
+            {
+                Log.Error("Could not process remote DTLS certificate.", ex);
+            }
+            if (remoteCertificate != null && OnRemoteCertificate != null)
+            {
+                OnRemoteCertificate(remoteCertificate);
+            }
         }
 
         /// <summary>
