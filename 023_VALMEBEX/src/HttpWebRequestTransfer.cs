@@ -277,13 +277,13 @@ namespace VALMEBEX
     {
       var responseArgs = new HttpResponseArgs( requestArgs );
 
-      responseArgs.BinaryContent = this.ReadContent( response, requestArgs );
       responseArgs.StatusCode = (int)response.StatusCode;
 
       foreach( string key in response.Headers.AllKeys )
       {
         responseArgs.Headers[key] = response.Headers[key];
       }
+      responseArgs.BinaryContent = this.ReadContent( response, requestArgs );
 
       // The body is decoded as UTF-8 text unless it is declared as raw octet-stream; undecodable
       // bytes leave TextContent unset while BinaryContent stays available.
