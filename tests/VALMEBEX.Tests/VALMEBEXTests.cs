@@ -290,4 +290,48 @@ namespace VALMEBEX.Tests {
             Assert.Equal(480, IceLink.Vp9.Utility.DeriveHeight(frame));
         }
     }
+
+    public class VALMEBEXCodecAndSecurityTests {
+        private static readonly System.Reflection.Assembly Library = typeof(DataBuffer).Assembly;
+
+        [Fact]
+        public void DeinterleaveReadsLengthBytesFromTheInputStart() {
+            var output = new byte[4];
+            Binary.Deinterleave(new byte[] { 9, 9, 1, 2, 3, 4 }, 2, output, 0, 4, false);
+            Assert.Equal(new byte[] { 1, 3, 2, 4 }, output);
+        }
+
+        [Fact]
+        public void AesCounterUsesTheSsrcOfEachCall() {
+            var type = Library.GetType("VALMEBEX.IceLink.Aes.Counter");
+            var encrypt = type.GetMethod("Encrypt", new[] { typeof(DataBuffer), typeof(long), typeof(long) });
+            Func<object, long, byte[]> run = (counter, ssrc) => ((DataBuffer)encrypt.Invoke(counter, new object[] { DataBuffer.Allocate(16), ssrc, 1L })).ToArray();
+            var shared = Activator.CreateInstance(type, DataBuffer.Allocate(16), DataBuffer.Allocate(14));
+            run(shared, 1111);
+            Assert.Equal(run(Activator.CreateInstance(type, DataBuffer.Allocate(16), DataBuffer.Allocate(14)), 2222), run(shared, 2222));
+        }
+
+        [Fact]
+        public void CircularBufferStartsWithItsLatency() {
+            Assert.Equal(4, new CircularBuffer(10, 4).Available);
+        }
+
+        [Fact]
+        public void DtlsClientOffersCbcSha256Suites() {
+            var client = (Org.BouncyCastle.Crypto.Tls.TlsClient)Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Dtls.Client"),
+                null, new[] { DtlsCipherSuite.EcdheRsaAes128CbcSha256 }, DtlsProtocolVersion.Dtls12, new DtlsFingerprint(Fingerprint.Sha256Algorithm, "00"), null, null);
+            Assert.Equal(new[] { Org.BouncyCastle.Crypto.Tls.CipherSuite.TLS_ECDHE_RSA_WITH_AES_128_CBC_SHA256 }, client.GetCipherSuites());
+        }
+
+        [Fact]
+        public void DtlsClientAuthenticationHandsOnTheServerCertificate() {
+            var certificate = DtlsCertificate.GenerateCertificate();
+            var fingerprint = certificate.CalculateFingerprint(Fingerprint.Sha256Algorithm).Value;
+            DtlsCertificate received = null;
+            var authentication = (Org.BouncyCastle.Crypto.Tls.TlsAuthentication)Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Dtls.ClientAuthentication"),
+                null, null, Fingerprint.Sha256Algorithm, fingerprint, new Action1<DtlsCertificate>(c => received = c));
+            authentication.NotifyServerCertificate(new Org.BouncyCastle.Crypto.Tls.Certificate(new[] { Org.BouncyCastle.Asn1.X509.X509CertificateStructure.GetInstance(certificate.GetBytes()) }));
+            Assert.Equal(fingerprint, received.CalculateFingerprint(Fingerprint.Sha256Algorithm).Value);
+        }
+    }
 }
