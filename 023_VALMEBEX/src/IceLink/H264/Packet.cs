@@ -218,9 +218,9 @@ namespace VALMEBEX.IceLink.H264
                         naluAccumulatorLength += nalu.Payload.Length;
                     }
                 }
-                // Moves past the unit and the following start code, since nextStart holds that
-                // start code's length.
-                start += nalu.Buffer.Length + nextStart;
+                // Moves past the returned unit (skipped units lie before it) and the following
+                // start code, since nextStart holds that start code's length.
+                start = nalu.Buffer.Index - encodedData.Index + nalu.Buffer.Length + nextStart;
 
             } while ((start) < encodedData.Length);
 
