@@ -72,18 +72,21 @@ namespace VALMEBEX.IceLink.Rtp
             AbsSendTime24 = absSendTime24;
         }
 
-        public static HeaderAbsSendTime ParseBytes(DataBuffer buf, int offset, out int bytesRead)
+        public static HeaderAbsSendTime ParseBytes(DataBuffer buf, int offset, HeaderExtensionForm form, out int bytesRead)
         {
-            var id = buf.Read4(offset, 0);
-            var len = buf.Read4(offset, 4);
+            // The two-byte form has a whole id byte and a length byte that counts the data bytes,
+            // so 3 there matches the nibble 2.
+            var headerBytes = form == HeaderExtensionForm.OneByte ? 1 : 2;
+            var id = form == HeaderExtensionForm.OneByte ? buf.Read4(offset, 0) : buf.Read8(offset);
+            var len = form == HeaderExtensionForm.OneByte ? buf.Read4(offset, 4) : buf.Read8(offset + 1) - 1;
             // Anything other than a length nibble of 2 is rejected, since the time field is always
             // 3 bytes.
             if (len != 2)
             {
                 throw new Exception(String.Format("Could not parse abs-send-time RTP header. Declared length {0} does not match expected length of 3.", len.ToString()));
             }
-            var time24 = buf.Read24(offset + 1);
-            bytesRead = 4;
+            var time24 = buf.Read24(offset + headerBytes);
+            bytesRead = headerBytes + 3;
             return new HeaderAbsSendTime(id, time24);
         }
     }

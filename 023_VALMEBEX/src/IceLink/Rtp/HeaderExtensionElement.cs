@@ -51,13 +51,13 @@ namespace VALMEBEX.IceLink.Rtp
             switch (type)
             {
                 case HeaderExtensionType.AbsSendTime:
-                    return HeaderAbsSendTime.ParseBytes(buf, offset, out bytesRead);
+                    return HeaderAbsSendTime.ParseBytes(buf, offset, form, out bytesRead);
                 case HeaderExtensionType.SdesMid:
                     return HeaderSdesMid.ParseBytes(buf, offset, out bytesRead, form);
                 case HeaderExtensionType.SdesRtpStreamId:
-                    return HeaderSdesRtpStreamId.ParseBytes(buf, offset, out bytesRead);
+                    return HeaderSdesRtpStreamId.ParseBytes(buf, offset, form, out bytesRead);
                 case HeaderExtensionType.SdesRepairedRtpStreamId:
-                    return HeaderSdesRepairedRtpStreamId.ParseBytes(buf, offset, out bytesRead);
+                    return HeaderSdesRepairedRtpStreamId.ParseBytes(buf, offset, form, out bytesRead);
                 case HeaderExtensionType.Unknown:
                     return UnknownHeaderExtensionElement.ParseBytes(buf, offset, form, out bytesRead);
                 // Reached only for a type the registry returns that has no parser here.

@@ -14,11 +14,11 @@ namespace VALMEBEX.IceLink.Rtp
 		{
 		}
 
-		public static HeaderSdesRtpStreamId ParseBytes(DataBuffer buf, int offset, out int bytesRead)
+		public static HeaderSdesRtpStreamId ParseBytes(DataBuffer buf, int offset, HeaderExtensionForm form, out int bytesRead)
 		{
 			int id;
 			byte[] textUtf8;
-			ParseBytes(buf, offset, out bytesRead, out id, out textUtf8);
+			ParseBytes(buf, offset, form, out bytesRead, out id, out textUtf8);
 			return new HeaderSdesRtpStreamId(id, textUtf8);
 		}
 	}

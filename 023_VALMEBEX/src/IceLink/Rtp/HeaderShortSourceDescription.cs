@@ -77,12 +77,14 @@ namespace VALMEBEX.IceLink.Rtp
 			bytesWritten = Length;
 		}
 
-		protected static void ParseBytes(DataBuffer buf, int offset, out int bytesRead, out int id, out byte[] textUtf8)
+		protected static void ParseBytes(DataBuffer buf, int offset, HeaderExtensionForm form, out int bytesRead, out int id, out byte[] textUtf8)
 		{
-			id = buf.Read4(offset, 0);
-			int length = buf.Read4(offset, 4) + 1;
-			textUtf8 = buf.Subset(offset + 1, length).ToArray();
-			bytesRead = 1 + length;
+			// The two-byte form has a whole id byte and a length byte that counts the text bytes.
+			int headerBytes = form == HeaderExtensionForm.OneByte ? 1 : 2;
+			id = form == HeaderExtensionForm.OneByte ? buf.Read4(offset, 0) : buf.Read8(offset);
+			int length = form == HeaderExtensionForm.OneByte ? buf.Read4(offset, 4) + 1 : buf.Read8(offset + 1);
+			textUtf8 = buf.Subset(offset + headerBytes, length).ToArray();
+			bytesRead = headerBytes + length;
 		}
 	}
 }
