@@ -51,10 +51,10 @@ namespace VALMEBEX.IceLink
 		/// <module>Intermediaries</module>
 		public void Destroy()
 		{
-			// The source is cleared before RemoveAll. RemoveSuccess then calls RemoveSource with
-			// the default value rather than the original source.
-			Source = default(TISource);
+			// RemoveAll runs while the source is still set, so RemoveSuccess detaches each sink
+			// from it; the source is cleared after.
 			RemoveAll();
+			Source = default(TISource);
 		}
 
 		/// <summary>

@@ -51,10 +51,10 @@ namespace VALMEBEX.IceLink
 		/// <example source="Streaming Playback/Media Relay/Wpf/Media2MediaConnection.xaml.cs" region="RemovingStuff" lang="CS" title="Winforms | Wpf" />
         public void Destroy()
         {
-			// The sink is cleared before RemoveAll. RemoveSuccess then calls RemoveSink with the
-			// default value rather than the original sink.
-			Sink = default(TISink);
+			// RemoveAll runs while the sink is still set, so RemoveSuccess detaches each source
+			// from it; the sink is cleared after.
 			RemoveAll();
+			Sink = default(TISink);
         }
 
         /// <summary>
