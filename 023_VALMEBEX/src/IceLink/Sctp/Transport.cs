@@ -415,7 +415,7 @@ namespace VALMEBEX.IceLink.Sctp
                 {
                     _Scheduler.Add(_OutgoingQueueScheduledItem);
                     var primaryTransport = _InnerTransport.DtlsTransport;
-                    var alternativeTransport = _InnerTransportAlternative.DtlsTransport;
+                    var alternativeTransport = _InnerTransportAlternative != null ? _InnerTransportAlternative.DtlsTransport : null;
                     if (primaryTransport != null)
                     {
                         primaryTransport.OnReceive -= ProcessIncomingSctpPacket;
