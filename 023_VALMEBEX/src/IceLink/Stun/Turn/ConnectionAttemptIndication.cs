@@ -7,7 +7,7 @@ namespace VALMEBEX.IceLink.Stun.Turn
 	/// </summary>
 	[ComVisible(true)]
 	public class ConnectionAttemptIndication
-		: DataMessage
+		: ConnectionAttemptMessage
 	{
 		/// <summary>
 		/// Constructs a connection attempt indication.
