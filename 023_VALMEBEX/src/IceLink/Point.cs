@@ -87,15 +87,8 @@ namespace VALMEBEX.IceLink {
 		/// <returns>The JSON representation.</returns>
 		public static string ToJson (Point point) {
 			return VALMEBEX.IceLink.JsonSerializer.SerializeObject<VALMEBEX.IceLink.Point> (point, delegate(VALMEBEX.IceLink.Point obj, System.Collections.Generic.Dictionary<string, string> jsonObj) {
-				// A coordinate equal to -1 is left out of the JSON. FromJson leaves a missing key
-				// at the constructor's 0, so Point(-1, 5) is written as {"y":5} and reads back as
-				// 0,5.
-				if (point.X != -1) {
-					jsonObj["x"] = VALMEBEX.IceLink.JsonSerializer.SerializeInteger (point.X);
-				}
-				if (point.Y != -1) {
-					jsonObj["y"] = VALMEBEX.IceLink.JsonSerializer.SerializeInteger (point.Y);
-				}
+				jsonObj["x"] = VALMEBEX.IceLink.JsonSerializer.SerializeInteger (point.X);
+				jsonObj["y"] = VALMEBEX.IceLink.JsonSerializer.SerializeInteger (point.Y);
 			});
 		}
 
