@@ -7,6 +7,75 @@ using Stun = VALMEBEX.IceLink.Stun;
 using Xunit;
 
 namespace VALMEBEX.Tests {
+    public class VALMEBEXMediaAndTurnTests {
+        private static readonly System.Reflection.Assembly Library = typeof(DataBuffer).Assembly;
+
+        // Stands in for a media source or sink and keeps the sink it is detached from.
+        private class ElementProxy : System.Runtime.Remoting.Proxies.RealProxy {
+            public object RemovedSink;
+            public ElementProxy(Type type) : base(type) { }
+            public override System.Runtime.Remoting.Messaging.IMessage Invoke(System.Runtime.Remoting.Messaging.IMessage msg) {
+                var call = (System.Runtime.Remoting.Messaging.IMethodCallMessage)msg;
+                if (call.MethodName == "RemoveSink") RemovedSink = call.GetArg(0);
+                return new System.Runtime.Remoting.Messaging.ReturnMessage(call.MethodName == "RemoveSink" ? (object)true : null, null, 0, call.LogicalCallContext, call);
+            }
+        }
+
+        [Fact]
+        public void H264PacketizeKeepsUnitsAfterAnUnknownUnit() {
+            var annexB = DataBuffer.Wrap(new byte[] { 0, 0, 0, 1, 0x09, 0xF0, 0, 0, 0, 1, 0x67, 0x42, 0, 0x1E, 0, 0, 0, 1, 0x68, 0xCE, 0x3C, 0x80, 0, 0, 0, 1, 0x65, 0x88, 0x84, 0x21 });
+            var packets = IceLink.H264.Packet.Packetize(annexB, IceLink.H264.PacketizationMode.SingleNal);
+            Assert.Equal(new[] { "67-42-00-1E", "68-CE-3C-80", "65-88-84-21" }, packets.Select(p => BitConverter.ToString(p.Buffer.ToArray())).ToArray());
+        }
+
+        [Fact]
+        public void RtpTwoByteHeaderExtensionReadsAbsSendTimeAndStreamId() {
+            var registry = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Rtp.HeaderExtensionRegistry"), Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Rtp.HeaderExtensionRegistryArgs")));
+            // Ids 1 (abs-send-time) and 3 (rtp-stream-id), each with an id byte and a length byte.
+            var bytes = DataBuffer.Wrap(new byte[] { 0x10, 0, 0, 3, 1, 3, 0xAA, 0xBB, 0xCC, 3, 2, (byte)'h', (byte)'i', 0, 0, 0 });
+            var extension = Library.GetType("VALMEBEX.IceLink.Rtp.HeaderExtension").GetMethod("ParseBytes", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).Invoke(null, new[] { bytes, registry });
+            Func<string, object> element = name => extension.GetType().GetProperty(name).GetValue(extension);
+            Assert.Equal(0xAABBCC, element("AbsSendTime").GetType().GetProperty("AbsSendTime24").GetValue(element("AbsSendTime")));
+            Assert.Equal("hi", element("SdesRtpStreamId").GetType().GetProperty("Text").GetValue(element("SdesRtpStreamId")));
+        }
+
+        [Fact]
+        public void MediaSourceCollectionDestroyDetachesSourcesFromItsSink() {
+            var sink = (IVideoSink)new ElementProxy(typeof(IVideoSink)).GetTransparentProxy();
+            var source = new ElementProxy(typeof(IVideoSource));
+            var collection = new IVideoSourceCollection(sink);
+            collection.Add((IVideoSource)source.GetTransparentProxy());
+            collection.Destroy();
+            Assert.Same(sink, source.RemovedSink);
+        }
+
+        [Fact]
+        public void PointJsonKeepsMinusOne() {
+            var point = Point.FromJson(new Point(-1, 5).ToJson());
+            Assert.Equal(-1, point.X);
+            Assert.Equal(5, point.Y);
+        }
+
+        [Fact]
+        public void SctpTransportStartsWithoutAlternativeInnerTransport() {
+            var lockObject = new object();
+            var scheduler = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Scheduler"), lockObject);
+            var bundle = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.BundleTransport"), new object[] { null, null });
+            var transport = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Sctp.Transport"), lockObject, scheduler, bundle, null, 65535, 65535, 5000L);
+            transport.GetType().GetMethod("Start").Invoke(transport, null);
+            transport.GetType().GetMethod("Stop").Invoke(transport, null);
+        }
+
+        [Fact]
+        public void TurnConnectionAttemptIndicationRoundTrips() {
+            var indication = new Stun.Turn.ConnectionAttemptIndication();
+            var buffer = DataBuffer.Allocate(indication.GetLength());
+            indication.WriteTo(buffer);
+            Assert.Equal(Stun.Message.ConnectionAttemptMethod, indication.Method);
+            Assert.IsType<Stun.Turn.ConnectionAttemptIndication>(Stun.Message.ReadFrom(buffer));
+        }
+    }
+
     public class VALMEBEXTests {
         private const string Offer = "v=0\r\no=- 1234 2 IN IP4 127.0.0.1\r\ns=-\r\nt=0 0\r\na=group:BUNDLE 0\r\n"
             + "m=audio 9 UDP/TLS/RTP/SAVPF 111\r\nc=IN IP4 0.0.0.0\r\na=mid:0\r\na=ice-ufrag:abcd\r\na=ice-pwd:0123456789abcdefghijkl\r\n"
