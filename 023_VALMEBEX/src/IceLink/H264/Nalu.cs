@@ -97,7 +97,7 @@ namespace VALMEBEX.IceLink.H264
             {
                 // A zero byte before a 3-byte 00 00 01 marks a 4-byte start code. Example: a match
                 // ending at index 10 with byte 6 equal to zero gives length 4.
-                if (encodedData.Data[nextStart - 4] == 0)
+                if (encodedData.Read8(nextStart - 4) == 0)
                 {
                     nextStartCodeLength = 4;
                 }
