@@ -26,6 +26,10 @@ namespace VALMEBEX.Tests {
             var annexB = DataBuffer.Wrap(new byte[] { 0, 0, 0, 1, 0x09, 0xF0, 0, 0, 0, 1, 0x67, 0x42, 0, 0x1E, 0, 0, 0, 1, 0x68, 0xCE, 0x3C, 0x80, 0, 0, 0, 1, 0x65, 0x88, 0x84, 0x21 });
             var packets = IceLink.H264.Packet.Packetize(annexB, IceLink.H264.PacketizationMode.SingleNal);
             Assert.Equal(new[] { "67-42-00-1E", "68-CE-3C-80", "65-88-84-21" }, packets.Select(p => BitConverter.ToString(p.Buffer.ToArray())).ToArray());
+            // A buffer that starts inside its array, as after the delimiter is trimmed, with 3-byte start codes.
+            var subset = DataBuffer.Wrap(new byte[] { 0xFF, 0, 0, 1, 0x67, 0x42, 0, 0x1E, 0, 0, 1, 0x68, 0xCE, 0x3C, 0x80 }).Subset(1, 14);
+            packets = IceLink.H264.Packet.Packetize(subset, IceLink.H264.PacketizationMode.SingleNal);
+            Assert.Equal(new[] { "67-42-00-1E", "68-CE-3C-80" }, packets.Select(p => BitConverter.ToString(p.Buffer.ToArray())).ToArray());
         }
 
         [Fact]
