@@ -422,7 +422,7 @@ namespace VALMEBEX
 		public static void InterleaveTransform(byte[] inputFrame, int inputStart, byte[] outputFrame, int outputStart, int width, int height, int stride, int rotation, bool reversePlanes) {
 			int planarOffset = stride > 0 ? (stride * height) : (width * height);
 			int interleaveLength = width * height * 2;
-			int inputPadding = stride > 0 ? (stride - width) : width;
+			int inputPadding = stride > 0 ? (stride - width) : 0;
 
 			int outputEnd = outputStart + interleaveLength;
 			if (outputEnd > outputFrame.Length) {
@@ -584,7 +584,7 @@ namespace VALMEBEX
 		public static void DeinterleaveTransform(byte[] inputFrame, int inputStart, byte[] outputFrame, int outputStart, int width, int height, int stride, int rotation, bool reversePlanes) {
 			int planarLength = width * height;
 			int interleaveLength = stride > 0 ? (stride * height * 2) : planarLength * 2; // Input may have cropping and/or padding.
-			int inputPadding = stride - width;
+			int inputPadding = stride > 0 ? (stride - width) : 0;
 
 			int outputEnd = outputStart + planarLength * 2;
 			if (outputEnd > outputFrame.Length) {
