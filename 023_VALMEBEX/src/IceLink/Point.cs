@@ -9,7 +9,6 @@ namespace VALMEBEX.IceLink {
 		/// <summary>
 		/// Created on first read of Empty and shared by every later caller. Point is mutable, so
 		/// setting X or Y on the instance Empty returns changes the value every later reader sees.
-		/// That includes rectangles built by the default Rectangle constructor.
 		/// </summary>
 		private static Point _Empty;
 
@@ -288,8 +287,7 @@ namespace VALMEBEX.IceLink {
 	public class Rectangle {
 
 		/// <summary>
-		/// Shared like Point.Empty. Its Origin and Size are themselves the shared Point.Empty and
-		/// Size.Empty instances.
+		/// Shared like Point.Empty. Its Origin and Size are its own.
 		/// </summary>
 		private static Rectangle _Empty;
 
@@ -383,10 +381,8 @@ namespace VALMEBEX.IceLink {
 		/// </summary>
 		public Rectangle ()
 			: base () {
-			// The new rectangle holds the shared empty instances rather than copies. Mutating
-			// Origin or Size in place on it therefore changes Point.Empty or Size.Empty.
-			Origin = Point.Empty;
-			Size = VALMEBEX.IceLink.Size.Empty;
+			Origin = new Point();
+			Size = new VALMEBEX.IceLink.Size();
 		}
 
 		/// <summary>
@@ -432,8 +428,7 @@ namespace VALMEBEX.IceLink {
 		public static VALMEBEX.IceLink.Rectangle FromJson (string rectangleJson) {
 			return VALMEBEX.IceLink.JsonSerializer.DeserializeObject<VALMEBEX.IceLink.Rectangle> (rectangleJson, delegate() {
 				// Starts from the default rectangle, so a missing "origin" or "size" key leaves
-				// the shared empty instance in place. A present key replaces it with a new object
-				// rather than mutating it.
+				// its empty origin or size in place. A present key replaces it with a new object.
 				return new VALMEBEX.IceLink.Rectangle();
 			}, delegate(VALMEBEX.IceLink.Rectangle rectangle, string name, string valueJson) {
 				switch (name) {
