@@ -4,10 +4,10 @@ namespace VALMEBEX.IceLink.Rtp
     {
         private double _TimeToSendOffset; // estimated send offset of link in milliseconds
         private int _PacketGroupSize; // size of the most previous packet group in bytes
-        private long _E11; // estimate error covariance matrix
-        private long _E12;
-        private long _E21;
-        private long _E22;
+        private double _E11; // estimate error covariance matrix
+        private double _E12;
+        private double _E21;
+        private double _E22;
         private long[] _InterdepartureTimes; // keep track of the inter-departure times of the last K 
         private long _Observation; // keep track of total number of inter-departure time observations; start at 0
         private double _Variance; // variance estimate (used to normalize inter-departure time)
@@ -70,18 +70,25 @@ namespace VALMEBEX.IceLink.Rtp
             double H0 = (_E11 + _Q11) * propagationDelay + _E12 + _Q12;
             double H1 = (_E21 + _Q21) * propagationDelay + _E22 + _Q22;
 
-            double inv = (propagationDelay * (_E11 + _Q11) + (_E21 + _Q21)) * propagationDelay + propagationDelay * (_E12 + _Q12) + _E22 + _Q22;
+            double inv = (propagationDelay * (_E11 + _Q11) + (_E21 + _Q21)) * propagationDelay + propagationDelay * (_E12 + _Q12) + _E22 + _Q22 + _Variance;
             double Ke0 = H0 / inv;
             double Ke1 = H1 / inv;
+
+            // E(i) = (I - K(i) h(i)^T) (E(i-1) + Q)
+            _E11 = _E11 + _Q11 - Ke0 * H0;
+            _E12 = _E12 + _Q12 - Ke0 * H1;
+            _E21 = _E21 + _Q21 - Ke1 * H0;
+            _E22 = _E22 + _Q22 - Ke1 * H1;
                 
-            double scalingFactor = tau * Ke0;
+            // The filter state is 1/C, so the gain updates the inverse of the bitrate.
+            double scalingFactor = 1 / _Bitrate + tau * Ke0;
             // An exact zero would make 1 / scalingFactor infinite, so it is replaced with a small
             // value.
             if (scalingFactor == 0)
             {
                 scalingFactor = 0.001; // make sure we don't divide by zero.
             }
-            double tempBitrate = _Bitrate + 1 / scalingFactor;
+            double tempBitrate = 1 / scalingFactor;
             // Updates that would leave the bitrate zero or negative are discarded and the previous
             // estimate is kept.
             if(tempBitrate > 0)
