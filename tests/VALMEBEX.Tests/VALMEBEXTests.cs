@@ -61,6 +61,35 @@ namespace VALMEBEX.Tests {
         }
 
         [Fact]
+        public void DefaultRectangleHasItsOwnOriginAndSize() {
+            var rectangle = new Rectangle();
+            rectangle.Origin.X = 5;
+            rectangle.Size.Width = 7;
+            Assert.Equal(0, Point.Empty.X);
+            Assert.Equal(0, Size.Empty.Width);
+            Assert.Equal(0, new Rectangle().X);
+            Assert.Equal(0, new Rectangle().Width);
+        }
+
+        [Fact]
+        public void ArrivalTimeFilterSmoothsTheSendOffsetAndKeepsTheBitrate() {
+            var filter = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Rtp.ArrivalTimeFilter"), true);
+            var smooth = filter.GetType().GetMethod("Smooth");
+            Func<int, Pair<long, long>> group = late => (Pair<long, long>)smooth.Invoke(filter, new object[] { 10, 10 + late, 10 });
+            for (var i = 0; i < 3; i++) {
+                Assert.Equal(1, group(0).Item1);
+            }
+            // One late group is mostly noise; a lasting delay is followed.
+            Assert.Equal(0, group(5).Item2);
+            Pair<long, long> last = null;
+            for (var i = 0; i < 300; i++) {
+                last = group(5);
+            }
+            Assert.Equal(1, last.Item1);
+            Assert.InRange(last.Item2, 4, 5);
+        }
+
+        [Fact]
         public void SctpTransportStartsWithoutAlternativeInnerTransport() {
             var lockObject = new object();
             var scheduler = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Scheduler"), lockObject);
@@ -372,6 +401,28 @@ namespace VALMEBEX.Tests {
             var output = new byte[4];
             Binary.Deinterleave(new byte[] { 9, 9, 1, 2, 3, 4 }, 2, output, 0, 4, false);
             Assert.Equal(new byte[] { 1, 3, 2, 4 }, output);
+        }
+
+        [Fact]
+        public void BinarySelfTestPasses() {
+            Binary.Test();
+        }
+
+        [Fact]
+        public void RotatingAnUnpaddedFrameMatchesItsExactStride() {
+            var planar = new byte[] { 1, 2, 3, 4, 5, 6, 11, 22, 33, 44, 55, 66 };
+            var interleaved = new byte[] { 1, 11, 2, 22, 3, 33, 4, 44, 5, 55, 6, 66 };
+            foreach (var rotation in new[] { 90, 270 }) {
+                byte[] expected = new byte[12], actual = new byte[12];
+                Binary.InterleaveTransform(planar, expected, 3, 2, 3, rotation);
+                Binary.InterleaveTransform(planar, actual, 3, 2, 0, rotation);
+                Assert.Equal(expected, actual);
+                expected = new byte[12];
+                actual = new byte[12];
+                Binary.DeinterleaveTransform(interleaved, expected, 3, 2, 3, rotation);
+                Binary.DeinterleaveTransform(interleaved, actual, 3, 2, 0, rotation);
+                Assert.Equal(expected, actual);
+            }
         }
 
         [Fact]
