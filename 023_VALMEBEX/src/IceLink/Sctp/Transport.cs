@@ -526,7 +526,7 @@ namespace VALMEBEX.IceLink.Sctp
 
                     this.StopAllControlChunkTransmission();
 
-                    var primaryTransport = _InnerTransport.DtlsTransport;
+                    var primaryTransport = _InnerTransport != null ? _InnerTransport.DtlsTransport : null;
                     var alternativeTransport = _InnerTransportAlternative != null ? _InnerTransportAlternative.DtlsTransport : null;
                     if (primaryTransport != null)
                     {
