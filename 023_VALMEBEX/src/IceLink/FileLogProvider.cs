@@ -80,6 +80,7 @@ namespace VALMEBEX.IceLink
                 {
                     _File.Write(bytes, 0, bytes.Length);
                     _File.Write(_NewLineBytes, 0, _NewLineBytes.Length);
+                    _File.Flush();
                 }
             }
             catch (Exception e)
