@@ -424,7 +424,7 @@ namespace VALMEBEX.IceLink.Srtp
 										if (RtpDecryptionTagCheck(tagCheckBuffer, hmacInput, decryptionRocToUse - 1, tagLength, lengthWithRocButNoTag))
 										{
 											//in cases where a start packet is dropped and we join an ssrc stream midway through, our roc is zero and we can't calculate the proper roc								
-											DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt (encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex, true);
+											DataBuffer decryptedBuffer = _RtpDecryptionCounter == null ? encryptedPayloadBuffer : _RtpDecryptionCounter.Decrypt (encryptedPayloadBuffer, header.SynchronizationSource, encryptedPacketIndex - ((long)2 << 15), true);
 
 											if (_log.IsDebugEnabled) {
 												_log.Debug (string.Format ("Recovered RTP packet after failed decryption. Original auth check failed for sequence number {0}. Packet Header: {1}; Payload Type: {2}; Tag: {3}", header.SequenceNumber.ToString (), encryptedBuffer.Subset (0, 12).ToHexString (), header.PayloadType.ToString (), tagCheckBuffer.Read32 (0).ToString ()));
