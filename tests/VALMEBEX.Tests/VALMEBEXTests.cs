@@ -97,6 +97,20 @@ namespace VALMEBEX.Tests {
             var transport = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Sctp.Transport"), lockObject, scheduler, bundle, null, 65535, 65535, 5000L);
             transport.GetType().GetMethod("Start").Invoke(transport, null);
             transport.GetType().GetMethod("Stop").Invoke(transport, null);
+            // Stop after a failure, which has already dropped the inner transport.
+            transport = Activator.CreateInstance(Library.GetType("VALMEBEX.IceLink.Sctp.Transport"), lockObject, scheduler, bundle, null, 65535, 65535, 5000L);
+            transport.GetType().GetMethod("Start").Invoke(transport, null);
+            transport.GetType().GetMethod("CloseOnFailure", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).Invoke(transport, new object[] { new Exception("failure") });
+            transport.GetType().GetMethod("Stop").Invoke(transport, null);
+            Assert.Equal("Closed", transport.GetType().GetProperty("State").GetValue(transport).ToString());
+        }
+
+        [Fact]
+        public void FileLogProviderWritesEachLineToTheFile() {
+            var path = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"), "log.txt");
+            var provider = new FileLogProvider(path, LogLevel.Debug);
+            provider.Log(new LogEvent(DateTime.UtcNow, "tag", "scope", LogLevel.Info, "line one", null, 1));
+            Assert.True(new System.IO.FileInfo(path).Length > "line one".Length);
         }
 
         [Fact]
@@ -433,6 +447,24 @@ namespace VALMEBEX.Tests {
             var shared = Activator.CreateInstance(type, DataBuffer.Allocate(16), DataBuffer.Allocate(14));
             run(shared, 1111);
             Assert.Equal(run(Activator.CreateInstance(type, DataBuffer.Allocate(16), DataBuffer.Allocate(14)), 2222), run(shared, 2222));
+        }
+
+        [Fact]
+        public void SrtpDecryptsWithTheRolloverCountWhoseTagMatched() {
+            var type = Library.GetType("VALMEBEX.IceLink.Srtp.Context");
+            var key = DataBuffer.Wrap(Enumerable.Range(1, 16).Select(i => (byte)i).ToArray());
+            var salt = DataBuffer.Wrap(Enumerable.Range(40, 14).Select(i => (byte)i).ToArray());
+            Func<object> context = () => Activator.CreateInstance(type, "SRTP_AES128_CM_HMAC_SHA1_80", key, salt, key, salt);
+            Func<object, int, DataBuffer> encrypt = (c, sequence) => (DataBuffer)type.GetMethod("EncryptRtp").Invoke(c, new object[] { new RtpPacketHeader { PayloadType = 96, SequenceNumber = sequence, Timestamp = 1, SynchronizationSource = 1234 }, DataBuffer.Wrap(new byte[] { 1, 2, 3, 4, 5, 6, 7, 8 }) });
+            Func<object, DataBuffer, byte[]> decrypt = (c, packet) => {
+                var pair = type.GetMethod("DecryptRtp", new[] { typeof(DataBuffer) }).Invoke(c, new object[] { packet });
+                return ((DataBuffer)pair.GetType().GetProperty("Payload").GetValue(pair)).ToArray();
+            };
+            // Both packets have roll-over count 0, each from a sender that starts at its sequence.
+            var receiver = context();
+            Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6, 7, 8 }, decrypt(receiver, encrypt(context(), 40000)));
+            // The wrap guess gives roll-over count 1; only 0 authenticates.
+            Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6, 7, 8 }, decrypt(receiver, encrypt(context(), 100)));
         }
 
         [Fact]
