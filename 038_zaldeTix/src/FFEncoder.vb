@@ -30,6 +30,8 @@ Public MustInherit Class FFEncoder
         m_Profile = v
         Dim ret = vMixCodecLibrary.FF_SetVideoCodec(m_Instance, m_CodecName, vMixCodecLibrary.GetFFPixelFormat(m_VideoFormat), v.Size.Width, v.Size.Height, v.BitRate, v.Profile, 1, 90000, 0)
         If ret <> 0 Then
+            vMixCodecLibrary.FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
             Throw New VCException("Could not configure FF codec: " + CStr(ret))
         End If
         m_Pool = New FFFramePool(v.Size, m_VideoFormat, v.FrameRate, m_PoolSize)
@@ -73,5 +75,16 @@ Public MustInherit Class FFEncoder
         Return True
     End Function
 
+    Protected Overrides Sub DisposeInternal()
+        If m_Pool IsNot Nothing Then
+            m_Pool.Dispose()
+            m_Pool = Nothing
+        End If
+        If m_Instance <> IntPtr.Zero Then
+            vMixCodecLibrary.FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
+        End If
+        MyBase.DisposeInternal()
+    End Sub
 
 End Class
