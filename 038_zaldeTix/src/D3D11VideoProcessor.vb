@@ -201,8 +201,8 @@ Public Class D3D11VideoProcessor
         Dim box As New D3D11_BOX
         box.top = 0
         box.left = 0
-        box.right = 33
-        box.bottom = 33
+        box.right = 32
+        box.bottom = 32
         box.front = 0
         box.back = 1
         ' Mapping the staging copy for read waits until this copy, and the blit before it, has
