@@ -337,10 +337,15 @@ Public Class StreamEncoder
             Dim keyframe As Integer
 
             If Not m_MuxInitialized Then
-                ' The first frame is copied to extract SPS and PPS as MP4 extradata.
+                ' The first frame is copied to extract the parameter sets, or the AV1 sequence
+                ' header, as MP4 extradata.
                 Dim arr As Byte() = New Byte(len - 1) {}
                 Runtime.InteropServices.Marshal.Copy(p, arr, 0, len)
-                arr = H264_ExtractExtraData(arr)
+                If m_Format.VideoCodec = TSCodec.AV1 Then
+                    arr = AV1_ExtractExtraData(arr)
+                Else
+                    arr = H264_ExtractExtraData(arr)
+                End If
                 CreateMP4Mux(arr)
                 m_MuxInitialized = True
             End If
@@ -372,15 +377,51 @@ Public Class StreamEncoder
         Using ms As New IO.MemoryStream
             For Each arr As Byte() In arrBuf
                 ' Byte 4 follows the 4-byte start code. Its low 5 bits are the NAL type: 7 is SPS
-                ' and 8 is PPS.
+                ' and 8 is PPS. For HEVC bits 1-6 are the type: 32 VPS, 33 SPS and 34 PPS.
                 Dim typ As Byte = arr(4) And &H1FS
-                If typ = 7S Or typ = 8S Then
+                Dim keep As Boolean = typ = 7S Or typ = 8S
+                If m_Format.VideoCodec = TSCodec.HEVC Then
+                    typ = (arr(4) >> 1) And &H3FS
+                    keep = typ >= 32S And typ <= 34S
+                End If
+                If keep Then
                     ms.Write(arr, 0, arr.Length)
                 End If
             Next
 
             Return ms.ToArray
         End Using
+    End Function
+
+    ''' <summary>
+    ''' AV1 output is a run of OBUs without start codes. A header byte holds the OBU type in bits
+    ''' 3-6 (1 is the sequence header), an extension byte flag in bit 2 and a size flag in bit 1;
+    ''' the size is LEB128. Only the sequence header OBU is kept.
+    ''' </summary>
+    Private Function AV1_ExtractExtraData(ByVal b As Byte()) As Byte()
+        Dim i As Integer = 0
+        While i < b.Length
+            Dim pos As Integer = i + 1
+            If (b(i) And &H4) <> 0 Then pos += 1
+            Dim size As Integer = b.Length - pos
+            If (b(i) And &H2) <> 0 Then
+                size = 0
+                Dim shift As Integer = 0
+                Do
+                    size = size Or ((b(pos) And &H7F) << shift)
+                    shift += 7
+                    pos += 1
+                Loop While (b(pos - 1) And &H80) <> 0
+            End If
+            If ((b(i) >> 3) And &HF) = 1 Then
+                Dim arr As Byte() = New Byte(pos + size - i - 1) {}
+                Array.Copy(b, i, arr, 0, arr.Length)
+                Return arr
+            End If
+            i = pos + size
+        End While
+
+        Return New Byte() {}
     End Function
 
     ''' <summary>
