@@ -471,7 +471,9 @@ Public Class MFCodec
                     Else
                         m_D3DConvert = New D3D11To9(m_HWDevice)
                         tt = m_Codec.ProcessMessage(MFTMessageType.SetD3DManager, m_D3DConvert.Device.DeviceManager)
-                        m_HW9 = True
+                        If tt = 0 Then
+                            m_HW9 = True
+                        End If
                     End If
                 ElseIf TypeOf (m_HWDevice) Is VCD3D11Device Then
                     Dim dx11 As VCD3D11Device = m_HWDevice
