@@ -460,9 +460,11 @@ Public Class MFCodec
 
             Dim isDX As Integer = 0
             tt = att.GetUINT32(MFAttributesClsid.MF_SA_D3D_AWARE, isDX)
+            Dim isDX11 As Integer = 0
+            att.GetUINT32(MF_SA_D3D11_AWARE, isDX11)
             ' A device manager is handed over only when the transform reports MF_SA_D3D_AWARE = 1
-            ' and a device was given.
-            If isDX = 1 AndAlso Not m_HWDevice Is Nothing Then
+            ' or MF_SA_D3D11_AWARE = 1 and a device was given.
+            If (isDX = 1 OrElse isDX11 = 1) AndAlso Not m_HWDevice Is Nothing Then
                 If TypeOf (m_HWDevice) Is VCD3D9Device Then
                     Dim d3d As VCD3D9Device = m_HWDevice
                     tt = m_Codec.ProcessMessage(MFTMessageType.SetD3DManager, d3d.DeviceManager)
