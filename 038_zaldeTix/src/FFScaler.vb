@@ -48,6 +48,8 @@ Public Class FFScaler
 
         '' Check for errors
         If res <> 0 Then
+            FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
             Throw New VCException("Could not create scaler: " & res)
 
         End If
@@ -65,6 +67,14 @@ Public Class FFScaler
         If retVal <> 0 Then
             Throw New VCException("Scale error")
         End If
+    End Sub
+
+    Protected Overrides Sub DisposeInternal()
+        If m_Instance <> IntPtr.Zero Then
+            FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
+        End If
+        MyBase.DisposeInternal()
     End Sub
 
 End Class
