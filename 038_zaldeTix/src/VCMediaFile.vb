@@ -148,9 +148,13 @@ Public Class VCMediaFile
                 Dim res = FF_SetDevice(m_Instance, 0, d.DeviceManager)
 
                 If (res < 0) Then
+                    FF_DestroyInstance(m_Instance)
+                    m_Instance = IntPtr.Zero
                     Throw New VCException("Could not set hardware device: " & res)
                 End If
             Else
+                FF_DestroyInstance(m_Instance)
+                m_Instance = IntPtr.Zero
                 Throw New VCException("Device type not supported.")
             End If
         End If
@@ -158,6 +162,8 @@ Public Class VCMediaFile
         Dim result = FF_OpenInput(m_Instance, filename, m_Info)
 
         If (result < 0) Then
+            FF_DestroyInstance(m_Instance)
+            m_Instance = IntPtr.Zero
             Throw New VCException("Could not open media file: " & result)
         End If
 
