@@ -46,8 +46,13 @@ Public Class VCVMXConverter
         m_Source = New MFFileSource(srcFilename)
         m_Duration = m_Source.GetDuration()
         ' SetupStreams needs m_Source and sets the encoder, time base and frame the threads use,
-        ' so the threads start only after it.
-        SetupStreams()
+        ' so the threads start only after it. A failure frees the source and encoder instance.
+        Try
+            SetupStreams()
+        Catch
+            Dispose()
+            Throw
+        End Try
         ' Started just before the threads so TimeRemaining measures conversion time only.
         m_Clock = Stopwatch.StartNew
         m_DemuxThread = New VCThread
