@@ -30,12 +30,15 @@ Public Class GDICapture
 
         ' The screen DC is released in Finally so it is freed even if BitBlt throws.
         Dim dcCaptureBuffer As IntPtr = User32.GetDC(IntPtr.Zero)
+        Dim copied As Int32
         Try
 
-            GDI32.BitBlt(m_DIB(0).DC, 0, 0, rd.Width, rd.Height, dcCaptureBuffer, rd.X, rd.Y, GDI32.SourceCopy)
+            copied = GDI32.BitBlt(m_DIB(0).DC, 0, 0, rd.Width, rd.Height, dcCaptureBuffer, rd.X, rd.Y, GDI32.SourceCopy)
         Finally
             User32.ReleaseDC(IntPtr.Zero, dcCaptureBuffer)
         End Try
+        ' A failed copy leaves an old frame in the buffer.
+        If copied = 0 Then Return DesktopCaptureResult.Error
 
         d.Data = m_DIB(0).Data
         d.DataPrev = m_DIB(1).Data
