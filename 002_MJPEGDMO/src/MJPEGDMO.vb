@@ -789,11 +789,11 @@ Public Class MJPEGDMO
 
     Public Function GetInfo(ByVal pszVersion As System.Text.StringBuilder, ByRef pcbVersion As Integer, ByVal pszDescription As System.Text.StringBuilder, ByRef pcbDescription As Integer, ByRef pDefaultKeyFrameRate As Integer, ByRef pDefaultPFramesPerKey As Integer, ByRef pDefaultQuality As Double, ByRef pCapabilities As CompressionCaps) As Integer Implements IAMVideoCompression.GetInfo
 
-        pszVersion = New StringBuilder
+        If pszVersion Is Nothing Then pszVersion = New StringBuilder Else pszVersion.Clear()
         pszVersion.Append("1.0")
         ' "1.0" gives 3 x 2 = 6 bytes, and "MJPEG" below gives 5 x 1 = 5.
         pcbVersion = pszVersion.Length * 2  ' 2 bytes per character.
-        pszDescription = New StringBuilder
+        If pszDescription Is Nothing Then pszDescription = New StringBuilder Else pszDescription.Clear()
         pszDescription.Append("MJPEG")
         pcbDescription = pszDescription.Length * 1  ' 1 byte per character.
         pDefaultKeyFrameRate = 1
