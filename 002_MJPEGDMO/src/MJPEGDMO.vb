@@ -791,11 +791,11 @@ Public Class MJPEGDMO
 
         If pszVersion Is Nothing Then pszVersion = New StringBuilder Else pszVersion.Clear()
         pszVersion.Append("1.0")
-        ' "1.0" gives 3 x 2 = 6 bytes, and "MJPEG" below gives 5 x 1 = 5.
+        ' "1.0" gives 3 x 2 = 6 bytes, and "MJPEG" below gives 5 x 2 = 10.
         pcbVersion = pszVersion.Length * 2  ' 2 bytes per character.
         If pszDescription Is Nothing Then pszDescription = New StringBuilder Else pszDescription.Clear()
         pszDescription.Append("MJPEG")
-        pcbDescription = pszDescription.Length * 1  ' 1 byte per character.
+        pcbDescription = pszDescription.Length * 2  ' 2 bytes per character.
         pDefaultKeyFrameRate = 1
         pDefaultPFramesPerKey = 0
         pDefaultQuality = DEFAULT_QUALITY
