@@ -55,6 +55,20 @@ Public Class MJPEGDMOTests
         Assert.Equal(0.75, q)
     End Sub
 
+    <Fact>
+    Public Sub GetInfoFillsTheCallersBuffers()
+        Dim c As IAMVideoCompression = New Global.MJPEGDMO.MJPEGDMO()
+        Dim version As New Text.StringBuilder("old", 16), description As New Text.StringBuilder(16)
+        Dim cbVersion, cbDescription, keyRate, pFrames As Integer
+        Dim quality As Double
+        Dim caps As CompressionCaps
+        Assert.Equal(0, c.GetInfo(version, cbVersion, description, cbDescription, keyRate, pFrames, quality, caps))
+        Assert.Equal("1.0", version.ToString())
+        Assert.Equal("MJPEG", description.ToString())
+        Assert.Equal(6, cbVersion)
+        Assert.Equal(10, cbDescription)
+    End Sub
+
     Private Shared Function VCMFourCC(ByVal s As String) As Integer
         Return BitConverter.ToInt32(Text.Encoding.ASCII.GetBytes(s), 0)
     End Function
