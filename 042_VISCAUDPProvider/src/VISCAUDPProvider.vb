@@ -27,8 +27,10 @@ Public Class VISCAUDPProvider
                 port = myUri.Port
             End If
 
-            m_UDPClient = New System.Net.Sockets.UdpClient
-            m_UDPClient.Connect(myUri.Host, port)
+            ' Set only after the connect succeeds, so a failed Connect can be tried again.
+            Dim client As New System.Net.Sockets.UdpClient
+            client.Connect(myUri.Host, port)
+            m_UDPClient = client
             ' Must stay non-blocking, or _ReadNextData would hang on a camera that never answers.
             m_UDPClient.Client.Blocking = False
 
