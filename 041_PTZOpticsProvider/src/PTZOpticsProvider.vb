@@ -30,8 +30,10 @@ Public Class PTZOpticsProvider
             If u.Port > 0 Then
                 port = u.Port
             End If
-            m_UDPClient = New UdpClient()
-            m_UDPClient.Connect(u.Host, port)
+            ' Set only after the connect succeeds, so a failed Connect can be tried again.
+            Dim client As New UdpClient()
+            client.Connect(u.Host, port)
+            m_UDPClient = client
             ' Non-blocking, so _ReadNextData can poll without hanging on a silent camera.
             m_UDPClient.Client.Blocking = False
 
