@@ -27,8 +27,10 @@ Public Class ZCamProvider
         Dim port As Integer = UDP_PORT
         ' With no port in the string Uri reports a non-positive port, and 1259 is used.
         If u.Port > 0 Then port = u.Port
-        m_UDPClient = New UdpClient
-        m_UDPClient.Connect(u.Host, port)
+        ' Set only after the connect succeeds, so a failed Connect can be tried again.
+        Dim client As New UdpClient
+        client.Connect(u.Host, port)
+        m_UDPClient = client
         ' Non-blocking mode keeps _ReadNextData from hanging on Receive when the camera never
         ' answers.
         m_UDPClient.Client.Blocking = False
