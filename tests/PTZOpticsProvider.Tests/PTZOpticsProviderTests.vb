@@ -28,6 +28,13 @@ Public Class PTZOpticsProviderTests
             Assert.Equal("Could not connect to PTZ", ex.Message)
             Assert.False(p.IsConnected())
         End Using
+        ' An IPv6 address makes the IPv4 socket's connect throw; a later Connect still goes through.
+        Dim q As New Global.PTZOpticsProvider.PTZOpticsProvider()
+        Assert.ThrowsAny(Of SocketException)(Sub() q.Connect("[::1]:" & m_Camera.Port))
+        Assert.False(q.IsConnected())
+        q.Connect("127.0.0.1:" & m_Camera.Port)
+        Assert.NotNull(q.GetPosition())
+        q.Disconnect()
     End Sub
 
     <Fact>
